@@ -9,7 +9,7 @@ Imports System.Text.UTF8Encoding
 
 Public Class RSSReader
 
-        Dim url_ As String ' url or xml text of the rss, filled in b
+        Dim url_ As String ' url or xml text of the rss, filled in Load
         Dim isRSS2 As Boolean ' indicates if the rss is already in rss2.0 format, or RDF
         Dim xml As XmlDocument ' The XMLDocument that results from selecting a feed link
         Dim xmlstring As String ' the XML string
@@ -19,7 +19,7 @@ Public Class RSSReader
 
         End Sub
 
-    Public Function b(ByVal URL As String, ByVal IsString As Boolean) As Boolean
+    Public Function Load(ByVal URL As String, ByVal IsString As Boolean) As Boolean
 
         Try
             url_ = URL
@@ -35,9 +35,9 @@ Public Class RSSReader
                 xml.LoadXml(URL)
             Else
                 xml.Load(URL)
-                xml.Save(Application.StartupPath & "\data\tmp.xml")
+                xml.Save(Application.StartupPath & "\DATA\tmp.xml")
                 Dim sr As StreamReader
-                sr = File.OpenText(Application.StartupPath & "\data\tmp.xml")
+                sr = File.OpenText(Application.StartupPath & "\DATA\tmp.xml")
                 Dim sload As String
                 sload = sr.ReadToEnd()
                 sr.Close()

@@ -29,7 +29,6 @@ Partial Public Class mainform
     Inherits system.Windows.Forms.Form
 
 #Region " Declares "
-    Private Const WM_INPUT As Integer = &HFF           ' Constant for the Raw Input message.
 
 #End Region
 

@@ -6,8 +6,6 @@ Partial Public Class mainform
 
 #Region " Windows Form Designer generated code "
 
-    Private Declare Function LoadImage Lib "user32.dll" (ByVal Hinstance As Integer, ByVal name As String, ByVal type As Integer, ByVal width As Integer, ByVal height As Integer, ByVal load As Integer) As IntPtr
-    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal Hinstance As IntPtr) As Boolean
 
     ''' <summary>
     ''' Builds up to seven 1100x1100 icon sheets, one per block of 1,000 gamelistmemory entries, and

@@ -13,7 +13,6 @@ Partial Public Class mainform
 
 #Region " Windows Form Designer generated code "
 
-    Private Const WM_INPUT As Integer = &HFF
 
     Sub CreateBlackGameFont()
         Dim SL, ST As Integer

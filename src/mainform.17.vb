@@ -8,7 +8,6 @@ Partial Public Class mainform
 	
 	'Direct-X Variables
 	
-	Private Const WM_INPUT As Integer = &HFF
 
     Public Sub CreateGameFontStandard()
 		

@@ -22,7 +22,6 @@ Partial Public Class mainform
     Inherits System.Windows.Forms.Form
 
 #Region "Variables"
-    Const WM_INPUT As Integer = &HFF
 
 #End Region
 

@@ -88,7 +88,7 @@ Partial Public Class mainform
         If marqueepath <> "" Then
             ' A path ending in ".zip" is read as an archive; anything else is read as a folder of
             ' <rom>.png or <rom>.jpg files.
-            If LCase(Right(marqueepath, 4)) <> ".zip" Then
+            If LCase(Strings.Right(marqueepath, 4)) <> ".zip" Then
                 If File.Exists(marqueepath & "\" & tmpgamelist.RomName & ".png") OrElse File.Exists(marqueepath & "\" & tmpgamelist.RomName & ".jpg") Then
                     If noc = False Then
                         gamelist(c) = tmpgamelist
@@ -189,7 +189,7 @@ Partial Public Class mainform
         ' here.
         foundpng = False
         If flyerpath <> "" Then
-            If LCase(Right(flyerpath, 4)) <> ".zip" Then
+            If LCase(Strings.Right(flyerpath, 4)) <> ".zip" Then
                 If File.Exists(flyerpath & "\" & tmpgamelist.RomName & ".png") OrElse File.Exists(flyerpath & "\" & tmpgamelist.RomName & ".jpg") Then
                     If noc = False Then
                         gamelist(c) = tmpgamelist
@@ -276,7 +276,7 @@ Partial Public Class mainform
         foundpng = False
         If PanelPath <> "" Then
 
-            If LCase(Right(PanelPath, 4)) <> ".zip" Then
+            If LCase(Strings.Right(PanelPath, 4)) <> ".zip" Then
                 If File.Exists(PanelPath & "\" & tmpgamelist.RomName & ".png") OrElse File.Exists(PanelPath & "\" & tmpgamelist.RomName & ".jpg") Then
                     If noc = False Then
                         gamelist(c) = tmpgamelist
@@ -360,7 +360,7 @@ Partial Public Class mainform
         End If
         foundpng = False
         If cabinetpath <> "" Then
-            If LCase(Right(cabinetpath, 4)) <> ".zip" Then
+            If LCase(Strings.Right(cabinetpath, 4)) <> ".zip" Then
                 If File.Exists(cabinetpath & "\" & tmpgamelist.RomName & ".png") OrElse File.Exists(cabinetpath & "\" & tmpgamelist.RomName & ".jpg") Then
                     If noc = False Then
                         gamelist(c) = tmpgamelist
@@ -448,7 +448,7 @@ Partial Public Class mainform
         End If
         foundpng = False
         If TitlePath <> "" Then
-            If LCase(Right(TitlePath, 4)) <> ".zip" Then
+            If LCase(Strings.Right(TitlePath, 4)) <> ".zip" Then
                 If File.Exists(TitlePath & "\" & tmpgamelist.RomName & ".png") OrElse File.Exists(TitlePath & "\" & tmpgamelist.RomName & ".jpg") Then
                     If noc = False Then
                         gamelist(c) = tmpgamelist

@@ -6,7 +6,6 @@ Imports Microsoft.Win32
 Imports System.Data.Oledb
 Imports System.Math
 Imports System.Drawing
-Imports System.String
 Imports System.ComponentModel
 Imports System.Timers
 Partial Public Class mainform

@@ -140,18 +140,10 @@ Partial Public Class mainform
     End Sub
 
 #Region "remote"
-    ''' <summary>
-    ''' Called twice per WM_INPUT: once with pData of IntPtr.Zero so the needed size is written to
-    ''' byRefpcbSize, then with a buffer of that size.
-    ''' </summary>
-    Private Declare Function GetRawInputData Lib "user32.dll" (ByVal hRawInput As IntPtr, ByVal uiCommand As Integer, ByVal pData As IntPtr, ByRef byRefpcbSize As Integer, ByVal cbSizeHeader As Integer) As Integer
     ' API constants for window proc and raw input
-    Const WM_APPCOMMAND As Integer = &H319
-    Const WM_INPUT As Integer = &HFF
     ''' <summary>
     ''' RID_INPUT asks for the whole RAWINPUT block, header and device data.
     ''' </summary>
-    Const RID_INPUT As Integer = &H10000003
     ' Fields
 
 #End Region

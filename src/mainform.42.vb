@@ -16,7 +16,6 @@ Partial Public Class mainform
 
 #Region " D e c l a r a t i o n s "
 
-    Private Const WM_INPUT = &HFF
 
 
 #End Region
@@ -526,14 +525,14 @@ Partial Public Class mainform
                     End Try
                     ' The type is picked from the end of the name after lower-casing, trimming and
                     ' removing spaces.
-                    If Right(Replace(Trim(LCase(PlayList(currentsong))), " ", ""), 3) = "wma" Then
+                    If Strings.Right(Replace(Trim(LCase(PlayList(currentsong))), " ", ""), 3) = "wma" Then
                         mp3stream = Bass_WMA_StreamCreateFile(False, PlayList(currentsong), 0, 0, 0)
                         SongFile = PlayList(currentsong)
-                    ElseIf Right(Replace(Trim(LCase(PlayList(currentsong))), " ", ""), 3) = "m4a" Then
+                    ElseIf Strings.Right(Replace(Trim(LCase(PlayList(currentsong))), " ", ""), 3) = "m4a" Then
                         mp3stream = Bass_MP4_StreamCreateFile(PlayList(currentsong), 0)
-                    ElseIf Right(Replace(Trim(LCase(PlayList(currentsong))), " ", ""), 4) = "flac" Then
+                    ElseIf Strings.Right(Replace(Trim(LCase(PlayList(currentsong))), " ", ""), 4) = "flac" Then
                         mp3stream = Bass_FLAC_StreamCreateFile(0, PlayList(currentsong), 0, 0, 0)
-                    ElseIf Right(Replace(Trim(LCase(PlayList(currentsong))), " ", ""), 3) = ".cd" Then
+                    ElseIf Strings.Right(Replace(Trim(LCase(PlayList(currentsong))), " ", ""), 3) = ".cd" Then
                         ' For ".cd" entries, the text before the first dot is the CD track number
                         ' passed to BASS.
                         mp3stream = Bass_CD_StreamCreate(drivenum, CInt(Split(PlayList(currentsong), ".")(0)), 0)

@@ -26,7 +26,6 @@ Partial Public Class mainform
 
 #Region " Dimensions "
 
-    Private Const WM_KEYDOWN As Integer = &H100
 
 #End Region
 

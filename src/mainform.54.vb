@@ -686,7 +686,7 @@ Partial Public Class mainform
                 File.Delete(Application.StartupPath & "\MEDIA\SurfaceICONS.bmp")
             End If
             Log("Recreating ICONS")
-            CreateICONS(, True)
+            CreateICONS(False, True)
 
             Log("Loading Game List")
             LoadGameListMemory()

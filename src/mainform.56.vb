@@ -316,7 +316,6 @@ back:
         Me.Height = ini.ReadInteger("INTERNAL", "WindowHeight", 480)
     End Sub
 
-    Private Const WM_INPUT As Integer = &HFF
     Private Sub ThreadSendEnter()
         Sleep(7800)
         If GameListType = 600 Then

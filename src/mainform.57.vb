@@ -289,14 +289,14 @@ Partial Public Class mainform
 
                 somenumber = somenumber + Len(sLine & vbCrLf)
 
-                If System.InStr(sLine, "=") > 0 Then
+                If InStr(sLine, "=") > 0 Then
                     sLine2 = Split(sLine, "=")
                     ' Only keys ending in _MAME or EMU1 to EMU1000 are read; other entries in the
                     ' file are skipped.
                     If (((Trim(sLine2(0)) Like "*_MAME") Or Trim(sLine2(0)) Like "*EMU[1-9]") Or Trim(sLine2(0)) Like "*EMU[1-9][0-9]") Or (Trim(sLine2(0)) Like "*EMU[1-9][0-9][0-9]" Or (Trim(sLine2(0)) Like "*EMU1000")) Then
                         sLine = Trim(sLine2(1))
 
-                        If System.InStr(sLine, "|") > 0 Then
+                        If InStr(sLine, "|") > 0 Then
 
                             game = Split(sLine, "|")
 

@@ -12,7 +12,6 @@ Imports RalveRix
 
 Partial Public Class mainform
     Inherits System.Windows.Forms.Form
-    Const WM_INPUT As Int32 = &HFF
 
     Private Sub GameExtender()
 

@@ -10,7 +10,6 @@ Imports Microsoft.DirectX.DirectDraw
 Imports Microsoft.DirectX
 Imports Microsoft.DirectX.AudioVideoPlayback
 Imports Microsoft.Win32
-Imports System.String
 Imports RalveRix.BassLib2
 
 Imports CommandLine.Utility

@@ -2286,8 +2286,8 @@ done2:
                                                     If gamelist(listindex).GameName = "" Then Exit For
                                                     If gamelist(listindex).Recommended <> "1000" Then
 
-                                                        Dim tmp2 As MameGameList
-                                                        tmp2 = gamelist(selectedgame)
+                                                        Dim tmpGame As MameGameList
+                                                        tmpGame = gamelist(selectedgame)
                                                         selectedgame = listindex
                                                         If listindex = UBound(gamelist) Then
                                                             If skipit Then
@@ -2305,7 +2305,7 @@ done2:
                                                             End If
                                                         End If
                                                         skipit = True
-                                                        gamelist(selectedgame) = tmp2
+                                                        gamelist(selectedgame) = tmpGame
                                                         If ReachedEnd = False Then Exit For
                                                     End If
 

@@ -330,7 +330,7 @@ Partial Public Class mainform
     Dim LaunchWav As Microsoft.DirectX.DirectSound.SecondaryBuffer
     Dim ExitSaverWav As Microsoft.DirectX.DirectSound.SecondaryBuffer
     Dim ApplicationDevice As Microsoft.DirectX.DirectSound.Device
-    Private IsPlaying As Boolean
+
 
     Private bs As Global.RalveRix.BassLib2.Bass
 
@@ -343,37 +343,6 @@ Partial Public Class mainform
 
 
 
-    ''' <summary>
-    ''' Icon handles from LoadImage are not managed; each one must be freed with DestroyIcon.
-    ''' </summary>
-    <DllImport("user32.dll", EntryPoint:="LoadImage")> _
-    Private Shared Function LoadImage(ByVal Hinstance As Integer, ByVal name As String, ByVal type As Integer, ByVal width As Integer, ByVal height As Integer, ByVal load As Integer) As IntPtr
-    End Function
-
-    <DllImport("user32.dll", EntryPoint:="DestroyIcon")> _
-    Private Shared Function DestroyIcon(ByVal Hinstance As IntPtr) As Boolean
-    End Function
-
-
-    Public Declare Function GetCursorPos Lib "user32" (ByVal lpPoint As POINTAPI) As Long
-
-
-    ''' <summary>
-    ''' cbSize is the size of one RAWINPUTDEVICE, not of the whole array.
-    ''' </summary>
-    <DllImport("user32.dll", EntryPoint:="RegisterRawInputDevices")> _
-    Private Shared Function RegisterRawInputDevices(ByVal RIDs() As RAWINPUTDEVICE, ByVal uiNumDevices As Integer, ByVal cbSize As Integer) As Boolean
-    End Function
-
-    ''' <summary>
-    ''' Called once with a zero pData to get the needed size in byRefpcbSize, then again with a
-    ''' buffer of that size; cbSizeHeader is the size of a RAWINPUTHEADER.
-    ''' </summary>
-    <DllImport("user32.dll", EntryPoint:="GetRawInputData")> _
-    Private Shared Function GetRawInputData(ByVal hRawInput As IntPtr, ByVal uiCommand As Integer, ByVal pData As IntPtr, ByRef byRefpcbSize As Integer, ByVal cbSizeHeader As Integer) As Integer
-    End Function
-
-    Public Declare Auto Function BitBlt Lib "GDI32.DLL" (ByVal hdcDest As IntPtr, ByVal nXDest As Integer, ByVal nYDest As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hdcSrc As IntPtr, ByVal nXSrc As Integer, ByVal nYSrc As Integer, ByVal dwRop As Integer) As Boolean
 
 
     Private WithEvents ourVideo As Microsoft.DirectX.AudioVideoPlayback.Video

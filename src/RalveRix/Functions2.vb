@@ -1,73 +1,62 @@
 Imports RalveRix.RalveRix
-Imports System.Runtime.InteropServices
 
 Namespace Global.RalveRix
 Public Class Functions2
 
-
     ''' <summary>
-    ''' Bodies stay empty because DllImport routes each call to PlayVideoBak.dll. SetLastError lets
-    ''' Marshal.GetLastWin32Error read the native error afterwards.
+    ''' The video player of PlayVideoBak.dll. Each member hands on to the stand-in player
+    ''' (StandIn.VideoPlayer), which keeps this player's own state.
     ''' </summary>
-    <DllImport("PlayVideoBak.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
+    Private Shared ReadOnly player As New StandIn.VideoPlayer
+
 Public Shared Function InitializeVideoPlayer() As Integer
-
+        Return player.InitializeVideoPlayer()
     End Function
-    <DllImport("PlayVideoBak.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
-    Public Shared Function OpenVideo(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef fileName As String, ByVal hdc As IntPtr, ByVal sound As System.Boolean) As Integer
-
+    Public Shared Function OpenVideo(ByRef fileName As String, ByVal hdc As IntPtr, ByVal sound As System.Boolean) As Integer
+        Return player.OpenVideo(fileName)
     End Function
 
-    <DllImport("PlayVideoBak.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
 Public Shared Function UninitializeVideoPlayer() As Integer
-
+        Return player.UninitializeVideoPlayer()
     End Function
 
-    <DllImport("PlayVideoBak.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Public Shared Function DrawNewFrame(ByVal hdc As IntPtr, ByVal widthScreen As Integer, ByVal heightScreen As Integer, ByVal alpha As System.Byte) As Integer
-
+        Return player.DrawNewFrame(hdc, widthScreen, heightScreen, alpha)
     End Function
 
-    <DllImport("PlayVideoBak.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
 Public Shared Function StartVideo() As Integer
-
+        Return player.StartVideo()
     End Function
 
 
-    <DllImport("PlayVideoBak.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
 Public Shared Function StopVideo() As Integer
-
+        Return player.StopVideo()
     End Function
 
-    <DllImport("PlayVideoBak.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
 Public Shared Function IsPlaying() As Integer
-
+        Return player.IsPlaying()
     End Function
 
 
-    <DllImport("PlayVideoBak.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Public Shared Function VideoComplete() As Integer
-
+        Return player.VideoComplete()
     End Function
 
-    <DllImport("PlayVideoBak.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Public Shared Function PauseVideo() As Integer
-
+        Return player.PauseVideo()
     End Function
 
-    <DllImport("PlayVideoBak.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
 Public Shared Function PlayVideo() As Integer
-
+        Return player.PlayVideo()
     End Function
 
-    <DllImport("PlayVideoBak.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
 Public Shared Function GetVideoSize() As RECT
-
+        Dim s As Size = player.GetVideoSize()
+        Return New RECT With {.width = s.Width, .height = s.Height}
     End Function
 
     ''' <summary>
-    ''' Field order and the Integer types must match the native struct exactly, because GetVideoSize
-    ''' returns it by value and VB structures lay out fields sequentially.
+    ''' The video's size as GetVideoSize returns it: x and y stay 0, width and height are in pixels.
     ''' </summary>
     Public Structure RECT
         Dim x As Integer

@@ -15,7 +15,7 @@ Imports Microsoft.DirectX.DirectInput
 Imports Microsoft.DirectX.DirectSound
 Imports System.Windows.Forms
 Namespace Global.RalveRix
-Module Module1
+Public Module Module1
 
     Public Karaoke1click As Boolean
     Public ChanOutPutPos As Rectangle
@@ -338,28 +338,6 @@ Module Module1
     Public EnableKaraoke As Boolean
     Public MousePos As POINTAPI
 
-    Public Declare Ansi Function SystemParametersInfo Lib "user32" Alias "SystemParametersInfoA" (ByVal uAction As Long, ByVal uParam As Integer, ByVal lpvParam As String, ByVal fuWinIni As Integer) As Integer
-    Public Declare Ansi Function SetActiveWindow Lib "user32.dll" (ByVal hwnd As IntPtr) As Long
-    Public Declare Ansi Function CloseWindow Lib "user32.dll" (ByVal hwnd As IntPtr) As Boolean
-    Public Declare Ansi Function BringWindowToTop Lib "user32" (ByVal hwnd As IntPtr) As Long
-    Public Declare Ansi Function SetForegroundWindow Lib "user32" (ByVal hwnd As IntPtr) As Long
-    Public Declare Ansi Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hWnd1 As IntPtr, ByVal hWnd2 As IntPtr, ByVal lpsz1 As String, ByVal lpsz2 As String) As IntPtr
-    Public Declare Ansi Function ShowWindow Lib "user32" (ByVal hwnd As IntPtr, ByVal nCmdShow As Integer) As Integer
-    Public Declare Ansi Function GetDriveType Lib "kernel32" Alias "GetDriveTypeA" (ByVal DriveLetter As String) As Integer
-    Public Declare Ansi Function GetVolumeInformation Lib "kernel32" Alias "GetVolumeInformationA" (ByVal lpRootPathName As String, ByVal lpVolumeNameBuffer As String, ByVal nVolumeNameSize As Integer, ByRef lpVolumeSerialNumber As UInteger, ByRef lpMaximumComponentLength As Integer, ByRef lpFileSystemFlags As Integer, ByVal lpFileSystemNameBuffer As String, ByVal nFileSystemNameSize As Integer) As Integer
-    Public Declare Ansi Sub mouse_event Lib "user32" (ByVal dwFlags As Integer, ByVal dx As Integer, ByVal dy As Integer, ByVal cButtons As Integer, ByVal dwExtraInfo As Integer)
-    Public Declare Ansi Function SetWindowPos Lib "user32" (ByVal hwnd As Integer, ByVal hWndInsertAfter As Integer, ByVal x As Integer, ByVal y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal wFlags As Integer) As Integer
-    Public Declare Ansi Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As Integer
-    Public Declare Ansi Function GetAsyncKeyState Lib "user32" (ByVal vKey As Long) As Integer
-    Public Declare Ansi Function GetKeyState Lib "user32" (ByVal nVirtKey As Long) As Integer
-    Public Declare Ansi Function SetWindowPlacement Lib "user32" (ByVal hwnd As Integer, ByRef lpwndpl As WINDOWPLACEMENT) As Integer
-    Private Declare Ansi Function GetSystemDirectory Lib "kernel32" Alias "GetSystemDirectoryA" (ByVal lpBuffer As String, ByVal nSize As Long) As Long
-    Public Declare Ansi Sub keybd_event Lib "user32" (ByVal bVk As Byte, ByVal bScan As Byte, ByVal dwFlags As Long, ByVal dwExtraInfo As Long)
-    Public Declare Ansi Function GetWindowPlacement Lib "user32.dll" (ByVal hwnd As IntPtr, ByVal lpwndpl As WINDOWPLACEMENT) As Integer
-    Public Declare Ansi Function SetWindowPlacement Lib "user32.dll" (ByVal hwnd As IntPtr, ByRef lpwndpl As WINDOWPLACEMENT) As Integer
-    Public Declare Ansi Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As Long, ByVal wMsg As Long, ByVal wParam As Long, ByVal lParam As Long) As Long
-    Public Declare Ansi Function GetWindowsDirectory Lib "kernel32" Alias "GetWindowsDirectoryA" (ByVal lpBuffer As String, ByVal nSize As Long) As Long
-    Public Declare Ansi Function GetDeviceCaps Lib "gdi32" (ByVal hdc As IntPtr, ByVal nIndex As Integer) As Integer
 
     ''' <summary>
     ''' Default screen size of 800 by 600 until settings replace it.
