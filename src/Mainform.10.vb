@@ -427,9 +427,9 @@ Partial Public Class mainform
             ' The PNG is preferred and the BMP is the fallback. If neither exists, Image.FromFile
             ' raises and setup stops at this point.
             If System.IO.File.Exists(Application.StartupPath & themedir & "bak.png") Then
-                imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "bak.png")
+                imgForeground = BitmapFromFile(Application.StartupPath & themedir & "bak.png")
             Else
-                imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "bak.bmp")
+                imgForeground = BitmapFromFile(Application.StartupPath & themedir & "bak.bmp")
             End If
 
             ' Every background is stretched to the full screen whatever its own size. An 800 x 600
@@ -489,9 +489,9 @@ Partial Public Class mainform
 
                 description.Clear()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "videobak.png") Then
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "videobak.png")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "videobak.png")
                 Else
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "videobak.bmp")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "videobak.bmp")
                 End If
 
                 bmpTemp = New Bitmap(widthScreen, heightScreen)
@@ -532,9 +532,9 @@ Partial Public Class mainform
 
                 description.Clear()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "jukeboxbak.png") Then
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "jukeboxbak.png")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "jukeboxbak.png")
                 Else
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "jukeboxbak.bmp")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "jukeboxbak.bmp")
                 End If
 
                 bmpTemp = New Bitmap(widthScreen, heightScreen)
@@ -577,9 +577,9 @@ Partial Public Class mainform
 
                 description.Clear()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "radiobak.png") Then
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "radiobak.png")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "radiobak.png")
                 Else
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "radiobak.bmp")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "radiobak.bmp")
                 End If
 
                 bmpTemp = New Bitmap(widthScreen, heightScreen)
@@ -621,9 +621,9 @@ Partial Public Class mainform
 
                 description.Clear()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "picturesbak.png") Then
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "picturesbak.png")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "picturesbak.png")
                 Else
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "picturesbak.bmp")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "picturesbak.bmp")
                 End If
 
                 bmpTemp = New Bitmap(widthScreen, heightScreen)
@@ -664,9 +664,9 @@ Partial Public Class mainform
 
                 description.Clear()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "emubak.png") Then
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "emubak.png")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "emubak.png")
                 Else
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "emubak.bmp")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "emubak.bmp")
                 End If
 
                 bmpTemp = New Bitmap(widthScreen, heightScreen)
@@ -707,9 +707,9 @@ Partial Public Class mainform
 
                 description.Clear()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "startbak.png") Then
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "startbak.png")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "startbak.png")
                 Else
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "startbak.bmp")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "startbak.bmp")
                 End If
 
                 bmpTemp = New Bitmap(widthScreen, heightScreen)
@@ -750,9 +750,9 @@ Partial Public Class mainform
 
                 description.Clear()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "daphnebak.png") Then
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "daphnebak.png")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "daphnebak.png")
                 Else
-                    imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "daphnebak.bmp")
+                    imgForeground = BitmapFromFile(Application.StartupPath & themedir & "daphnebak.bmp")
                 End If
 
                 bmpTemp = New Bitmap(widthScreen, heightScreen)
@@ -771,9 +771,9 @@ Partial Public Class mainform
             description.Clear()
             Dim imgForeground As System.Drawing.Image
             If System.IO.File.Exists(Application.StartupPath & themedir & "mamebak.png") Then
-                imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "mamebak.png")
+                imgForeground = BitmapFromFile(Application.StartupPath & themedir & "mamebak.png")
             Else
-                imgForeground = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "mamebak.bmp")
+                imgForeground = BitmapFromFile(Application.StartupPath & themedir & "mamebak.bmp")
             End If
             Dim bmpTemp As New Bitmap(widthScreen, heightScreen)
             Dim gTemp As Graphics = Graphics.FromImage(bmpTemp)

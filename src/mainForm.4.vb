@@ -737,7 +737,7 @@ Partial Public Class mainform
         ' its English default, so a missing key just falls back to that text.
         If iniReadString("GENERAL", "Language", "") <> "" Then
             Log("Text/Language: " & iniReadString("GENERAL", "Language", ""))
-            languageini = New IniReader(Application.StartupPath & "\CONFIG\LANGUAGES\" & iniReadString("GENERAL", "Language", "") & ".ini")
+            languageini = New IniReader(Application.StartupPath & "\config\LANGUAGES\" & iniReadString("GENERAL", "Language", "") & ".ini")
         Else
             Log("Text/Language: Custom")
             languageini = New IniReader(ini.Filename)

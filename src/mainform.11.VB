@@ -16,7 +16,7 @@ Partial Public Class mainform
     Inherits System.Windows.Forms.Form
 
     Private Sub SpriteAnimate_KeyUp(ByVal sender As Object, _
-                          ByVal e As System.Windows.Forms.KeyEventArgs)
+                          ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
 
         CountNoScreenshots = 0
         ResetKey = True
@@ -40,7 +40,7 @@ Partial Public Class mainform
 
     End Function
 
-    Private Sub SpriteAnimate_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Private Sub SpriteAnimate_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
 
         Dim AllFound As Boolean
         Dim splitsize As String
@@ -392,7 +392,7 @@ Partial Public Class mainform
     End Sub
 
 
-    Private Sub RalveRixMain_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub RalveRixMain_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
 
         Dim x As Point = New Point(e.X, e.Y)
         Dim Video As String
@@ -430,7 +430,7 @@ Partial Public Class mainform
         End If
     End Sub
 
-    Private Sub RalveRixMain_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub RalveRixMain_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseUp
 
 
         MouseIsDown = False

@@ -665,7 +665,7 @@ bactosnaps:
                                     ' the theme path.
                                     If tempsnapselect = Application.StartupPath & themedir & "\LOGOS" Then
 
-                                        tempsnapselect = Application.StartupPath & "\themes\default - default\media\LOGOS"
+                                        tempsnapselect = Application.StartupPath & "\themes\Default - Default\MEDIA\LOGOS"
 
                                         If snapfilename = "" Then
                                             GoTo bactosnaps

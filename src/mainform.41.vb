@@ -100,7 +100,7 @@ Partial Public Class mainform
     ''' DoClose is set before any teardown. Each step has its own Try so a failure in one player
     ''' does not skip the others or BASS_Free.
     ''' </summary>
-    Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         DoClose = True
 
         Try

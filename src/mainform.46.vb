@@ -438,7 +438,7 @@ outloop:
 
 #Region " MouseWheel Logic "
 
-    Private Sub GameMediaExMain_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub GameMediaExMain_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseWheel
         'this trick may not work on certain systems. Causes superfast browser in Win98SE at least.
         If e.Delta <= -1 Then
             KeyWait = 0
@@ -465,7 +465,7 @@ outloop:
 
 #Region " Window Position "
 
-    Private Sub GameMediaExMain_Move(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub GameMediaExMain_Move(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Move
         ' Moves of a minimised window are ignored, so its off-screen position is not clamped.
         If Me.WindowState = FormWindowState.Minimized And Windowed Then
             Exit Sub

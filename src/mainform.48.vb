@@ -115,14 +115,14 @@ Partial Public Class mainform
         Module1.button6 = controlsini.ReadString(romKey, "P1_BUTTON6", "")
     End Sub
 
-    Private Sub mainform_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mainform_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
     End Sub
 
     ''' <summary>
     ''' While minimized in windowed mode nothing is clamped or rebuilt, so the minimized size never
     ''' reaches widthScreen or heightScreen.
     ''' </summary>
-    Private Sub mainform_Resize(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mainform_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         If Me.WindowState = FormWindowState.Minimized And Windowed = True Then
             Exit Sub
         End If
@@ -253,13 +253,13 @@ Partial Public Class mainform
 
     End Sub
 
-    Private Sub mainform_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
+    Private Sub mainform_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
     End Sub
 
     Private Sub mainform_RightToLeftChanged(ByVal sender As Object, ByVal e As System.EventArgs)
     End Sub
 
-    Private Sub mainform_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mainform_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.LostFocus
         ' Input is refreshed on both losing and gaining focus, only in windowed mode, and only for
         ' the devices enabled in the settings.
         If (Windowed = True) Then
@@ -268,7 +268,7 @@ Partial Public Class mainform
         End If
     End Sub
 
-    Private Sub mainform_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mainform_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.GotFocus
         If (Windowed = True) Then
 
             If (KeyboardDirectInput = True) Then keyboard.RefreshDevice()

@@ -89,9 +89,9 @@ Partial Public Class mainform
         If Not configfile = "" Then
             ' The config file is looked up as CONFIG\EMULATORS\<configFile>.ini under the startup
             ' folder.
-            If File.Exists(Application.StartupPath & "\CONFIG\EMULATORS\" & configfile & ".ini") Then
+            If File.Exists(Application.StartupPath & "\config\EMULATORS\" & configfile & ".ini") Then
 
-                Dim iniadv As New IniReader(Application.StartupPath & "\CONFIG\EMULATORS\" & configfile & ".ini")
+                Dim iniadv As New IniReader(Application.StartupPath & "\config\EMULATORS\" & configfile & ".ini")
                 If IsON(iniadv.ReadString("GENERAL", "Enabled", "FALSE")) = True Then
                     AdvEmuConfig.Enabled = True
                 End If
@@ -197,13 +197,13 @@ Partial Public Class mainform
         Dim gr As Graphics
 
         If File.Exists(FilenameWoExt & ".png") Then
-            bmp = New Bitmap(FilenameWoExt & ".png")
+            bmp = BitmapFromFile(FilenameWoExt & ".png")
         ElseIf File.Exists(FilenameWoExt & ".bmp") Then
-            bmp = New Bitmap(FilenameWoExt & ".bmp")
-        ElseIf File.Exists(Application.StartupPath & "\THEMES\DEFAULT - DEFAULT\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".png") Then
-            bmp = New Bitmap(Application.StartupPath & "\THEMES\DEFAULT - DEFAULT\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".png")
+            bmp = BitmapFromFile(FilenameWoExt & ".bmp")
+        ElseIf File.Exists(Application.StartupPath & "\themes\Default - Default\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".png") Then
+            bmp = BitmapFromFile(Application.StartupPath & "\themes\Default - Default\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".png")
         Else
-            bmp = New Bitmap(Application.StartupPath & "\THEMES\DEFAULT - DEFAULT\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".bmp")
+            bmp = BitmapFromFile(Application.StartupPath & "\themes\Default - Default\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".bmp")
         End If
 
 
@@ -227,7 +227,7 @@ Partial Public Class mainform
 
     Private Function LoadSurface(ByVal FilenameWoExt As String, ByVal description As SurfaceDescription, Optional ByVal Rotate As Boolean = False, Optional ByVal flip As Boolean = True) As Surface
         If File.Exists(FilenameWoExt & ".png") Then
-            Dim bmp As New Bitmap(FilenameWoExt & ".png")
+            Dim bmp As Bitmap = BitmapFromFile(FilenameWoExt & ".png")
 
             ' With flip False the image is turned 90 degrees; with flip True, the default, it is
             ' turned 270 degrees.
@@ -243,9 +243,9 @@ Partial Public Class mainform
         ElseIf File.Exists(FilenameWoExt & ".bmp") Then
             ' BMP files are loaded straight from the path, so Rotate has no effect on them.
             Return New Surface(FilenameWoExt & ".bmp", description, draw)
-        ElseIf File.Exists(Application.StartupPath & "\THEMES\DEFAULT - DEFAULT\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".png") Then
+        ElseIf File.Exists(Application.StartupPath & "\themes\Default - Default\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".png") Then
 
-            Dim bmp As New Bitmap(Application.StartupPath & "\THEMES\DEFAULT - DEFAULT\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".png")
+            Dim bmp As Bitmap = BitmapFromFile(Application.StartupPath & "\themes\Default - Default\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".png")
             If Rotate Then
                 ' The default-theme PNG is always turned 90 degrees, whatever flip says.
                 bmp.RotateFlip(RotateFlipType.Rotate90FlipNone)
@@ -253,7 +253,7 @@ Partial Public Class mainform
             Return New Surface(bmp, description, draw)
         End If
 
-        Return New Surface(Application.StartupPath & "\THEMES\DEFAULT - DEFAULT\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".bmp", description, draw)
+        Return New Surface(Application.StartupPath & "\themes\Default - Default\MEDIA\" & Mid$(FilenameWoExt, InStrRev(FilenameWoExt, "\") + 1) & ".bmp", description, draw)
     End Function
 
     Private Sub LoadMostPlayed()

@@ -350,12 +350,12 @@ L0:
         If File.Exists(Application.StartupPath & themedir & "launch.wav") Then
             LoadSoundFile(Application.StartupPath & themedir & "launch.wav", LaunchWav)
         Else
-            LoadSoundFile(Application.StartupPath & "\THEMES\Default - Default\Media\launch.wav", LaunchWav)
+            LoadSoundFile(Application.StartupPath & "\themes\Default - Default\MEDIA\launch.wav", LaunchWav)
         End If
         If File.Exists(Application.StartupPath & themedir & "exitscreensaver.wav") Then
             LoadSoundFile(Application.StartupPath & themedir & "exitscreensaver.wav", ExitSaverWav)
         Else
-            LoadSoundFile(Application.StartupPath & "\THEMES\Default - Default\Media\exitscreensaver.wav", ExitSaverWav)
+            LoadSoundFile(Application.StartupPath & "\themes\Default - Default\MEDIA\exitscreensaver.wav", ExitSaverWav)
         End If
     End Sub
 

@@ -104,8 +104,8 @@ Partial Public Class mainform
         ' The updater gets "nothemes" when the config asks for it, or when neither default theme
         ' folder exists.
         If IsON(RalveRixIniUpdate.ReadString("SETTINGS", "NoThemes", "FALSE")) = True Or _
-        (System.IO.Directory.Exists("" & Application.StartupPath & "\THEMES\Default - Galaxian") = False And _
-        System.IO.Directory.Exists("" & Application.StartupPath & "\THEMES\Default - Dark Gloss") = False) _
+        (System.IO.Directory.Exists("" & Application.StartupPath & "\themes\Default - Galaxian") = False And _
+        System.IO.Directory.Exists("" & Application.StartupPath & "\themes\Default - Dark Gloss") = False) _
         Then
             Args = Args & " " & "nothemes"
         End If

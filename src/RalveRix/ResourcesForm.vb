@@ -171,6 +171,7 @@ Public Class ResourcesForm
                 HideOSModule.ShowTaskBar()
                 Try
                     Me.Focus()
+                    Me.Enabled = True ' Mono ignores Close on a disabled form
                     Me.Close()
                 Catch
                 End Try
@@ -178,6 +179,7 @@ Public Class ResourcesForm
                 HideOSModule.ShowTaskBar()
                 Try
                     Me.Focus()
+                    Me.Enabled = True ' Mono ignores Close on a disabled form
                     Me.Close()
                 Catch
                 End Try
@@ -186,6 +188,7 @@ Public Class ResourcesForm
             If UBound(System.Diagnostics.Process.GetProcessesByName("RalveRix")) < 0 OrElse HideOSModule.dohclose Then
                 HideOSModule.ShowTaskBar()
                 Me.Focus()
+                Me.Enabled = True ' Mono ignores Close on a disabled form
                 Me.Close()
             Else
                 Dim IsojFors As Boolean

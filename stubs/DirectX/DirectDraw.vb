@@ -126,6 +126,7 @@ Namespace Microsoft.DirectX.DirectDraw
         Private Shared ReadOnly clock As Stopwatch = Stopwatch.StartNew()
         Private window As Control
         Private fullScreen As Boolean
+        Private raisedAt As Long
         Private mode As Size
         Friend Primary As Surface
 
@@ -140,6 +141,8 @@ Namespace Microsoft.DirectX.DirectDraw
             window = control
             fullScreen = (flags And CooperativeLevelFlags.FullscreenExclusive) <> 0
             If window IsNot Nothing Then AddHandler window.Paint, AddressOf OnPaint
+            ' Exclusive mode puts the window over the whole screen, as DirectDraw does.
+            If fullScreen AndAlso window IsNot Nothing Then window.Bounds = Screen.PrimaryScreen.Bounds
         End Sub
 
         Public Sub SetDisplayMode(width As Integer, height As Integer, bpp As Integer, refreshRate As Integer, useStandardVgaMode As Boolean)
@@ -184,19 +187,33 @@ Namespace Microsoft.DirectX.DirectDraw
         Friend Sub Present()
             Dim w = window
             If w Is Nothing OrElse w.IsDisposed OrElse Not w.IsHandleCreated OrElse Not w.Visible OrElse Primary Is Nothing Then Return
-            Using g = w.CreateGraphics()
-                PaintPrimary(w, g)
+            ' An exclusive full-screen window owns the display: it stays above every other window.
+            If fullScreen AndAlso clock.ElapsedMilliseconds - raisedAt > 1000 Then
+                raisedAt = clock.ElapsedMilliseconds
+                w.BringToFront()
+            End If
+            PresentIn(w, w)
+        End Sub
+
+        ' The primary surface is the screen: it shows through the window and every child window on it.
+        Private Sub PresentIn(w As Control, c As Control)
+            Using g = c.CreateGraphics()
+                PaintPrimary(w, c, g)
             End Using
+            For Each child As Control In c.Controls
+                If child.Visible AndAlso child.IsHandleCreated Then PresentIn(w, child)
+            Next
         End Sub
 
         Private Sub OnPaint(sender As Object, e As PaintEventArgs)
-            If Primary IsNot Nothing Then PaintPrimary(CType(sender, Control), e.Graphics)
+            If Primary IsNot Nothing Then PaintPrimary(CType(sender, Control), CType(sender, Control), e.Graphics)
         End Sub
 
         ' The window shows the part of the screen under its client area (all of it from the top left when full screen).
-        Private Sub PaintPrimary(w As Control, g As Graphics)
-            Dim client = w.ClientRectangle
-            Dim origin = If(fullScreen, Point.Empty, w.PointToScreen(Point.Empty))
+        Private Sub PaintPrimary(w As Control, c As Control, g As Graphics)
+            Dim client = c.ClientRectangle
+            Dim origin = c.PointToScreen(Point.Empty)
+            If fullScreen Then origin -= New Size(w.PointToScreen(Point.Empty))
             g.CompositingMode = CompositingMode.SourceCopy
             g.DrawImage(Primary.Bitmap, client, New Rectangle(origin, client.Size), GraphicsUnit.Pixel)
         End Sub
