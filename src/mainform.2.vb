@@ -153,11 +153,11 @@ Partial Public Class mainform
 
             For yy = 0 To UBound(CmdArgs)
 
-                ' Matching runs on the lowercased token, so the config value is lowercased too.
-                ' Only the text between the first and second "=" is kept, with any double quotes
-                ' removed.
+                ' Matching runs on the lowercased token; the config value keeps its case, for file
+                ' systems that tell case apart. Only the text between the first and second "=" is
+                ' kept, with any double quotes removed.
                 If LCase(CmdArgs(yy)) Like "config=*" Then
-                    split = Strings.Split(LCase(CmdArgs(yy)), "=")
+                    split = Strings.Split(CmdArgs(yy), "=")
                     AltConfig = Replace(Trim(split(1)), ChrW(34), "")
                 End If
 
