@@ -93,4 +93,19 @@ Public Class OwnPiecesTests
         Marshal.FreeHGlobal(a) : Marshal.FreeHGlobal(b)
         Assert.Equal(New Short() {4, 1, 5, 2, 6, 3}, dest)
     End Sub
+
+    <Fact> Public Sub RemoteCodesLookUpDistinctButtonsAndKeysAreWindowsCodes()
+        ' The lookups are mainform's own; they use no state of the form, so no form is started.
+        Dim form = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(mainform))
+        Dim lookup = Function(name As String, args As Object()) CType(GetType(mainform).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, args), MCEButton)
+        Assert.Equal(MCEButton.Back, lookup("LookupAppCommand", {65536}))
+        Assert.Equal(MCEButton.Play, lookup("LookupAppCommand", {271450112}))
+        Assert.Equal(MCEButton.Unknown, lookup("LookupAppCommand", {&H2E * 65536}))
+        Assert.Equal(MCEButton.DVDMenu, lookup("LookupRaw", {CByte(1), CByte(36)}))
+        Assert.Equal(MCEButton.Unknown, lookup("LookupRaw", {CByte(2), CByte(36)}))
+        Assert.NotEqual(MCEButton.Back, MCEButton.Unknown)
+        Assert.Equal(CInt(Keys.BrowserBack), CInt(VirtualKeyCode.BrowserBack))
+        Assert.Equal(CInt(Keys.Menu), CInt(VirtualKeyCode.Alt))
+        Assert.Equal(CInt(Keys.D9), CInt(VirtualKeyCode.D9))
+    End Sub
 End Class
