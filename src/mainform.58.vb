@@ -261,7 +261,7 @@ Partial Public Class mainform
                 g.Clear(Color.Black)
                 If LoadedFile = True Then
                     Try
-                        pic.Image = System.Drawing.Image.FromFile(imagefolder)
+                        pic.Image = BitmapFromFile(imagefolder)
                     Catch ex As Exception
                         LoadedFile = False
                     End Try
@@ -288,9 +288,9 @@ Partial Public Class mainform
                     g.DrawImage(pic.Image, CInt((((nNext / 2)) - pic.Image.Width * scale) / 2), CInt((((nNexty / 2)) - pic.Image.Height * scale) / 2), CInt(pic.Image.Width * scale), CInt(pic.Image.Height * scale))
 
                     If options.imageselected <> "" Then
-                        pic.Image = System.Drawing.Image.FromFile(options.imageselected)
+                        pic.Image = BitmapFromFile(options.imageselected)
                     Else
-                        pic.Image = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "RalveRixLogo.png")
+                        pic.Image = BitmapFromFile(Application.StartupPath & themedir & "RalveRixLogo.png")
                     End If
 
                     If ((nNexty / 2)) / pic.Image.Height < (nNext / 2) / pic.Image.Width Then
@@ -306,20 +306,20 @@ Partial Public Class mainform
                       Or options.GameListType = RalveRixGameListMode.GameListMode_VideoImages Or options.GameListType = RalveRixGameListMode.GameListMode_Gxclock Or options.GameListType = RalveRixGameListMode.GameListMode_gxcalendar Then
                         If imagefolder <> "" Then
                             Try
-                                pic.Image = System.Drawing.Image.FromFile(imagefolder)
+                                pic.Image = BitmapFromFile(imagefolder)
                             Catch
                                 loadedtext = False
                             End Try
                             loadedtext = True
                         Else
                             If options.imageselected <> "" And LCase(options.imageselected) <> LCase(Application.StartupPath & themedir & "RalveRixLogo.png") Then
-                                pic.Image = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "RalveRixLogo.png")
+                                pic.Image = BitmapFromFile(Application.StartupPath & themedir & "RalveRixLogo.png")
                                 loadedtext = True
                             End If
                         End If
                     Else
                         If options.imageselected <> "" And LCase(options.imageselected) <> LCase(Application.StartupPath & themedir & "RalveRixLogo.png") Then
-                            pic.Image = System.Drawing.Image.FromFile(Application.StartupPath & themedir & "RalveRixLogo.png")
+                            pic.Image = BitmapFromFile(Application.StartupPath & themedir & "RalveRixLogo.png")
                             loadedtext = True
                         End If
                     End If
@@ -352,7 +352,9 @@ Partial Public Class mainform
 
 
                 End If
-                img.Save(Application.StartupPath & "\DATA\GX.png", System.Drawing.Imaging.ImageFormat.Png)
+                Using gxFile As FileStream = File.Create(Application.StartupPath & "\DATA\GX.png")
+                    img.Save(gxFile, System.Drawing.Imaging.ImageFormat.Png)
+                End Using
                 Dim fStream As FileStream
                 Dim sFileName As String
                 sFileName = Application.StartupPath & "\DATA\GX.png"

@@ -209,7 +209,7 @@ Partial Public Class mainform
     Private surfaceVolGrey As Microsoft.DirectX.DirectDraw.Surface
 
     Dim capturescreen As ScreenCapture
-    Dim pic As PictureBox
+    Dim pic As New PictureBox
     Private SurfaceICONS As Microsoft.DirectX.DirectDraw.Surface
     Private SurfaceICONS1 As Microsoft.DirectX.DirectDraw.Surface
     Private SurfaceICONS2 As Microsoft.DirectX.DirectDraw.Surface
