@@ -36,7 +36,7 @@ Partial Public Class mainform
     Private mouseposy3 As Integer
     Private gxIP As String
     Private gxPort As Integer
-    Private ThreadSendEnt As Thread
+    Private ThreadSendEnt As New Thread(AddressOf ThreadSendEnter)
     Private BadInstall As Boolean
 
     'RAWINPUT STUFF
