@@ -3395,7 +3395,7 @@ Partial Public Class mainform
             ' a folder is cleared. With NoWMP set, nothing is loaded here, although the path is
             ' kept.
             If EnableJukeBox = False OrElse (NoWMP = True And EnableJukeBox = True) Then
-                If Not (UCase(MusicPlayListFile) Like "?[:][\]*") AndAlso Not (UCase(MusicPlayListFile) Like "[\][\]%[\]%") Then
+                If Not (UCase(MusicPlayListFile) Like "?[:][\]*") AndAlso Not (UCase(MusicPlayListFile) Like "[\][\]%[\]%") AndAlso Not (MusicPlayListFile Like "/*") Then
                     If Microsoft.VisualBasic.Left(MusicPlayListFile, 1) = "\" Then MusicPlayListFile = Microsoft.VisualBasic.Mid(MusicPlayListFile, 2)
                     If Microsoft.VisualBasic.Left(MusicPlayListFile, 2) = ".\" Then MusicPlayListFile = Microsoft.VisualBasic.Mid(MusicPlayListFile, 3)
                     Dim temp As String = MusicPlayListFile
