@@ -224,12 +224,30 @@ Namespace RalveRix.BassLib2
             Try
                 Dim req As WebRequest = WebRequest.Create(url)
                 req.Timeout = 5000
-                Using resp As WebResponse = req.GetResponse()
+                If TypeOf req Is HttpWebRequest Then DirectCast(req, HttpWebRequest).ReadWriteTimeout = 5000
+                Using resp As WebResponse = req.GetResponse(), s As Stream = resp.GetResponseStream()
+                    Dim h(15) As Byte, n As Integer = 0
+                    While n < h.Length
+                        Dim r As Integer = s.Read(h, n, h.Length - n)
+                        If r <= 0 Then Exit While
+                        n += r
+                    End While
+                    If Not IsAudio(h, n) Then Return 0
                 End Using
             Catch ex As Exception
                 Return 0
             End Try
             Return AddChan(New Chan With {.Path = url})
+        End Function
+
+        ' An answer is a stream when it begins as audio does (ID3 tag, MPEG frame, RIFF, Ogg, FLAC, ASF, MP4); a playlist or page is text and gives no stream.
+        Private Shared Function IsAudio(h As Byte(), n As Integer) As Boolean
+            If n < 12 Then Return False
+            If (h(0) = &HFF AndAlso (h(1) And &HE0) = &HE0) OrElse Ascii(h, 4, 4) = "ftyp" Then Return True
+            For Each m As String In {"ID3", "RIFF", "OggS", "fLaC"}
+                If Ascii(h, 0, m.Length) = m Then Return True
+            Next
+            Return BitConverter.ToString(h, 0, 4) = "30-26-B2-75"
         End Function
 
         Public Shared Function BASS_StreamFree(handle As Integer) As Boolean
