@@ -1,4 +1,4 @@
-' Stand-in for the BASS audio library binding (RalveRix.BassLib2.Bass): a sound device without sound card or CD drive. Streams open files and URLs, play by the clock, know their length and tags from the file.
+' Stand-in for the BASS audio library binding (RalveRix.BassLib2.Bass): a sound device without sound card or CD drive. Streams open files and URLs (a URL whose answer is audio, not a playlist or page), play by the clock, know their length and tags from the file.
 Imports System.Diagnostics
 Imports System.Net
 Imports System.Reflection.Emit
