@@ -102,8 +102,7 @@ Public Class JukeboxTests
     End Function
 
     <Fact> Public Sub NextSongFollowsTheQueueWrapsAndStepsBack()
-        Dim dir = Path.GetTempPath()
-        PlayList = {"", Wav(Path.Combine(dir, Guid.NewGuid().ToString("N") & ".wav"), 0.5), Wav(Path.Combine(dir, Guid.NewGuid().ToString("N") & ".wav"), 5)}
+        PlayList = {"", Wav(Path.GetTempFileName(), 0.5), Wav(Path.GetTempFileName(), 5)}
         ReDim CurrentTracks(2) : CurrentTracks(1).Title = "A" : CurrentTracks(2).Title = "B"
         OKTOPLAY = True : fade = 3 : CurrentStation = "" : MusicPlayListFile = "WM" : EnableJukeBox = True : currentsong = 0 : SongFile = "" : min = False : SetStream(0)
         Dim tick = Sub() [Call]("TimerPlayList_Tick", Nothing, EventArgs.Empty)
@@ -115,6 +114,7 @@ Public Class JukeboxTests
         tick()
         Assert.Equal(2, currentsong)
         Assert.Equal(PlayingMode.Playing, BASS_ChannelIsActive(Stream()))
+        ' Paused (fade 6), a stopped song is not replaced; playing, the end wraps to the start and previous (min) steps back.
         fade = 6 : BASS_ChannelStop(Stream()) : tick()
         Assert.Equal(2, currentsong)
         fade = 3 : tick()
