@@ -206,10 +206,10 @@ Partial Public Class mainform
                 If AutoUpdateDialogShown = False Then
 
                     ' The update check thread starts at most once per calendar day, compared by
-                    ' day of month, and only if the previous run has ended. Threadreg must already
-                    ' hold a Thread, because IsAlive on Nothing throws.
+                    ' day of month, and only if the previous run has ended. Only a registered copy
+                    ' has started Threadreg (InitRalveRix), so an unregistered one skips this.
                     If Now.Day <> AutoUpdateCurrentDay Then
-                        If DoAutoUpdate Then
+                        If DoAutoUpdate AndAlso OrigNag = False Then
                             If Threadreg.IsAlive = False Then
                                 ' CheckedforUpdate is cleared so the FCount 4 step reads the
                                 ' result once the thread has finished.
