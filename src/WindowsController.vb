@@ -10,7 +10,7 @@ End Enum
 
 ''' <summary>
 ''' Power requests (log off, shut down, restart, suspend). They never act on this machine: the
-''' request is only recorded, and the call returns at once.
+''' request is only recorded (LastRequest and a line in LOG\log.txt), and the call returns at once.
 ''' </summary>
 Public Class WindowsController
     ''' <summary>The last request, e.g. "Reboot" or "ShutDown, force"; Nothing before any.</summary>
@@ -18,5 +18,6 @@ Public Class WindowsController
 
     Public Shared Sub ExitWindows(ByVal how As RestartOptions, ByVal force As Boolean)
         LastRequest = how.ToString() & If(force, ", force", "")
+        Log("Power request (not carried out here): " & LastRequest)
     End Sub
 End Class
