@@ -110,7 +110,7 @@ increasepic:
             snapfilename = gamelist(picnum).RomName
             Dim widthbased As Boolean
             widthbased = True
-            img = Image.FromFile(snapfilename)
+            img = BitmapFromFile(snapfilename)
 
             Dim rcSurf As Rectangle
             Dim imageaspect, screenaspect As Double
