@@ -337,8 +337,8 @@ nextlcd:
                     End If
                 End If
 
-                ' For this list RomName is itself the image path. It is used below only if it has
-                ' no "[\]".
+                ' For this list RomName is itself the image path. It is used below only for
+                ' pictures, not for folders (named "[\] ...").
                 If GameListType = 120 Then
                     tempsnapselect = gamelist(selectedgame).RomName
                 End If
@@ -600,7 +600,7 @@ daphnook:
                 End If
 
                 If GameListType = 120 Then
-                    If Not InStr(tempsnapselect, "[\]") > 0 Then
+                    If Not InStr(gamelist(selectedgame).GameName, "[\]") > 0 Then
                         snapfilename = tempsnapselect
                     End If
                 End If
