@@ -12,9 +12,9 @@ Partial Public Class mainform
     Public Sub LoadVideosPathNew(Optional ByVal path As String = "")
         ClearGameList()
 
-        ' A path with no backslash is treated as empty, which lists the configured root folders
-        ' instead of one folder's contents.
-        If path Like "*\*" = False Then path = ""
+        ' A path with no backslash (nor slash, the separator on other systems) is treated as empty,
+        ' which lists the configured root folders instead of one folder's contents.
+        If path Like "*[\/]*" = False Then path = ""
 
         DownloadAlbumStatus = 1
         Dim a As Integer
@@ -189,7 +189,7 @@ Partial Public Class mainform
         ' placeholder rather than an exception.
         Try
 
-            If path Like "*\*" = False Then path = ""
+            If path Like "*[\/]*" = False Then path = ""
 
 
             Dim a As Integer
