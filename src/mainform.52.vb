@@ -362,11 +362,11 @@ Partial Public Class mainform
         Dim canloadlastpos As Boolean
 
         If InStr(VideoFile, ".") > 0 AndAlso SpecialFilter <> "DVDDISK" Then
-            ' The name is the text between the last "\" and the last ".". For example,
+            ' The name is the file name without its extension. For example,
             ' "C:\Movies\Alien.avi" gives "Alien".
-            gamelist(1).GameName = Mid(VideoFile, InStrRev(VideoFile, "\") + 1, InStrRev(VideoFile, ".") - 1 - InStrRev(VideoFile, "\"))
+            gamelist(1).GameName = IO.Path.GetFileNameWithoutExtension(VideoFile)
 
-            movienam = Mid(VideoFile, InStrRev(VideoFile, "\") + 1, InStrRev(VideoFile, ".") - 1 - InStrRev(VideoFile, "\"))
+            movienam = IO.Path.GetFileNameWithoutExtension(VideoFile)
         Else
             Dim vidsfolders() As String
             vidsfolders = Split(VideoFile, "\")
