@@ -2234,6 +2234,7 @@ done2:
                                 Case 402
                                     Dim tmpcur(maxgames) As MameGameList
                                     Dim tmplist(maxgames) As MameGameList
+                                    Dim listsize As Integer = UBound(gamelist)
 
                                     For ReusedInt = 1 To maxgames
                                         tmpcur(ReusedInt) = gamelist(ReusedInt)
@@ -2314,9 +2315,9 @@ done2:
                                             selectedgame = oldselected
                                         End If
                                         ' The original list is rebuilt from tmpcur. ReDim without
-                                        ' Preserve clears it first, and maxgames returns to the
-                                        ' original size.
-                                        ReDim gamelist(UBound(tmpcur))
+                                        ' Preserve clears it at its former size, and maxgames
+                                        ' returns to the original count.
+                                        ReDim gamelist(listsize)
                                         maxgames = UBound(tmpcur)
                                         ClearGameList()
                                         For ReusedInt = 1 To maxgames
