@@ -1,5 +1,6 @@
 ' Stand-in for Managed DirectX DirectInput: one keyboard reporting the keys held in the program's own
-' windows (StandIn.HeldKeys) as DirectInput keys; no game controller is attached.
+' windows (StandIn.HeldKeys) as DirectInput keys; no game controller is attached (only a test
+' attaches one, through Manager.AttachController).
 Namespace Microsoft.DirectX.DirectInput
 
     Public Enum DeviceClass
@@ -78,10 +79,19 @@ Namespace Microsoft.DirectX.DirectInput
     End Structure
 
     Public Structure JoystickState
+        Private ReadOnly held As Byte()
         Public ReadOnly Property X As Integer
         Public ReadOnly Property Y As Integer
+
+        Friend Sub New(xAxis As Integer, yAxis As Integer, buttons As Byte())
+            X = xAxis : Y = yAxis : held = buttons
+        End Sub
+
+        ''' <summary>128 button bytes; a held button has its high bit (&amp;H80) set.</summary>
         Public Function GetButtons() As Byte()
-            Return New Byte(127) {}
+            Dim b(127) As Byte
+            If held IsNot Nothing Then held.CopyTo(b, 0)
+            Return b
         End Function
     End Structure
 
@@ -122,12 +132,28 @@ Namespace Microsoft.DirectX.DirectInput
 
     Public Class Manager
         Friend Shared ReadOnly KeyboardGuid As New Guid("6F1D2B61-D5A0-11CF-BFC7-444553540000")
+        Friend Shared ReadOnly ControllerGuid As New Guid("6F1D2B70-D5A0-11CF-BFC7-444553540000")
+        Friend Shared ControllerState As JoystickState
+        Private Shared controllerName As String
 
-        ''' <summary>One keyboard; never a game controller.</summary>
+        ''' <summary>One keyboard; a game controller only while a test has attached one.</summary>
         Public Shared Function GetDevices(deviceClass As DeviceClass, flags As EnumDevicesFlags) As DeviceList
             If deviceClass = DeviceClass.Keyboard Then Return New DeviceList(New DeviceInstance(KeyboardGuid, "Keyboard"))
+            If controllerName IsNot Nothing Then Return New DeviceList(New DeviceInstance(ControllerGuid, controllerName))
             Return New DeviceList()
         End Function
+
+        ''' <summary>For tests only (no controller is attached to this machine): attaches a game
+        ''' controller under this name, its stick at x, y (in the range -1000 to 1000 the program
+        ''' sets) and the buttons of these indexes held. A name of Nothing detaches it.</summary>
+        Public Shared Sub AttachController(name As String, x As Integer, y As Integer, ParamArray held As Integer())
+            Dim buttons(127) As Byte
+            For Each i In held
+                buttons(i) = &H80
+            Next
+            ControllerState = New JoystickState(x, y, buttons)
+            controllerName = name
+        End Sub
     End Class
 
     Public Class Device
@@ -136,6 +162,7 @@ Namespace Microsoft.DirectX.DirectInput
         Private Shared ReadOnly vkToKey As New Dictionary(Of Integer, Key)
         Private acquired As Boolean
         Private window As Control
+        Private ReadOnly instance As Guid
 
         Shared Sub New()
             For vk = 0 To 255
@@ -167,6 +194,7 @@ Namespace Microsoft.DirectX.DirectInput
         End Sub
 
         Public Sub New(instanceGuid As Guid)
+            instance = instanceGuid
             StandIn.HeldKeys.Watch()
         End Sub
 
@@ -183,7 +211,7 @@ Namespace Microsoft.DirectX.DirectInput
         Public ReadOnly Property CurrentJoystickState As JoystickState
             Get
                 Poll()
-                Return New JoystickState
+                Return If(instance = Manager.ControllerGuid, Manager.ControllerState, New JoystickState)
             End Get
         End Property
 

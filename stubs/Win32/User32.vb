@@ -151,10 +151,19 @@ Namespace StandIn.Win32
             Return True
         End Function
 
-        ''' <summary>No raw-input device here: no data (size 0, result -1 when asked for data).</summary>
+        ''' <summary>Raw input blocks (RAWINPUT with its report) by handle. No raw-input device is
+        ''' here, so none arrives; only a test puts one in.</summary>
+        Public ReadOnly RawInputBlocks As New Dictionary(Of IntPtr, Byte())
+
+        ''' <summary>Without a buffer, the block's size (0 for an unknown handle); with one, the block
+        ''' copied and its size, or -1 when there is none or the buffer is smaller.</summary>
         Public Function GetRawInputData(ByVal hRawInput As IntPtr, ByVal uiCommand As Integer, ByVal pData As IntPtr, ByRef byRefpcbSize As Integer, ByVal cbSizeHeader As Integer) As Integer
-            If pData = IntPtr.Zero Then byRefpcbSize = 0 : Return 0
-            Return -1
+            Dim block As Byte() = Nothing
+            If Not RawInputBlocks.TryGetValue(hRawInput, block) Then block = New Byte() {}
+            If pData = IntPtr.Zero Then byRefpcbSize = block.Length : Return 0
+            If block.Length = 0 OrElse byRefpcbSize < block.Length Then Return -1
+            Runtime.InteropServices.Marshal.Copy(block, 0, pData, block.Length)
+            Return block.Length
         End Function
     End Module
 End Namespace
