@@ -308,7 +308,7 @@ Partial Public Class mainform
                         Dim controlString(input.hid.dwSizeHid - 1) As Byte
                         ' The last field of the RAWDEVICE is the first byte of the
                         ' controlData buffer, and we need to calculate a pointer to it.                        
-                        Dim controlData As Int32 = buffer.ToInt32 + Marshal.SizeOf(GetType(RAWINPUT))
+                        Dim controlData As Int64 = buffer.ToInt64 + Marshal.SizeOf(GetType(RAWINPUT))
                         Dim dataPtr As IntPtr = New IntPtr(controlData)
                         ' Marshal the dat out to our byte array
                         Marshal.Copy(dataPtr, controlString, 0, input.hid.dwSizeHid)
