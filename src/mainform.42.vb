@@ -321,7 +321,7 @@ Partial Public Class mainform
                     If joypress = "" AndAlso 0 <> (buf(CustomJoyInput._Shift1) And 128) Then joypress = "1"
 
                     If 0 = (buf(CustomJoyInput._Select) And 128) = False And 0 = (buf(CustomJoyInput._Shift2) And 128) = False Then joypress = "MENU"
-                    If 0 = (buf(CustomJoyInput._Shift2) And 128) = False And 0 = (buf(CustomJoyInput._Select) And 128) = False And 0 = (buf(CustomJoyInput._Shift2) And 128) = False Then joypress = "INFO"
+                    If 0 = (buf(CustomJoyInput._Shift1) And 128) = False And 0 = (buf(CustomJoyInput._Select) And 128) = False And 0 = (buf(CustomJoyInput._Shift2) And 128) = False Then joypress = "INFO"
                 End If
                 If Not joypress = "" Then VidStopped = True
                 ' Leaves at once if the command matches the one already reported, so a held input
