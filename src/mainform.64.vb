@@ -154,12 +154,12 @@ Partial Public Class mainform
                         Else
                             ourVideo.Play() : VideoMediaPlaying = True
                         End If
-                    Case "RIGHT"
+                    Case "RIGHT", "SKIP"
                         If NextFollows Then skipped = True : Exit Do
                         VideoMediaSeek(30)
                     Case "FORWARD"
                         VideoMediaSeek(30)
-                    Case "LEFT", "REWIND"
+                    Case "LEFT", "REWIND", "REPLAY"
                         VideoMediaSeek(-30)
                 End Select
             Loop Until VideoMediaEnded OrElse VidStop OrElse DoClose OrElse Not Created
@@ -260,9 +260,9 @@ Partial Public Class mainform
                         clock.Start()
                         VideoMediaPlaying = True
                     End If
-                Case "RIGHT"
+                Case "RIGHT", "SKIP"
                     If Not LastTrack Then KaraNextPrev = 1 : Exit Do
-                Case "LEFT"
+                Case "LEFT", "REPLAY"
                     If HasPrevious Then KaraNextPrev = -1 : Exit Do
             End Select
             ' 300 packets a second.
