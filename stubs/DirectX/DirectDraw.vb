@@ -137,10 +137,16 @@ Namespace Microsoft.DirectX.DirectDraw
         End Sub
 
         Public Sub SetCooperativeLevel(control As Control, flags As CooperativeLevelFlags)
-            If window IsNot Nothing Then RemoveHandler window.Paint, AddressOf OnPaint
+            If window IsNot Nothing Then RemoveHandler window.Paint, AddressOf OnPaint : RemoveHandler window.ControlAdded, AddressOf Watch
             window = control
             fullScreen = (flags And CooperativeLevelFlags.FullscreenExclusive) <> 0
-            If window IsNot Nothing Then AddHandler window.Paint, AddressOf OnPaint
+            If window IsNot Nothing Then
+                AddHandler window.Paint, AddressOf OnPaint
+                AddHandler window.ControlAdded, AddressOf Watch
+                For Each child As Control In window.Controls
+                    Watch(window, New ControlEventArgs(child))
+                Next
+            End If
             ' Exclusive mode puts the window over the whole screen, as DirectDraw does.
             If fullScreen AndAlso window IsNot Nothing Then window.Bounds = Screen.PrimaryScreen.Bounds
         End Sub
@@ -195,7 +201,7 @@ Namespace Microsoft.DirectX.DirectDraw
             PresentIn(w, w)
         End Sub
 
-        ' The primary surface is the screen: it shows through the window and every child window on it.
+        ' The primary surface is the screen: it shows through the window and every child window on it, where it has pixels.
         Private Sub PresentIn(w As Control, c As Control)
             Using g = c.CreateGraphics()
                 PaintPrimary(w, c, g)
@@ -203,6 +209,23 @@ Namespace Microsoft.DirectX.DirectDraw
             For Each child As Control In c.Controls
                 If child.Visible AndAlso child.IsHandleCreated Then PresentIn(w, child)
             Next
+        End Sub
+
+        ' A child window (a GDI window such as the web browser) paints itself over the screen when it is shown,
+        ' moved or resized: the primary surface keeps no pixels there until DirectDraw draws on them again
+        ' (a colour-keyed draw leaves its keyed pixels to the window).
+        Private Sub Watch(sender As Object, e As ControlEventArgs)
+            RemoveHandler e.Control.VisibleChanged, AddressOf Uncover : AddHandler e.Control.VisibleChanged, AddressOf Uncover
+            RemoveHandler e.Control.LocationChanged, AddressOf Uncover : AddHandler e.Control.LocationChanged, AddressOf Uncover
+            RemoveHandler e.Control.SizeChanged, AddressOf Uncover : AddHandler e.Control.SizeChanged, AddressOf Uncover
+        End Sub
+
+        Private Sub Uncover(sender As Object, e As EventArgs)
+            Dim c = CType(sender, Control)
+            If Primary Is Nothing OrElse window Is Nothing OrElse c.Parent IsNot window OrElse Not c.Visible OrElse Not window.IsHandleCreated Then Return
+            Dim r = c.Bounds
+            If Not fullScreen Then r.Location = window.PointToScreen(r.Location)
+            Primary.Uncover(r)
         End Sub
 
         Private Sub OnPaint(sender As Object, e As PaintEventArgs)
@@ -214,7 +237,7 @@ Namespace Microsoft.DirectX.DirectDraw
             Dim client = c.ClientRectangle
             Dim origin = c.PointToScreen(Point.Empty)
             If fullScreen Then origin -= New Size(w.PointToScreen(Point.Empty))
-            g.CompositingMode = CompositingMode.SourceCopy
+            g.CompositingMode = If(c Is w, CompositingMode.SourceCopy, CompositingMode.SourceOver)
             g.DrawImage(Primary.Bitmap, client, New Rectangle(origin, client.Size), GraphicsUnit.Pixel)
         End Sub
 
@@ -302,6 +325,15 @@ Namespace Microsoft.DirectX.DirectDraw
         Private Sub Changed()
             version += 1
             If isPrimary AndAlso dev IsNot Nothing Then dev.Present()
+        End Sub
+
+        ''' <summary>Leaves the pixels in r transparent: a child window shows its own there.</summary>
+        Friend Sub Uncover(r As Rectangle)
+            Using g = Graphics.FromImage(bmp)
+                g.SetClip(r)
+                g.Clear(Color.Transparent)
+            End Using
+            version += 1
         End Sub
 
         Public Sub SetColorKey(flags As ColorKeyFlags, key As ColorKey)

@@ -34,6 +34,13 @@ Namespace AxSHDocVw
         Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
         End Sub
 
+        ' Shown, the browser's window lies over its sibling windows (the program's full-window picture box stays
+        ' visible under it). Mono gives the text box its first height again when its window is made: fill anew.
+        Protected Overrides Sub OnVisibleChanged(e As EventArgs)
+            MyBase.OnVisibleChanged(e)
+            If Visible Then BringToFront() : PerformLayout()
+        End Sub
+
         ' Loads the page synchronously (a file, or http on this machine only, 5 s timeout) and shows its text; errors show as text.
         Public Sub Navigate(URL As String)
             _ReadyState = SHDocVw.tagREADYSTATE.READYSTATE_LOADING
