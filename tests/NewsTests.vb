@@ -49,6 +49,11 @@ Public Class NewsTests
         Run("cp", "-r """ & built & "/."" """ & dir & """")
         File.WriteAllText(Path.Combine(dir, "RalveRix.ini"), "[GENERAL]" & vbCrLf & "THEME=Default - Default" & vbCrLf & "XRESOLUTION=1024" & vbCrLf &
                           "YRESOLUTION=768" & vbCrLf & "DisableMAME=True" & vbCrLf & settings)
+        ' A second copy of the program does not start: an earlier one (or its cover) ends first.
+        Dim clock = Stopwatch.StartNew()
+        While Process.GetProcessesByName("RalveRix").Length > 0 AndAlso clock.Elapsed.TotalSeconds < 30
+            Threading.Thread.Sleep(500)
+        End While
         Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRix.exe -quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         app = Process.Start(info)
