@@ -1692,8 +1692,9 @@ Partial Public Class mainform
             Log("MAME Path is: " & mamepath)
             ' A bad MAME or AdvanceMAME path only disables MAME, and startup goes on. Bad Daphne,
             ' Model 2, ZiNc, MAME executable, ROM path or custom emulator settings below jump to
-            ' L2 instead and end startup with False.
-            If Not (UCase(mamepath) Like "?[:][\]*") AndAlso Not (UCase(mamepath) Like "[\][\]%[\]%") Then
+            ' L2 instead and end startup with False. On a host whose paths begin with "/", a
+            ' rooted path (now "\...") is taken too.
+            If Not (UCase(mamepath) Like "?[:][\]*") AndAlso Not (UCase(mamepath) Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso mamepath Like "[\]*") Then
                 Log("Invalid Mame Path: MAME Disabled")
                 DisableMAME = True
             End If
@@ -2000,9 +2001,10 @@ Partial Public Class mainform
 
             rompath = iniReadString("GENERAL", "ROMPATH", "")
             rompath = Replace(rompath, "/", "\")
-            ' ROM paths accept "X:\folder", "X:\" and "X:". They are tested before the trailing
-            ' separator is removed, so "D:\" passes and is then shortened to "D:".
-            If Not (rompath Like "?[:][\]*") AndAlso Not (rompath Like "?[:][\]") AndAlso Not (rompath Like "?[:]") AndAlso Not (rompath Like "[\][\]%[\]%") Then
+            ' ROM paths accept "X:\folder", "X:\" and "X:", and on a host whose paths begin with
+            ' "/" a rooted path (now "\folder"). They are tested before the trailing separator is
+            ' removed, so "D:\" passes and is then shortened to "D:".
+            If Not (rompath Like "?[:][\]*") AndAlso Not (rompath Like "?[:][\]") AndAlso Not (rompath Like "?[:]") AndAlso Not (rompath Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso rompath Like "[\]*") Then
                 Log("Invalid ROM Path: " & rompath)
                 GoTo L2
             End If
@@ -2022,7 +2024,7 @@ Partial Public Class mainform
                 For ReusedInt = 0 To UBound(RomPaths)
 
                     RomPaths(ReusedInt) = Trim(RomPaths(ReusedInt))
-                    If Not (RomPaths(ReusedInt) Like "?[:][\]*") AndAlso Not (RomPaths(ReusedInt) Like "[\][\]%[\]%") Then
+                    If Not (RomPaths(ReusedInt) Like "?[:][\]*") AndAlso Not (RomPaths(ReusedInt) Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso RomPaths(ReusedInt) Like "[\]*") Then
                         Log("One orelse more ROM paths is Invalid")
                         GoTo L2
                     End If
@@ -2316,10 +2318,10 @@ Partial Public Class mainform
                             If iniReadString("Emulator_" & Replace(Str(a), " ", ""), "WorkingPath", "") <> "" Then
 
                                 ' RomPath and WorkingPath must start with a drive letter and
-                                ' colon. After "/" becomes "\" and "\\" becomes "\", they must
-                                ' name existing folders.
-                                If iniReadString("Emulator_" & Replace(Str(a), " ", ""), "RomPath", "") Like "?:*" Then
-                                    If iniReadString("Emulator_" & Replace(Str(a), " ", ""), "WorkingPath", "") Like "?:*" Then
+                                ' colon, or with "/" on a host whose paths begin so. After "/"
+                                ' becomes "\" and "\\" becomes "\", they must name existing folders.
+                                If iniReadString("Emulator_" & Replace(Str(a), " ", ""), "RomPath", "") Like "?:*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso iniReadString("Emulator_" & Replace(Str(a), " ", ""), "RomPath", "") Like "/*") Then
+                                    If iniReadString("Emulator_" & Replace(Str(a), " ", ""), "WorkingPath", "") Like "?:*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso iniReadString("Emulator_" & Replace(Str(a), " ", ""), "WorkingPath", "") Like "/*") Then
 
                                         If System.IO.Directory.Exists(Replace(Replace(iniReadString("Emulator_" & Replace(Str(a), " ", ""), "WorkingPath", ""), "/", "\"), "\\", "\")) Then
                                             If System.IO.Directory.Exists(Replace(Replace(iniReadString("Emulator_" & Replace(Str(a), " ", ""), "ROMPath", ""), "/", "\"), "\\", "\")) Then
