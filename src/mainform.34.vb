@@ -457,9 +457,11 @@ Partial Public Class mainform
 
                 Dim search As String = file.ReadToEnd
 
-                ' Lines split only on CRLF. A file without any CRLF loads no games.
-                If InStr(search, vbCrLf) > 0 Then
-                    linearray = Split(search, vbCrLf)
+                ' Lines split on CRLF, or on LF, which the program's writers end lines with on a
+                ' host whose line end is LF. A file without any line break loads no games.
+                search = Replace(search, vbCrLf, vbLf)
+                If InStr(search, vbLf) > 0 Then
+                    linearray = Split(search, vbLf)
 
                     For f = 0 To UBound(linearray)
                         line = linearray(f)
