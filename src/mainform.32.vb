@@ -202,7 +202,8 @@ Partial Public Class mainform
             ' Doubled backslashes and forward slashes in RomPath become single backslashes before
             ' the scan.
             For Each _file As IO.FileSystemInfo In GetAllFileSystemInfos(Replace(Replace(Emulators(EmuNum).RomPath, "\\", "\"), "/", "\"), "", Emulators(EmuNum).RomFilter, False)
-                trm = _file.FullName
+                ' The name is taken with backslashes, as Windows gives it, on any host.
+                trm = Replace(_file.FullName, IO.Path.DirectorySeparatorChar, "\")
 
                 ' Only files become entries; folders returned by the scan are skipped.
                 If TypeOf _file Is IO.DirectoryInfo Then Continue For
