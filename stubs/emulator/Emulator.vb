@@ -6,7 +6,8 @@
 '   -verifyroms [*]     "romset NAME is good", or "is bad" for a zip that can't be read, and the count.
 '   -help               its usage.
 '   GAME [options]      "plays" GAME in a small window titled as MAME's ("MAME: description [GAME]")
-'                       until Esc; without GAME's zip it says so and ends with 2.
+'                       until Esc; without GAME's zip it says so and ends with 2. GAME may be a ROM
+'                       file's path (as the other emulators are given it): that file is played.
 '   -mngwrite FILE      records the game: a one-frame MNG of the window into FILE.
 '   -window -nomax      as -createvideos runs MAME (mainform.40.vb): records GAME.mng in the current
 '                       folder, then ends. It stands in for the recording that the helper DLL's key
@@ -68,7 +69,10 @@ Module Emulator
         End If
 
         Dim game As String = args(0)
-        If Not zips.Any(Function(z) Path.GetFileNameWithoutExtension(z).Equals(game, StringComparison.OrdinalIgnoreCase)) Then
+        ' The other emulators are given the ROM file itself: its name is the game.
+        Dim romFile As Boolean = File.Exists(HostPath(game))
+        If romFile Then game = Path.GetFileNameWithoutExtension(HostPath(game))
+        If Not romFile AndAlso Not zips.Any(Function(z) Path.GetFileNameWithoutExtension(z).Equals(game, StringComparison.OrdinalIgnoreCase)) Then
             out.WriteLine(game & ".zip: NOT FOUND in the ROM path" & vbCrLf & "ERROR: required files are missing, the game cannot be run.")
             Return 2
         End If
