@@ -195,9 +195,11 @@ Partial Public Class mainform
 #Region "Save Screenshots"
     Public Sub SaveScreen(ByVal FileName As String, ByVal IMGFormat As ImageFormat)
         ' The capture is disposed and cleared after saving so the PictureBox never paints a
-        ' disposed image.
+        ' disposed image. It is written through the file system, so a backslash path saves too.
         pic.Image = ScreenCapture.GrabScreen()
-        pic.Image.Save(FileName, IMGFormat)
+        Using snapFile As IO.FileStream = IO.File.Create(FileName)
+            pic.Image.Save(snapFile, IMGFormat)
+        End Using
         pic.Image.Dispose()
         pic.Image = Nothing
     End Sub
