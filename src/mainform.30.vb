@@ -10,10 +10,11 @@ Partial Public Class mainform
         ' Rows are filled from index 1, so this method never writes gamelist(0).
         Dim count2 As Integer = 1
         Dim count3 As Integer = maxgames
-        ' The snap folder must be non-empty, start with a drive letter and colon, and already
-        ' exist. A UNC path such as \\server\share fails the Like test.
+        ' The snap folder must be non-empty, start with a drive letter and colon (or, on a host
+        ' whose paths begin with "/", be rooted), and already exist. A UNC path such as
+        ' \\server\share fails the Like test.
         If Emulators(CurEmulator).SnapPath = "" OrElse _
-          Not Emulators(CurEmulator).SnapPath Like "?:*" OrElse _
+          Not (Emulators(CurEmulator).SnapPath Like "?:*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso Emulators(CurEmulator).SnapPath Like "[\]*")) OrElse _
             Not (Directory.Exists(Emulators(CurEmulator).SnapPath)) Then
             descx = LangText.CannotCreateSnaps1 & ":"
             ' Each "[-LF-]" becomes one split entry, so a doubled marker yields an empty paragraph
