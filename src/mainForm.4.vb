@@ -1777,7 +1777,7 @@ Partial Public Class mainform
 
             Log("daphne Path is: " & DaphnePath)
 
-            If Not (UCase(DaphnePath) Like "?[:][\]*") AndAlso Not (UCase(DaphnePath) Like "[\][\]%[\]%") Then
+            If Not (UCase(DaphnePath) Like "?[:][\]*") AndAlso Not (UCase(DaphnePath) Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphnePath Like "[\]*") Then
                 Log("Invalid daphne Path")
                 ' An invalid Daphne setting ends the whole startup with False, not just Daphne
                 ' support.
@@ -1811,9 +1811,10 @@ Partial Public Class mainform
 
             daphnesnap = iniReadString("Daphne", "daphnesnap", "")
             If daphnesnap <> "" Then
-                ' Artwork folders must begin with a drive letter and ":\" and must exist.
-                ' Otherwise they are cleared without error.
-                If daphnesnap Like "?:\*" Then
+                ' Artwork folders must begin with a drive letter and ":\" (or, on a host whose
+                ' paths begin with "/", be rooted) and must exist. Otherwise they are cleared
+                ' without error.
+                If daphnesnap Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso daphnesnap Like "/*") Then
                     If System.IO.Directory.Exists(daphnesnap) Then
                     Else
                         daphnesnap = ""
@@ -1826,7 +1827,7 @@ Partial Public Class mainform
 
             DaphneFlyer = iniReadString("Daphne", "daphneflyer", "")
             If DaphneFlyer <> "" Then
-                If DaphneFlyer Like "?:\*" Then
+                If DaphneFlyer Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphneFlyer Like "/*") Then
                     If System.IO.Directory.Exists(DaphneFlyer) Then
                     Else
                         DaphneFlyer = ""
@@ -1838,7 +1839,7 @@ Partial Public Class mainform
 
             DaphneCabinet = iniReadString("Daphne", "daphnecabinet", "")
             If DaphneCabinet <> "" Then
-                If DaphneCabinet Like "?:\*" Then
+                If DaphneCabinet Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphneCabinet Like "/*") Then
                     If System.IO.Directory.Exists(DaphneCabinet) Then
                     Else
                         DaphneCabinet = ""
@@ -1851,7 +1852,7 @@ Partial Public Class mainform
 
             DaphneTitle = iniReadString("Daphne", "daphnetitle", "")
             If DaphneTitle <> "" Then
-                If DaphneTitle Like "?:\*" Then
+                If DaphneTitle Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphneTitle Like "/*") Then
                     If System.IO.Directory.Exists(DaphneTitle) Then
                     Else
                         DaphneTitle = ""
@@ -1864,7 +1865,7 @@ Partial Public Class mainform
 
             DaphneMarquee = iniReadString("Daphne", "daphnemarquee", "")
             If DaphneMarquee <> "" Then
-                If DaphneMarquee Like "?:\*" Then
+                If DaphneMarquee Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphneMarquee Like "/*") Then
                     If System.IO.Directory.Exists(DaphneMarquee) Then
                     Else
                         DaphneMarquee = ""
@@ -1877,7 +1878,7 @@ Partial Public Class mainform
 
             DaphnePanel = iniReadString("Daphne", "daphnepanel", "")
             If DaphnePanel <> "" Then
-                If DaphnePanel Like "?:\*" Then
+                If DaphnePanel Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphnePanel Like "/*") Then
                     If System.IO.Directory.Exists(DaphnePanel) Then
                     Else
                         DaphnePanel = ""
