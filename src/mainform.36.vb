@@ -48,9 +48,10 @@ Public Sub Loadmapfile(ByVal mapfile As String, ByVal emunum As Integer, ByVal c
             check = False
             Try
                 sLine = sr.ReadLine
-                ' Each line counts its length plus 2 for CRLF, e.g. "abc.zip|Abc" adds 13. The
-                ' loop stops once the total reaches the file length; a read error also ends it.
-                countsize = countsize + Len(sLine + vbCrLf)
+                ' Each line counts its length plus the host's line end (2 for CRLF on Windows),
+                ' e.g. "abc.zip|Abc" adds 13, as the program writes its map files. The loop stops
+                ' once the total reaches the file length; a read error also ends it.
+                countsize = countsize + Len(sLine + Environment.NewLine)
             Catch
                 Exit Do
             End Try
