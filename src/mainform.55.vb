@@ -189,9 +189,10 @@ Partial Public Class mainform
                     ' The name is stored without ".map". A second call would add ".map" again to
                     ' the stored path, and that file would not be found.
                     Emulators(i).MapFile = Emulators(i).MapFile & ".map"
-                    'if is a full link to a parent directory
+                    'if is a full link to a parent directory (or a rooted path of a host whose
+                    ' paths begin with "/")
 
-                    If Emulators(i).MapFile Like "?:\*" Then
+                    If Emulators(i).MapFile Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso Emulators(i).MapFile Like "[\]*") Then
                         If Not File.Exists(Emulators(i).MapFile) Then
                             Emulators(i).MapFile = ""
                             Log("Warning: Emulator_" & vb.Replace(Str(i), " ", "") & ": MAPFile Does Not Exist")
