@@ -1692,8 +1692,9 @@ Partial Public Class mainform
             Log("MAME Path is: " & mamepath)
             ' A bad MAME or AdvanceMAME path only disables MAME, and startup goes on. Bad Daphne,
             ' Model 2, ZiNc, MAME executable, ROM path or custom emulator settings below jump to
-            ' L2 instead and end startup with False.
-            If Not (UCase(mamepath) Like "?[:][\]*") AndAlso Not (UCase(mamepath) Like "[\][\]%[\]%") Then
+            ' L2 instead and end startup with False. On a host whose paths begin with "/", a
+            ' rooted path (now "\...") is taken too.
+            If Not (UCase(mamepath) Like "?[:][\]*") AndAlso Not (UCase(mamepath) Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso mamepath Like "[\]*") Then
                 Log("Invalid Mame Path: MAME Disabled")
                 DisableMAME = True
             End If
@@ -1776,7 +1777,7 @@ Partial Public Class mainform
 
             Log("daphne Path is: " & DaphnePath)
 
-            If Not (UCase(DaphnePath) Like "?[:][\]*") AndAlso Not (UCase(DaphnePath) Like "[\][\]%[\]%") Then
+            If Not (UCase(DaphnePath) Like "?[:][\]*") AndAlso Not (UCase(DaphnePath) Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphnePath Like "[\]*") Then
                 Log("Invalid daphne Path")
                 ' An invalid Daphne setting ends the whole startup with False, not just Daphne
                 ' support.
@@ -1810,9 +1811,10 @@ Partial Public Class mainform
 
             daphnesnap = iniReadString("Daphne", "daphnesnap", "")
             If daphnesnap <> "" Then
-                ' Artwork folders must begin with a drive letter and ":\" and must exist.
-                ' Otherwise they are cleared without error.
-                If daphnesnap Like "?:\*" Then
+                ' Artwork folders must begin with a drive letter and ":\" (or, on a host whose
+                ' paths begin with "/", be rooted) and must exist. Otherwise they are cleared
+                ' without error.
+                If daphnesnap Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso daphnesnap Like "/*") Then
                     If System.IO.Directory.Exists(daphnesnap) Then
                     Else
                         daphnesnap = ""
@@ -1825,7 +1827,7 @@ Partial Public Class mainform
 
             DaphneFlyer = iniReadString("Daphne", "daphneflyer", "")
             If DaphneFlyer <> "" Then
-                If DaphneFlyer Like "?:\*" Then
+                If DaphneFlyer Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphneFlyer Like "/*") Then
                     If System.IO.Directory.Exists(DaphneFlyer) Then
                     Else
                         DaphneFlyer = ""
@@ -1837,7 +1839,7 @@ Partial Public Class mainform
 
             DaphneCabinet = iniReadString("Daphne", "daphnecabinet", "")
             If DaphneCabinet <> "" Then
-                If DaphneCabinet Like "?:\*" Then
+                If DaphneCabinet Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphneCabinet Like "/*") Then
                     If System.IO.Directory.Exists(DaphneCabinet) Then
                     Else
                         DaphneCabinet = ""
@@ -1850,7 +1852,7 @@ Partial Public Class mainform
 
             DaphneTitle = iniReadString("Daphne", "daphnetitle", "")
             If DaphneTitle <> "" Then
-                If DaphneTitle Like "?:\*" Then
+                If DaphneTitle Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphneTitle Like "/*") Then
                     If System.IO.Directory.Exists(DaphneTitle) Then
                     Else
                         DaphneTitle = ""
@@ -1863,7 +1865,7 @@ Partial Public Class mainform
 
             DaphneMarquee = iniReadString("Daphne", "daphnemarquee", "")
             If DaphneMarquee <> "" Then
-                If DaphneMarquee Like "?:\*" Then
+                If DaphneMarquee Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphneMarquee Like "/*") Then
                     If System.IO.Directory.Exists(DaphneMarquee) Then
                     Else
                         DaphneMarquee = ""
@@ -1876,7 +1878,7 @@ Partial Public Class mainform
 
             DaphnePanel = iniReadString("Daphne", "daphnepanel", "")
             If DaphnePanel <> "" Then
-                If DaphnePanel Like "?:\*" Then
+                If DaphnePanel Like "?:\*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso DaphnePanel Like "/*") Then
                     If System.IO.Directory.Exists(DaphnePanel) Then
                     Else
                         DaphnePanel = ""
@@ -2000,9 +2002,10 @@ Partial Public Class mainform
 
             rompath = iniReadString("GENERAL", "ROMPATH", "")
             rompath = Replace(rompath, "/", "\")
-            ' ROM paths accept "X:\folder", "X:\" and "X:". They are tested before the trailing
-            ' separator is removed, so "D:\" passes and is then shortened to "D:".
-            If Not (rompath Like "?[:][\]*") AndAlso Not (rompath Like "?[:][\]") AndAlso Not (rompath Like "?[:]") AndAlso Not (rompath Like "[\][\]%[\]%") Then
+            ' ROM paths accept "X:\folder", "X:\" and "X:", and on a host whose paths begin with
+            ' "/" a rooted path (now "\folder"). They are tested before the trailing separator is
+            ' removed, so "D:\" passes and is then shortened to "D:".
+            If Not (rompath Like "?[:][\]*") AndAlso Not (rompath Like "?[:][\]") AndAlso Not (rompath Like "?[:]") AndAlso Not (rompath Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso rompath Like "[\]*") Then
                 Log("Invalid ROM Path: " & rompath)
                 GoTo L2
             End If
@@ -2022,7 +2025,7 @@ Partial Public Class mainform
                 For ReusedInt = 0 To UBound(RomPaths)
 
                     RomPaths(ReusedInt) = Trim(RomPaths(ReusedInt))
-                    If Not (RomPaths(ReusedInt) Like "?[:][\]*") AndAlso Not (RomPaths(ReusedInt) Like "[\][\]%[\]%") Then
+                    If Not (RomPaths(ReusedInt) Like "?[:][\]*") AndAlso Not (RomPaths(ReusedInt) Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso RomPaths(ReusedInt) Like "[\]*") Then
                         Log("One orelse more ROM paths is Invalid")
                         GoTo L2
                     End If
@@ -2316,10 +2319,10 @@ Partial Public Class mainform
                             If iniReadString("Emulator_" & Replace(Str(a), " ", ""), "WorkingPath", "") <> "" Then
 
                                 ' RomPath and WorkingPath must start with a drive letter and
-                                ' colon. After "/" becomes "\" and "\\" becomes "\", they must
-                                ' name existing folders.
-                                If iniReadString("Emulator_" & Replace(Str(a), " ", ""), "RomPath", "") Like "?:*" Then
-                                    If iniReadString("Emulator_" & Replace(Str(a), " ", ""), "WorkingPath", "") Like "?:*" Then
+                                ' colon, or with "/" on a host whose paths begin so. After "/"
+                                ' becomes "\" and "\\" becomes "\", they must name existing folders.
+                                If iniReadString("Emulator_" & Replace(Str(a), " ", ""), "RomPath", "") Like "?:*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso iniReadString("Emulator_" & Replace(Str(a), " ", ""), "RomPath", "") Like "/*") Then
+                                    If iniReadString("Emulator_" & Replace(Str(a), " ", ""), "WorkingPath", "") Like "?:*" OrElse (IO.Path.DirectorySeparatorChar = "/"c AndAlso iniReadString("Emulator_" & Replace(Str(a), " ", ""), "WorkingPath", "") Like "/*") Then
 
                                         If System.IO.Directory.Exists(Replace(Replace(iniReadString("Emulator_" & Replace(Str(a), " ", ""), "WorkingPath", ""), "/", "\"), "\\", "\")) Then
                                             If System.IO.Directory.Exists(Replace(Replace(iniReadString("Emulator_" & Replace(Str(a), " ", ""), "ROMPath", ""), "/", "\"), "\\", "\")) Then
