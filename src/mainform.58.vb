@@ -489,8 +489,10 @@ Partial Public Class mainform
         gamecount = 0
         For Each fsi As FileSystemInfo In GetAllFileSystemInfos(Application.StartupPath & "\themes", "*.*", "theme.ini", True)
             If TypeOf fsi Is DirectoryInfo Then
-                If InStr(LCase(fsi.FullName), "themes\") > 0 Then
-                    Dim themepath As String = Mid(fsi.FullName, InStrRev(LCase(fsi.FullName), "themes\") + 7)
+                ' The folder names are compared in Windows form, whatever separator the host uses.
+                Dim fullname As String = Replace(fsi.FullName, "/", "\")
+                If InStr(LCase(fullname), "themes\") > 0 Then
+                    Dim themepath As String = Mid(fullname, InStrRev(LCase(fullname), "themes\") + 7)
                     If Not themepath Like "*\*" And File.Exists(fsi.FullName & "\theme.ini") Then
                         gamecount += 1
                         themeindex = themeindex + 1

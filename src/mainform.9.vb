@@ -207,7 +207,7 @@ Partial Public Class mainform
                 If IsON(iniReadString("GENERAL", "ShowLoadingScreen", "True")) Then
                     Try
                         Log("Applying RalveRix is Loading Image")
-                        PictureBox1.Image = Image.FromFile(Application.StartupPath & themedir & "gameexisloading.png")
+                        PictureBox1.Image = BitmapFromFile(Application.StartupPath & themedir & "gameexisloading.png")
                         PictureBox1.Visible = True
                         If RotatedPlus90 Then ' ' rotateplus90
                             If RotatedFlip = False Then
