@@ -307,6 +307,8 @@ NewGame:
                     back.Draw(New Rectangle(0, 0, widthScreen, heightScreen), surfacesnap2, New Rectangle(0, 0, description.Width, description.Height), DrawWait)
                     FlipSurfaces(True)
                     Sleep(7)
+                    ' The keys pressed in the window reach the key state through the message loop.
+                    Application.DoEvents()
                     If GetAsyncKeyState(Keys.MediaPreviousTrack) <> 0 OrElse GetAsyncKeyState(65) <> 0 Then
 
                         ' min shortens the later poll delay to 190 ms. The stream is stopped only
