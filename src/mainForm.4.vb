@@ -2514,9 +2514,9 @@ Partial Public Class mainform
             snappath = Replace(snappath, "/", "\")
 
             ' The snap, AVI snap, flyer, cabinet, title, panel and marquee folders must begin with
-            ' a drive letter and ":\", must not end in ".zip", and must exist. A failure only
-            ' clears that path.
-            If Not (snappath Like "?[:][\]*") AndAlso Not (snappath Like "[\][\]%[\]%") Then
+            ' a drive letter and ":\" (or, on a host whose paths begin with "/", be rooted), must
+            ' not end in ".zip", and must exist. A failure only clears that path.
+            If Not (snappath Like "?[:][\]*") AndAlso Not (snappath Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso snappath Like "[\/]*") Then
                 Log("Snap Path: Not Found")
                 snappath = ""
             ElseIf LCase(Strings.Right(snappath, 4)) = ".zip" Then
@@ -2534,7 +2534,7 @@ Partial Public Class mainform
             End If
 
             AVISnapPath = Replace(AVISnapPath, "/", "\")
-            If Not (AVISnapPath Like "?[:][\]*") AndAlso Not (AVISnapPath Like "[\][\]%[\]%") Then
+            If Not (AVISnapPath Like "?[:][\]*") AndAlso Not (AVISnapPath Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso AVISnapPath Like "[\/]*") Then
                 Log("AVI Snap Path: Not Found")
                 AVISnapPath = ""
             ElseIf LCase(Strings.Right(AVISnapPath, 4)) = ".zip" Then
@@ -2551,7 +2551,7 @@ Partial Public Class mainform
                 End If
             End If
 
-            If Not (flyerpath Like "?[:][\]*") AndAlso Not (flyerpath Like "[\][\]%[\]%") Then
+            If Not (flyerpath Like "?[:][\]*") AndAlso Not (flyerpath Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso flyerpath Like "[\/]*") Then
                 Log("Flyer Path: Not Found")
                 flyerpath = ""
             ElseIf LCase(Strings.Right(flyerpath, 4)) = ".zip" Then
@@ -2571,7 +2571,7 @@ Partial Public Class mainform
 
             ''''''
 
-            If Not (cabinetpath Like "?[:][\]*") AndAlso Not (cabinetpath Like "[\][\]%[\]%") Then
+            If Not (cabinetpath Like "?[:][\]*") AndAlso Not (cabinetpath Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso cabinetpath Like "[\/]*") Then
                 Log("Cabinet Path: Not Found")
                 cabinetpath = ""
             ElseIf LCase(Strings.Right(cabinetpath, 4)) = ".zip" Then
@@ -2590,7 +2590,7 @@ Partial Public Class mainform
 
             ''''''
 
-            If Not (TitlePath Like "?[:][\]*") AndAlso Not (TitlePath Like "[\][\]%[\]%") Then
+            If Not (TitlePath Like "?[:][\]*") AndAlso Not (TitlePath Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso TitlePath Like "[\/]*") Then
                 Log("Title Path: Not Found")
                 TitlePath = ""
             ElseIf LCase(Strings.Right(TitlePath, 4)) = ".zip" Then
@@ -2609,7 +2609,7 @@ Partial Public Class mainform
 
             ''''''
 
-            If Not (PanelPath Like "?[:][\]*") AndAlso Not (PanelPath Like "[\][\]%[\]%") Then
+            If Not (PanelPath Like "?[:][\]*") AndAlso Not (PanelPath Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso PanelPath Like "[\/]*") Then
                 Log("Panel Path: Not Found")
                 PanelPath = ""
             ElseIf LCase(Strings.Right(PanelPath, 4)) = ".zip" Then
@@ -2630,7 +2630,7 @@ Partial Public Class mainform
 
             Log("Panel Path is: " & PanelPath)
 
-            If Not (ICONPath Like "?[:][\]*") AndAlso Not (ICONPath Like "[\][\]%[\]%") Then
+            If Not (ICONPath Like "?[:][\]*") AndAlso Not (ICONPath Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso ICONPath Like "[\/]*") Then
                 Log("Icon Path: Not Found")
                 ICONPath = ""
 
@@ -2648,7 +2648,7 @@ Partial Public Class mainform
 
             ''''''
 
-            If Not (marqueepath Like "?[:][\]*") AndAlso Not (marqueepath Like "[\][\]%[\]%") Then
+            If Not (marqueepath Like "?[:][\]*") AndAlso Not (marqueepath Like "[\][\]%[\]%") AndAlso Not (IO.Path.DirectorySeparatorChar = "/"c AndAlso marqueepath Like "[\/]*") Then
                 Log("Marquee Path: Not Found")
                 marqueepath = ""
 

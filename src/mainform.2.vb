@@ -367,7 +367,7 @@ Partial Public Class mainform
 
         Try
             If SnapIsAVI = False Then
-                img = Image.FromFile(snapfilename)
+                img = BitmapFromFile(snapfilename)
             End If
         Catch
             snapfilename = ""

@@ -310,7 +310,7 @@ Partial Public Class mainform
 main:
         Do
             bypassproportion = True
-            img = System.Drawing.Image.FromFile(snapfilename, False)
+            img = BitmapFromFile(snapfilename)
             'trying to get proportions correct
             Dim ratio As Double
             Dim desratio As Double
