@@ -469,10 +469,11 @@ exitit:
 
 
         ' GetProcessById throws when no process has this id, which is read as not running.
+        ' Mono also returns a child of this process that has exited, so HasExited is asked too.
         Try
             Dim gg As Process = Process.GetProcessById(pid)
             ' Process is running.
-            Return True
+            Return Not gg.HasExited
         Catch ex As Exception
             ' Process is not running.
             Return False
