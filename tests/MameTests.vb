@@ -58,8 +58,11 @@ Public Class MameTests
         Return dir
     End Function
 
+    ' Run through a runtime copy of another name: Mono names the process after it, so a RalveRix (or
+    ' a hideos.exe started by one) left running elsewhere isn't taken for an earlier copy of the program.
     Private Shared Function Start(dir As String, args As String) As Process
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRix.exe " & args) With {.UseShellExecute = False, .WorkingDirectory = dir}
+        Run("cp", """" & Path.Combine(dir, "RalveRix") & """ """ & Path.Combine(dir, "RalveRixMame") & """")
+        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRixMame"), "RalveRix.exe " & args) With {.UseShellExecute = False, .WorkingDirectory = dir}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         Return Process.Start(info)
     End Function
