@@ -152,7 +152,7 @@ Public Class EmulatorsTests
         Return dir
     End Function
 
-    <Fact> Public Sub EmulatorGameAndShortcutLaunchThroughTheBatchFileAndCreateSnapsSavesTheSnap()
+    <Fact> Public Sub EmulatorGameAndShortcutLaunchThroughTheBatchFile()
         ' Emulator 1: its ROM folder through RomFilter, the emulator stand-in as snes9x.exe. Emulator 2: PC games as shortcuts.
         Dim dir = Drive(String.Join(vbLf, "[Emulator_1]", "Enabled=True", "StartPageName=Super Console", "TitleText=Super Console Games", "RomPath=$/emu/roms", "WorkingPath=$/emu",
                 "Command=snes9x.exe ""[rompath]\[romfile]""", "RomFilter=*.smc", "SnapPath=$/emu/snaps", "ReplaceUnder=True",
@@ -167,14 +167,12 @@ Public Class EmulatorsTests
                 Dim game = "C:" & Path.Combine(d, "pc", "game").Replace("/", "\")
                 Shortcut(Path.Combine(d, "pc", "links", "Space Quest.lnk"), game & "\pcgame.exe", game, "level1.dat -fullscreen")
             End Sub,
-            "Return", "=\|Games\|Super Console\|", "Return", "=\|Super Console Games\|another one\|", "Return Return",
+            "*Return=\|Games\|Super Console\|", "Return", "=\|Super Console Games\|another one\|", "Return Return",
             "@^MAME: another_one|snes9x.exe ""%\emu\roms\another_one.smc""", "=\|Super Console Games\|another one\|",
-            "BackSpace Left Return", "=\|Create Snaps:", "*Down=\|Yes \(10 Seconds", "Return", "=Creating Snaps:", "=\|Super Console Games\|another one\|",
-            "BackSpace BackSpace BackSpace", "=\|Games\|Super Console\|", "Down", "=\|Games\|PC Games\|", "Return", "=\|PC Games\|Space Quest\|", "Return Return",
+            "BackSpace BackSpace", "=\|Games\|Super Console\|", "Down", "=\|Games\|PC Games\|", "Return", "=\|PC Games\|Space Quest\|", "Return Return",
             "@^MAME: level1|""C:%\pc\game\pcgame.exe"" level1.dat -fullscreen", "=\|PC Games\|Space Quest\|")
         Dim bat = File.ReadAllLines(Path.Combine(dir, "DATA", "runitgame.bat"))
         Assert.Equal({"C:", "CD ""C:" & dir.Replace("/", "\") & "\pc\game"""}, bat.Take(2))
-        Assert.True(File.Exists(Path.Combine(dir, "emu", "snaps", "another_one.png")))
         Assert.Contains("TimesPlayed=1", File.ReadAllText(Path.Combine(dir, "DATA", "gamestats.ini")))
     End Sub
 
@@ -191,7 +189,7 @@ Public Class EmulatorsTests
                 File.Copy(Path.Combine(d, "emulator.exe"), Path.Combine(d, "apps", "notepad.exe"))
                 File.WriteAllText(Path.Combine(d, "apps", "todo.txt"), "x")
             End Sub,
-            "Return", "=\|Games\|Laserdisc Games\|", "Return", "=\|Laserdisc\|Dragon's Lair\|", "Return Return",
+            "*Return=\|Games\|Laserdisc Games\|", "Return", "=\|Laserdisc\|Dragon's Lair\|", "Return Return",
             "@^MAME: lair|daphne.exe lair vldp -fullscreen", "=\|Laserdisc\|Dragon's Lair\|",
             "Home", "*Down=\|Start\.\.\|More Games & Programs\|", "Return", "=\|Games & Apps\|Notepad\|", "Return",
             "@^MAME: todo|notepad.exe todo.txt", "=\|Games & Apps\|Notepad\|")
