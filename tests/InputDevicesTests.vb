@@ -46,7 +46,9 @@ Public Class InputDevicesTests
         File.WriteAllText(Path.Combine(dir, "RalveRix.ini"), "[GENERAL]" & vbCrLf & "THEME=Default - Default" & vbCrLf & "XRESOLUTION=1024" & vbCrLf & "YRESOLUTION=768" & vbCrLf &
                           "DisableMAME=True" & vbCrLf & "KeyboardDirectInput=True" & vbCrLf & "EnableCustomInput=True" & vbCrLf & "EnableJoystick=True" & vbCrLf)
         File.WriteAllText(Path.Combine(dir, "config", "custominput.ini"), "[KEYBOARD]" & vbCrLf & "Up=17" & vbCrLf & "Down=31" & vbCrLf & "Select=36" & vbCrLf & "Back=37" & vbCrLf)
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRix.exe -quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
+        ' Its own exe name, so no copy left by another test stops it as a second instance.
+        File.Copy(Path.Combine(dir, "RalveRix.exe"), Path.Combine(dir, "RalveRixInput.exe"))
+        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixInput.exe -quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim app = Process.Start(info)
         Try
@@ -86,6 +88,12 @@ Public Class InputDevicesTests
             Assert.True(app.WaitForExit(30000))
         Finally
             If Not app.HasExited Then app.Kill()
+            For Each p In Process.GetProcesses() ' the program's cover and log windows started from this folder
+                Try
+                    If File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains(dir) Then p.Kill()
+                Catch
+                End Try
+            Next
             Directory.Delete(dir, True)
         End Try
     End Sub

@@ -110,7 +110,9 @@ Public Class MediaTests
         Dim settings = Path.Combine(dir, "media.ini")
         IO.File.WriteAllText(settings, "[GENERAL]" & vbCrLf & "THEME=Default - Default" & vbCrLf & "XRESOLUTION=1024" & vbCrLf & "YRESOLUTION=768" & vbCrLf &
             "DisableMAME=True" & vbCrLf & "ShowVideos=True" & vbCrLf & "VideoPath=" & vids & vbCrLf & "[PICTURES]" & vbCrLf & "PicturesEnabled=True" & vbCrLf & "Paths=" & pics & vbCrLf)
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRix.exe config=" & settings & " - quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
+        ' Its own exe name, so no copy left by another test stops it as a second instance.
+        File.Copy(Path.Combine(dir, "RalveRix.exe"), Path.Combine(dir, "RalveRixMedia.exe"))
+        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixMedia.exe config=" & settings & " - quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim app = Process.Start(info)
         Dim window As String = Nothing
@@ -158,6 +160,12 @@ Public Class MediaTests
             Assert.True(app.WaitForExit(30000))
         Finally
             If Not app.HasExited Then app.Kill()
+            For Each p In Process.GetProcesses() ' the program's cover and log windows started from this folder
+                Try
+                    If File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains(dir) Then p.Kill()
+                Catch
+                End Try
+            Next
         End Try
     End Sub
 End Class

@@ -21,7 +21,9 @@ Public Class StartTests
         Run("cp", "-r """ & built & """ """ & dir & """")
         Dim settings = Path.Combine(dir, "Test Settings.ini")
         File.WriteAllText(settings, "[GENERAL]" & vbCrLf & "THEME=Default - Default" & vbCrLf & "XRESOLUTION=1024" & vbCrLf & "YRESOLUTION=768" & vbCrLf & "DisableMAME=True" & vbCrLf)
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRix.exe config = """ & settings & """ - quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
+        ' Its own exe name, so no copy left by another test stops it as a second instance.
+        File.Copy(Path.Combine(dir, "RalveRix.exe"), Path.Combine(dir, "RalveRixStart.exe"))
+        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixStart.exe config = """ & settings & """ - quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim app = Process.Start(info)
         Try
@@ -40,6 +42,12 @@ Public Class StartTests
             Assert.True(app.WaitForExit(30000))
         Finally
             If Not app.HasExited Then app.Kill()
+            For Each p In Process.GetProcesses() ' the program's cover and log windows started from this folder
+                Try
+                    If File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains(dir) Then p.Kill()
+                Catch
+                End Try
+            Next
         End Try
     End Sub
 
