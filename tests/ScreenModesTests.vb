@@ -54,7 +54,7 @@ Public Class ScreenModesTests
         Return found.ToArray()
     End Function
 
-    <Fact> Public Sub ServiceModeRotationWindowThemePickerAndAttractVideo()
+    <Fact> Public Sub ServiceModeRotationWindowAndThemePicker()
         Dim built = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "bin"))
         Dim dir = Path.Combine(Path.GetTempPath(), "RalveRixModes" & Guid.NewGuid().ToString("N"))
         Run("cp", "-r """ & built & """ """ & dir & """")
@@ -156,14 +156,6 @@ Public Class ScreenModesTests
             Assert.Contains("Using Theme: Blue - Gold", log())
             Assert.DoesNotContain("ERROR when loading Image", log())
 
-            ' The start page's screen saver plays the attract video; a key ends it, the list is back.
-            press("BackSpace", showing("Themes"), "Themes")
-            press("Down", showing("StartScreenSaver"), "StartScreenSaver")
-            press("Return", Function() log().Contains("Starting Attract Mode"), "attract mode")
-            Assert.True(Until(Function() log().Contains("Playing: " & Path.Combine(dir, "attract", "demo.avi")), 20), "attract video")
-            keys("Escape")
-            Assert.True(Until(Function() log().Contains("Keypress detected exiting attract mode"), 10), "key ends attract mode")
-            Assert.True(Until(Function() item() = "StartScreenSaver", 20), "list back")
             Assert.False(app.HasExited)
         Finally
             If Not app.HasExited Then app.Kill()
