@@ -106,7 +106,12 @@ Public Class MameTests
             Assert.NotNull(front)
             ' Start page: MAME; MAME page: All MAME Games; the list: Pac-Man; its page: Play This Game.
             Key(front, "Return", "Return", "Return", "Return")
-            Dim game = Window("^MAME: Pac-Man \[pacman\]$", 60)
+            Dim game = Window("^MAME: Pac-Man \[pacman\]$", 20)
+            For retry = 1 To 3
+                If game IsNot Nothing Then Exit For
+                Key(front, "Return") ' a key taken while a page was still loading is pressed again
+                game = Window("^MAME: Pac-Man \[pacman\]$", 15)
+            Next
             Assert.NotNull(game)
             Dim mame = Path.Combine(dir, "mame").Replace("/", "\")
             Assert.Equal({"@ECHO OFF", "", "CD """ & mame & """", "START /WAIT mame.exe pacman -rompath """ & mame & "\roms"" "},
