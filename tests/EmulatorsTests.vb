@@ -74,17 +74,6 @@ Public Class EmulatorsTests
 
     ' ---- RalveRix.exe run as its user runs it: a copy of the program's folder, named apart from other copies ----
 
-    Private Shared Function Run(file As String, args As String) As String
-        Dim p = Process.Start(New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim output = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output
-    End Function
-
-    Private Shared Function Window(pattern As String) As String
-        Return Run("xdotool", "search --name """ & pattern & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
-    End Function
-
     ' A Windows shortcut (.lnk): header, LinkInfo with the target as local base path, then the working folder and arguments.
     Private Shared Sub Shortcut(file As String, target As String, workDir As String, args As String)
         Using w As New BinaryWriter(IO.File.Create(file))
@@ -96,43 +85,27 @@ Public Class EmulatorsTests
         End Using
     End Sub
 
-    ' Copies bin/ (runtime and program renamed RalveRixEmus), writes the settings ($ = the folder), runs the program
-    ' and drives it; returns the folder. Steps: "keys"; "=pattern" waits for the window title; "*key=pattern" presses
-    ' key until the title matches; "@window|line" waits for the game's window, finds line in the batch file written
-    ' for it (% = the folder with backslashes) and ends the game with Esc.
-    Private Shared Function Drive(settings As String, prepare As Action(Of String), ParamArray steps As String()) As String
-        Dim built = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "bin"))
-        Dim dir = Path.Combine(Path.GetTempPath(), "RalveRixEmus" & Guid.NewGuid().ToString("N"))
-        Run("cp", "-r """ & built & """ """ & dir & """")
-        File.Copy(Path.Combine(dir, "RalveRix"), Path.Combine(dir, "RalveRixEmus"))
-        File.Copy(Path.Combine(dir, "RalveRix.exe"), Path.Combine(dir, "RalveRixEmus.exe"))
+    ' Copies bin/, writes the settings ($ = the folder), runs the program and drives it, then checks the folder.
+    ' Steps: "keys"; "=pattern" waits for the window title; "*key=pattern" presses key until the title matches;
+    ' "@window|line" waits for the game's window, finds line in the batch file written for it (% = the folder
+    ' with backslashes) and ends the game with Esc.
+    Private Shared Sub Drive(settings As String, prepare As Action(Of String), check As Action(Of String), ParamArray steps As String())
+        Dim dir = Copy("Emus", "")
         prepare(dir)
-        File.WriteAllText(Path.Combine(dir, "RalveRix.ini"), String.Join(vbLf, "[GENERAL]", "THEME=Default - Default", "XRESOLUTION=1024", "YRESOLUTION=768", "DisableMAME=True",
-            "AllowWindowResize=True", "[INTERNAL]", "WINDOWED=True", "WindowWidth=1024", "WindowHeight=768", settings.Replace("$", dir)))
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRixEmus"), "RalveRixEmus.exe -quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
-        info.EnvironmentVariables("MONO_IOMAP") = "all"
-        Dim app = Process.Start(info)
+        File.AppendAllText(Path.Combine(dir, "RalveRix.ini"), String.Join(vbLf, "DisableMAME=True", "AllowWindowResize=True", "[INTERNAL]", "WINDOWED=True", "WindowWidth=1024", "WindowHeight=768", settings.Replace("$", dir)))
+        Dim app = Start(dir, "-quick")
         Try
-            Dim main As String = Nothing
-            Dim clock = Stopwatch.StartNew()
-            While main Is Nothing AndAlso clock.Elapsed.TotalSeconds < 120 AndAlso Not app.HasExited
-                Thread.Sleep(1000)
-                main = Window("^RalveRix\|Start\.\.\|")
-            End While
+            Dim main = StartPage(app)
             Assert.NotNull(main)
-            Dim title = Function() Run("xdotool", "getwindowname " & main)
-            Dim key = Sub(k As String)
-                          Run("xdotool", "key --window " & main & " " & k)
-                          Thread.Sleep(1200)
-                      End Sub
+            Dim clock = Stopwatch.StartNew()
             For Each [step] In steps
                 clock.Restart()
                 If [step].StartsWith("=") Then
-                    While Not RegularExpressions.Regex.IsMatch(title(), [step].Substring(1)) AndAlso clock.Elapsed.TotalSeconds < 40 : Thread.Sleep(300) : End While
-                    Assert.Matches([step].Substring(1), title())
+                    While Not RegularExpressions.Regex.IsMatch(Title(main), [step].Substring(1)) AndAlso clock.Elapsed.TotalSeconds < 40 : Thread.Sleep(300) : End While
+                    Assert.Matches([step].Substring(1), Title(main))
                 ElseIf [step].StartsWith("*") Then
                     Dim parts = [step].Substring(1).Split({"="c}, 2)
-                    While Not RegularExpressions.Regex.IsMatch(title(), parts(1)) AndAlso clock.Elapsed.TotalSeconds < 40 : key(parts(0)) : End While
+                    While Not RegularExpressions.Regex.IsMatch(Title(main), parts(1)) AndAlso clock.Elapsed.TotalSeconds < 40 : Press(main, parts(0)) : End While
                 ElseIf [step].StartsWith("@") Then
                     Dim parts = [step].Substring(1).Split("|"c)
                     Dim game As String = Nothing
@@ -142,19 +115,19 @@ Public Class EmulatorsTests
                     Thread.Sleep(1000)
                     Run("xdotool", "key --window " & game & " Escape")
                 Else
-                    For Each k In [step].Split(" "c) : key(k) : Next
+                    Press(main, [step].Split(" "c))
                 End If
             Next
             Assert.False(app.HasExited)
+            check(dir)
         Finally
-            If Not app.HasExited Then app.Kill()
+            EndProgramsIn(dir)
         End Try
-        Return dir
-    End Function
+    End Sub
 
     <Fact> Public Sub EmulatorGameAndShortcutLaunchThroughTheBatchFile()
         ' Emulator 1: its ROM folder through RomFilter, the emulator stand-in as snes9x.exe. Emulator 2: PC games as shortcuts.
-        Dim dir = Drive(String.Join(vbLf, "[Emulator_1]", "Enabled=True", "StartPageName=Super Console", "TitleText=Super Console Games", "RomPath=$/emu/roms", "WorkingPath=$/emu",
+        Drive(String.Join(vbLf, "[Emulator_1]", "Enabled=True", "StartPageName=Super Console", "TitleText=Super Console Games", "RomPath=$/emu/roms", "WorkingPath=$/emu",
                 "Command=snes9x.exe ""[rompath]\[romfile]""", "RomFilter=*.smc", "SnapPath=$/emu/snaps", "ReplaceUnder=True",
                 "[Emulator_2]", "Enabled=True", "StartPageName=PC Games", "TitleText=PC Games", "RomPath=$/pc/links", "WorkingPath=$/pc", "Command=[rompath]\[romfile]", "RomFilter=*.lnk", ""),
             Sub(d)
@@ -167,17 +140,19 @@ Public Class EmulatorsTests
                 Dim game = "C:" & Path.Combine(d, "pc", "game").Replace("/", "\")
                 Shortcut(Path.Combine(d, "pc", "links", "Space Quest.lnk"), game & "\pcgame.exe", game, "level1.dat -fullscreen")
             End Sub,
+            Sub(d)
+                Dim bat = File.ReadAllLines(Path.Combine(d, "DATA", "runitgame.bat"))
+                Assert.Equal({"C:", "CD ""C:" & d.Replace("/", "\") & "\pc\game"""}, bat.Take(2))
+                Assert.Contains("TimesPlayed=1", File.ReadAllText(Path.Combine(d, "DATA", "gamestats.ini")))
+            End Sub,
             "*Return=\|Games\|Super Console\|", "Return", "=\|Super Console Games\|another one\|", "Return Return",
             "@^MAME: another_one|snes9x.exe ""%\emu\roms\another_one.smc""", "=\|Super Console Games\|another one\|",
             "BackSpace BackSpace", "=\|Games\|Super Console\|", "Down", "=\|Games\|PC Games\|", "Return", "=\|PC Games\|Space Quest\|", "Return Return",
             "@^MAME: level1|""C:%\pc\game\pcgame.exe"" level1.dat -fullscreen", "=\|PC Games\|Space Quest\|")
-        Dim bat = File.ReadAllLines(Path.Combine(dir, "DATA", "runitgame.bat"))
-        Assert.Equal({"C:", "CD ""C:" & dir.Replace("/", "\") & "\pc\game"""}, bat.Take(2))
-        Assert.Contains("TimesPlayed=1", File.ReadAllText(Path.Combine(dir, "DATA", "gamestats.ini")))
     End Sub
 
     <Fact> Public Sub DaphneGameAndExternalApplicationLaunchAndComeBack()
-        Dim dir = Drive(String.Join(vbLf, "[daphne]", "UseDaphne=True", "daphnePATH=$/daphne", "daphneEXE=daphne.exe", "daphneOptions=vldp", "Enabled_1=True", "GameName_1=Dragon's Lair", "RomName_1=lair",
+        Drive(String.Join(vbLf, "[daphne]", "UseDaphne=True", "daphnePATH=$/daphne", "daphneEXE=daphne.exe", "daphneOptions=vldp", "Enabled_1=True", "GameName_1=Dragon's Lair", "RomName_1=lair",
                 "GameOptions_1=-fullscreen", "[ExternalApplications]", "Enabled_1=True", "Name_1=Notepad", "Path_1=[apppath]\apps", "CMD_1=notepad.exe todo.txt", ""),
             Sub(d)
                 Directory.CreateDirectory(Path.Combine(d, "daphne", "roms"))
@@ -189,10 +164,10 @@ Public Class EmulatorsTests
                 File.Copy(Path.Combine(d, "emulator.exe"), Path.Combine(d, "apps", "notepad.exe"))
                 File.WriteAllText(Path.Combine(d, "apps", "todo.txt"), "x")
             End Sub,
+            Sub(d) Assert.Contains("TimesPlayed=1", File.ReadAllText(Path.Combine(d, "DATA", "gamestats.ini"))),
             "*Return=\|Games\|Laserdisc Games\|", "Return", "=\|Laserdisc\|Dragon's Lair\|", "Return Return",
             "@^MAME: lair|daphne.exe lair vldp -fullscreen", "=\|Laserdisc\|Dragon's Lair\|",
             "Home", "*Down=\|Start\.\.\|More Games & Programs\|", "Return", "=\|Games & Apps\|Notepad\|", "Return",
             "@^MAME: todo|notepad.exe todo.txt", "=\|Games & Apps\|Notepad\|")
-        Assert.Contains("TimesPlayed=1", File.ReadAllText(Path.Combine(dir, "DATA", "gamestats.ini")))
     End Sub
 End Class

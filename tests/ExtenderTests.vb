@@ -24,21 +24,12 @@ Public Class ExtenderTests
     End Function
 
     <Fact> Public Sub AnswersThePageAndThePictureInTheSizeAskedWithoutHeaderForJusti()
-        ' The program's folder, copied; its exe renamed so that no other RalveRix.exe running
-        ' (another test) makes it a second copy, which does not start.
-        Dim built = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "bin"))
-        Dim dir = Path.Combine(Path.GetTempPath(), "RalveRixExtender" & Guid.NewGuid().ToString("N"))
-        Process.Start("cp", "-r """ & built & """ """ & dir & """").WaitForExit()
-        File.Move(Path.Combine(dir, "RalveRix.exe"), Path.Combine(dir, "RalveRixExtender.exe"))
         Dim free As New TcpListener(IPAddress.Loopback, 0)
         free.Start()
         Dim port = CType(free.LocalEndpoint, IPEndPoint).Port
         free.Stop()
-        File.WriteAllText(Path.Combine(dir, "RalveRix.ini"), "[GENERAL]" & vbCrLf & "THEME=Default - Default" & vbCrLf & "XRESOLUTION=1024" & vbCrLf & "YRESOLUTION=768" & vbCrLf & "DisableMAME=True" & vbCrLf &
-            "[RalveRixTender]" & vbCrLf & "ENABLED=True" & vbCrLf & "IPADDRESS=127.0.0.1" & vbCrLf & "port=" & port & vbCrLf)
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixExtender.exe -quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
-        info.EnvironmentVariables("MONO_IOMAP") = "all"
-        Dim app = Process.Start(info)
+        Dim dir = Copy("Extender", "DisableMAME=True" & vbCrLf & "[RalveRixTender]" & vbCrLf & "ENABLED=True" & vbCrLf & "IPADDRESS=127.0.0.1" & vbCrLf & "port=" & port & vbCrLf)
+        Dim app = Start(dir, "-quick")
         Try
             ' Unregistered, the server answers for 30 seconds from its start, while the nag screen shows.
             Dim logFile = Path.Combine(dir, "LOG", "Extenderlog.txt")
@@ -73,7 +64,7 @@ Public Class ExtenderTests
             End Using
             Assert.Contains("First Connection handling Success", File.ReadAllText(logFile))
         Finally
-            If Not app.HasExited Then app.Kill()
+            EndProgramsIn(dir)
         End Try
     End Sub
 End Class

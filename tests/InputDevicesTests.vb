@@ -30,35 +30,20 @@ Public Class InputDevicesTests
         XCloseDisplay(d)
     End Sub
 
-    Private Shared Function Run(file As String, args As String) As String
-        Dim p = Process.Start(New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim output = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output.Trim()
-    End Function
-
     <Fact> Public Sub RunningWindowAnswersRemoteCommandsAndCustomDirectInputKeys()
         ' The program's folder, copied, with DirectInput keys of custominput.ini (W S J K for up,
         ' down, select, back) and the joystick asked for though none is attached.
-        Dim built = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "bin"))
-        Dim dir = Path.Combine(Path.GetTempPath(), "RalveRixInput" & Guid.NewGuid().ToString("N"))
-        Run("cp", "-r """ & built & """ """ & dir & """")
-        File.WriteAllText(Path.Combine(dir, "RalveRix.ini"), "[GENERAL]" & vbCrLf & "THEME=Default - Default" & vbCrLf & "XRESOLUTION=1024" & vbCrLf & "YRESOLUTION=768" & vbCrLf &
-                          "DisableMAME=True" & vbCrLf & "KeyboardDirectInput=True" & vbCrLf & "EnableCustomInput=True" & vbCrLf & "EnableJoystick=True" & vbCrLf)
+        Dim dir = Copy("Input", "DisableMAME=True" & vbCrLf & "KeyboardDirectInput=True" & vbCrLf & "EnableCustomInput=True" & vbCrLf & "EnableJoystick=True" & vbCrLf)
         File.WriteAllText(Path.Combine(dir, "config", "custominput.ini"), "[KEYBOARD]" & vbCrLf & "Up=17" & vbCrLf & "Down=31" & vbCrLf & "Select=36" & vbCrLf & "Back=37" & vbCrLf)
-        ' Its own exe name, so no copy left by another test stops it as a second instance.
-        File.Copy(Path.Combine(dir, "RalveRix.exe"), Path.Combine(dir, "RalveRixInput.exe"))
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixInput.exe -quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
-        info.EnvironmentVariables("MONO_IOMAP") = "all"
-        Dim app = Process.Start(info)
+        Dim app = Start(dir, "-quick")
         Try
             Dim w As String = Nothing
             Dim title = Function(expected As String, seconds As Integer) As String
                             Dim clock = Stopwatch.StartNew(), now As String = ""
                             Do
                                 Threading.Thread.Sleep(200)
-                                If w Is Nothing Then w = Run("xdotool", "search --name ""^RalveRix\|Start""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
-                                If w IsNot Nothing Then now = Run("xdotool", "getwindowname " & w)
+                                If w Is Nothing Then w = Window("^RalveRix\|Start")
+                                now = ProgramRun.Title(w)
                             Loop Until now.StartsWith("RalveRix|" & expected & "|") OrElse clock.Elapsed.TotalSeconds > seconds OrElse app.HasExited
                             Return now
                         End Function
@@ -87,14 +72,7 @@ Public Class InputDevicesTests
             Run("xdotool", "keydown --window " & w & " Escape sleep 0.2 keyup --window " & w & " Escape")
             Assert.True(app.WaitForExit(30000))
         Finally
-            If Not app.HasExited Then app.Kill()
-            For Each p In Process.GetProcesses() ' the program's cover and log windows started from this folder
-                Try
-                    If File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains(dir) Then p.Kill()
-                Catch
-                End Try
-            Next
-            Directory.Delete(dir, True)
+            EndProgramsIn(dir)
         End Try
     End Sub
 

@@ -197,55 +197,32 @@ Public Class JukeboxTests
         Assert.Equal(0, Stream())
     End Sub
 
-    Private Shared Function Run(file As String, args As String) As String
-        Dim p = Process.Start(New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim output = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output
-    End Function
-
     <Fact> Public Sub JukeboxVisualizerRadioAndKaraokeRunAsTheUserDrivesThem()
-        ' The program's folder, copied with its own settings; the copy's name keeps another RalveRix on this machine from stopping it at its single-instance check.
-        Dim built = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "bin"))
-        Dim dir = Path.Combine(Path.GetTempPath(), "RalveRixJukebox" & Guid.NewGuid().ToString("N"))
-        Run("cp", "-r """ & built & """ """ & dir & """")
-        File.Copy(Path.Combine(dir, "RalveRix.exe"), Path.Combine(dir, "RalveRixJukebox.exe"))
+        Dim dir = Copy("Jukebox", "")
         Dim home = Path.Combine(dir, "home")
         MusicFolder(5, Path.Combine(home, "Music"))
         Dim asked As New List(Of String)
         Dim answers As New Dictionary(Of String, Byte()) From {{"/live.mp3", File.ReadAllBytes(Path.Combine(home, "Music", "Jazz", "gamma.mp3"))}}
         Dim url = Serve(answers, asked)
         answers("/station.pls") = Encoding.ASCII.GetBytes("[playlist]" & vbLf & "File1=" & url & "/live.mp3" & vbLf)
-        File.WriteAllText(Path.Combine(dir, "RalveRix.ini"), String.Join(vbCrLf, "[GENERAL]", "THEME=Default - Default", "XRESOLUTION=1024", "YRESOLUTION=768", "DisableMAME=True", "MusicVolume=80",
+        File.AppendAllText(Path.Combine(dir, "RalveRix.ini"), String.Join(vbCrLf, "DisableMAME=True", "MusicVolume=80",
             "AllowWindowResize=True", "[INTERNAL]", "WINDOWED=True", "WindowWidth=1024", "WindowHeight=768", "[Radio]", "RadioEnabled=True", "Enabled_1=True", "Name_1=Live", "URL_1=" & url & "/station.pls", ""))
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixJukebox.exe -quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
-        info.EnvironmentVariables("MONO_IOMAP") = "all"
-        info.EnvironmentVariables("HOME") = home
-        Dim app = Process.Start(info)
+        Dim app = Start(dir, "-quick", home)
         Dim window As String = Nothing
-        Dim title = Function() If(window Is Nothing, "", Run("xdotool", "getwindowname " & window).Trim())
         Dim wait = Sub(pattern As String)
                        Dim clock = Stopwatch.StartNew()
-                       While Not RegularExpressions.Regex.IsMatch(title(), pattern) AndAlso clock.Elapsed.TotalSeconds < 20 AndAlso Not app.HasExited
+                       While Not RegularExpressions.Regex.IsMatch(Title(window), pattern) AndAlso clock.Elapsed.TotalSeconds < 20 AndAlso Not app.HasExited
                            Thread.Sleep(200)
                        End While
-                       Assert.Matches(pattern, title())
+                       Assert.Matches(pattern, Title(window))
                    End Sub
-        Dim keys = Sub(names As String)
-                       For Each k In names.Split(" "c)
-                           Run("xdotool", "key --window " & window & " " & k) : Thread.Sleep(1200)
-                       Next
-                   End Sub
+        Dim keys = Sub(names As String) Press(window, names.Split(" "c))
         Dim mouse = Sub(x As Integer, y As Integer, click As Boolean)
                         Run("xdotool", "mousemove --window " & window & " " & x & " " & y) : Thread.Sleep(800)
                         If click Then Run("xdotool", "mousedown 1") : Thread.Sleep(500) : Run("xdotool", "mouseup 1") : Thread.Sleep(800)
                     End Sub
         Try
-            Dim started = Stopwatch.StartNew()
-            While window Is Nothing AndAlso started.Elapsed.TotalSeconds < 120 AndAlso Not app.HasExited
-                Thread.Sleep(1000)
-                window = Run("xdotool", "search --name ""^RalveRix\|Start\.\.\|Multimedia""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
-            End While
+            window = StartPage(app)
             ' Jukebox: the library by title; Enter queues Alpha, then Beta, which follows when Alpha ends.
             keys("Return Return")
             wait("^RalveRix\|JukeBox\|- \[Queue All\] -\|")
@@ -283,7 +260,7 @@ Public Class JukeboxTests
             wait("^RalveRix\|Karaoke\|Registered Version Only\|")
             Assert.False(app.HasExited)
         Finally
-            If Not app.HasExited Then app.Kill()
+            EndProgramsIn(dir)
         End Try
     End Sub
 End Class

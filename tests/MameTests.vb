@@ -6,36 +6,10 @@ Imports M = RalveRix.Module1
 
 ''' <summary>MAME: the list update, the lists and filters, the information page, launching and returning.</summary>
 Public Class MameTests
-    Private Shared Function Run(file As String, args As String) As String
-        Dim p = Process.Start(New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim output = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output
-    End Function
-
-    ' The id of the first window whose name matches pattern, waiting up to secs; Nothing if none.
-    Private Shared Function Window(pattern As String, secs As Integer) As String
-        Dim clock = Stopwatch.StartNew()
-        Do
-            Dim id = Run("xdotool", "search --name """ & pattern & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
-            If id IsNot Nothing OrElse clock.Elapsed.TotalSeconds > secs Then Return id
-            Threading.Thread.Sleep(500)
-        Loop
-    End Function
-
-    Private Shared Sub Key(window As String, ParamArray keys As String())
-        For Each k In keys
-            Run("xdotool", "key --window " & window & " " & k)
-            Threading.Thread.Sleep(1500)
-        Next
-    End Sub
-
     ' The program's folder copied from bin/, a MAME folder (the emulator stand-in as mame.exe, its
     ' drivers.xml, a zip per game) and settings naming them by this host's rooted paths.
     Private Shared Function Setup(settings As String, ParamArray games As String()) As String
-        Dim built = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "bin"))
-        Dim dir = Path.Combine(Path.GetTempPath(), "RalveRixMame" & Guid.NewGuid().ToString("N"))
-        Run("cp", "-r """ & built & """ """ & dir & """")
+        Dim dir = Copy("Mame", "")
         Dim mame = Path.Combine(dir, "mame"), roms = Path.Combine(dir, "mame", "roms")
         Directory.CreateDirectory(roms)
         File.Copy(Path.Combine(dir, "emulator.exe"), Path.Combine(mame, "mame.exe"))
@@ -53,18 +27,8 @@ Public Class MameTests
             End If
         Next
         File.WriteAllText(Path.Combine(mame, "drivers.xml"), xml.ToString() & "</mame>")
-        File.WriteAllText(Path.Combine(dir, "RalveRix.ini"), "[GENERAL]" & vbCrLf & "THEME=Default - Default" & vbCrLf & "XRESOLUTION=1024" & vbCrLf & "YRESOLUTION=768" & vbCrLf &
-            "DisableMAME=False" & vbCrLf & "MAMEPATH=" & mame & vbCrLf & "MAMEEXE=mame.exe" & vbCrLf & "ROMPATH=" & roms & vbCrLf & settings)
+        File.AppendAllText(Path.Combine(dir, "RalveRix.ini"), "DisableMAME=False" & vbCrLf & "MAMEPATH=" & mame & vbCrLf & "MAMEEXE=mame.exe" & vbCrLf & "ROMPATH=" & roms & vbCrLf & settings)
         Return dir
-    End Function
-
-    ' Run through a runtime copy of another name: Mono names the process after it, so a RalveRix (or
-    ' a hideos.exe started by one) left running elsewhere isn't taken for an earlier copy of the program.
-    Private Shared Function Start(dir As String, args As String) As Process
-        Run("cp", """" & Path.Combine(dir, "RalveRix") & """ """ & Path.Combine(dir, "RalveRixMame") & """")
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRixMame"), "RalveRix.exe " & args) With {.UseShellExecute = False, .WorkingDirectory = dir}
-        info.EnvironmentVariables("MONO_IOMAP") = "all"
-        Return Process.Start(info)
     End Function
 
     <Fact> Public Sub ListUpdateBuildsTheListsFromTheEmulatorAndTheDataFiles()
@@ -92,7 +56,7 @@ Public Class MameTests
             Assert.Equal({"Atari", "Capcom", "Namco", "Nazca"}, File.ReadAllLines(Path.Combine(data, "manulist.txt")))
             Assert.Equal({"Fighter / Versus", "Maze", "Platform", "Shooter / Space"}, File.ReadAllLines(Path.Combine(data, "catlist.txt")))
         Finally
-            If Not app.HasExited Then app.Kill()
+            EndProgramsIn(dir)
         End Try
     End Sub
 
@@ -105,11 +69,11 @@ Public Class MameTests
             Dim front = Window("^RalveRix\|Start\.\.\|", 120)
             Assert.NotNull(front)
             ' Start page: MAME; MAME page: All MAME Games; the list: Pac-Man; its page: Play This Game.
-            Key(front, "Return", "Return", "Return", "Return")
+            Press(front, "Return", "Return", "Return", "Return")
             Dim game = Window("^MAME: Pac-Man \[pacman\]$", 20)
             For retry = 1 To 3
                 If game IsNot Nothing Then Exit For
-                Key(front, "Return") ' a key taken while a page was still loading is pressed again
+                Press(front, "Return") ' a key taken while a page was still loading is pressed again
                 game = Window("^MAME: Pac-Man \[pacman\]$", 15)
             Next
             Assert.NotNull(game)
@@ -117,13 +81,13 @@ Public Class MameTests
             Assert.Equal({"@ECHO OFF", "", "CD """ & mame & """", "START /WAIT mame.exe pacman -rompath """ & mame & "\roms"" "},
                          File.ReadAllLines(Path.Combine(dir, "DATA", "runitgame.bat")))
             Assert.NotNull(Window("^RalveRix\|Playing:\|Pac-Man\|", 5))
-            Key(game, "Escape")
+            Press(game, "Escape")
             Assert.NotNull(Window("^RalveRix\|MAME Games\|", 60))
             Dim stats As New IniReader(Path.Combine(dir, "DATA", "gamestats.ini"))
             Assert.Equal(1, stats.ReadInteger("pacman_MAME", "TimesPlayed", 0))
             Assert.True(Date.Now - CDate(stats.ReadString("pacman_MAME", "LastPlayed", "")) < TimeSpan.FromMinutes(5))
         Finally
-            If Not app.HasExited Then app.Kill()
+            EndProgramsIn(dir)
         End Try
     End Sub
 

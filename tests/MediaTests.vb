@@ -84,13 +84,6 @@ Public Class MediaTests
         Assert.Equal("", M.gamelist(1).RomName & M.gamelist(2).GameName)
     End Sub
 
-    Private Shared Function Run(file As String, args As String) As String
-        Dim p = Process.Start(New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim output = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output
-    End Function
-
     <Fact> Public Sub PicturesOpenAndVideosPlayAllAndRandomlyThenTheListComesBack()
         Dim media = NewFolder(), pics = Path.Combine(media, "pics"), vids = Path.Combine(media, "vids")
         Directory.CreateDirectory(pics)
@@ -101,22 +94,15 @@ Public Class MediaTests
         For Each name In {"a", "b"}
             WriteAvi(Path.Combine(vids, name & ".avi"), 2)
         Next
-        Dim built = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "bin"))
-        Dim dir = Path.Combine(media, "app")
-        Run("cp", "-r """ & built & """ """ & dir & """")
+        Dim dir = Copy("Media", "")
         ' The theme's logo for the Pictures row, read from a path written with backslashes.
         Dim logos = Directory.CreateDirectory(Path.Combine(dir, "themes", "Default - Default", "MEDIA", "LOGOS")).FullName
         IO.File.Copy(Path.Combine(pics, "photo.png"), Path.Combine(logos, "Pictures.png"))
         Dim settings = Path.Combine(dir, "media.ini")
         IO.File.WriteAllText(settings, "[GENERAL]" & vbCrLf & "THEME=Default - Default" & vbCrLf & "XRESOLUTION=1024" & vbCrLf & "YRESOLUTION=768" & vbCrLf &
             "DisableMAME=True" & vbCrLf & "ShowVideos=True" & vbCrLf & "VideoPath=" & vids & vbCrLf & "[PICTURES]" & vbCrLf & "PicturesEnabled=True" & vbCrLf & "Paths=" & pics & vbCrLf)
-        ' Its own exe name, so no copy left by another test stops it as a second instance.
-        File.Copy(Path.Combine(dir, "RalveRix.exe"), Path.Combine(dir, "RalveRixMedia.exe"))
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixMedia.exe config=" & settings & " - quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
-        info.EnvironmentVariables("MONO_IOMAP") = "all"
-        Dim app = Process.Start(info)
+        Dim app = Start(dir, "config=" & settings & " - quick")
         Dim window As String = Nothing
-        Dim title = Function() Run("xdotool", "getwindowname " & window).Trim()
         Dim played = Function() Regex.Matches(IO.File.ReadAllText(Path.Combine(dir, "LOG", "log.txt")), "Playing: .*/(\w)\.avi").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
         Dim waitFor = Function(done As Func(Of Boolean), seconds As Integer) As Boolean
                           Dim clock = Stopwatch.StartNew()
@@ -127,17 +113,12 @@ Public Class MediaTests
                       End Function
         ' Sends the keys one by one, then waits for the window title (RalveRix|page|item|fps|song).
         Dim keys = Sub(k As String, titled As String)
-                       For Each key In k.Split(" "c)
-                           Run("xdotool", "key --window " & window & " " & key)
-                           Threading.Thread.Sleep(1200)
-                       Next
-                       Assert.True(waitFor(Function() Regex.IsMatch(title(), titled), 15), title())
+                       Press(window, k.Split(" "c))
+                       Assert.True(waitFor(Function() Regex.IsMatch(Title(window), titled), 15), Title(window))
                    End Sub
         Try
-            Assert.True(waitFor(Function()
-                                    window = Run("xdotool", "search --name ""^RalveRix\|Start\.\.\|Multimedia""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
-                                    Return window IsNot Nothing
-                                End Function, 120))
+            window = StartPage(app)
+            Assert.NotNull(window)
             keys("Return", "^RalveRix\|Media\|JukeBox\|")
             keys("Down Down Down", "\|Media\|Pictures\|")
             ' The start folder is the list's first row.
@@ -147,7 +128,7 @@ Public Class MediaTests
             keys("Return Return", "\|Videos\|\[\\\] MORE\|")
             ' Left menu: Create Snaps, Play All, Play Randomly.
             keys("Left Down Return", "\|Videos\|")
-            Assert.True(waitFor(Function() played().Length = 2 AndAlso title().EndsWith("|"), 30), title())
+            Assert.True(waitFor(Function() played().Length = 2 AndAlso Title(window).EndsWith("|"), 30), Title(window))
             Assert.Equal({"a", "b"}, played())
             keys("Left Down Down Return", "\|Videos\|")
             Assert.True(waitFor(Function() played().Length >= 4, 30))
@@ -156,16 +137,10 @@ Public Class MediaTests
             ' The longer lists load in full again: the media page still has its last row.
             keys("BackSpace BackSpace", "\|Media\|Videos\|")
             keys("Down", "\|Media\|Pictures\|")
-            Run("xdotool", "key --window " & window & " Escape")
+            Press(window, "Escape")
             Assert.True(app.WaitForExit(30000))
         Finally
-            If Not app.HasExited Then app.Kill()
-            For Each p In Process.GetProcesses() ' the program's cover and log windows started from this folder
-                Try
-                    If File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains(dir) Then p.Kill()
-                Catch
-                End Try
-            Next
+            EndProgramsIn(dir)
         End Try
     End Sub
 End Class

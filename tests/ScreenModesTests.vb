@@ -20,18 +20,6 @@ Public Class ScreenModesTests
         RunningGame = False
     End Sub
 
-    Private Shared display As String
-
-    Private Shared Function Run(file As String, args As String, Optional folder As String = Nothing) As String
-        Dim info As New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        If display IsNot Nothing Then info.EnvironmentVariables("DISPLAY") = display
-        If folder IsNot Nothing Then info.WorkingDirectory = folder
-        Dim p = Process.Start(info)
-        Dim output = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output.Trim()
-    End Function
-
     Private Shared Function Until(test As Func(Of Boolean), seconds As Integer) As Boolean
         Dim clock = Stopwatch.StartNew()
         While Not test()
@@ -55,11 +43,7 @@ Public Class ScreenModesTests
     End Function
 
     <Fact> Public Sub ServiceModeRotationWindowAndThemePicker()
-        Dim built = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "bin"))
-        Dim dir = Path.Combine(Path.GetTempPath(), "RalveRixModes" & Guid.NewGuid().ToString("N"))
-        Run("cp", "-r """ & built & """ """ & dir & """")
-        ' Its own name, so that the program's one-copy check passes beside other copies running.
-        File.Copy(Path.Combine(dir, "RalveRix.exe"), Path.Combine(dir, "RalveRixModes.exe"))
+        Dim dir = Copy("Modes", "")
         ' A second theme with its own colours and pictures (and a preview picture, snap.png).
         Dim theme = Path.Combine(dir, "themes", "Blue - Gold")
         Run("cp", "-r """ & Path.Combine(dir, "themes", "Default - Default") & """ """ & theme & """")
@@ -71,44 +55,26 @@ Public Class ScreenModesTests
             End Using
         Next
         ' MAME set up in the Windows form the settings check takes (folders named C:\mame and
-        ' C:\roms in the working folder; a backslash is doubled on a command line here), one game,
-        ' and one attract video: an AVI header of 60 s.
+        ' C:\roms in the working folder; a backslash is doubled on a command line here), one game.
         Run("mkdir", "C:\\mame C:\\roms", dir)
         Run("touch", "C:\\mame\\mame.exe", dir)
         File.WriteAllText(Path.Combine(dir, "DATA", "gamelist.txt"), "pacman|Pac-Man|Namco|1980|True|Maze" & vbCrLf)
-        Directory.CreateDirectory(Path.Combine(dir, "attract"))
-        Dim avih = {"RIFF", 80, "AVI LIST", 68, "hdrlavih", 56, 40000, 0, 0, 0, 1500, 0, 1, 0, 320, 240, 0, 0, 0, 0}
-        Using w As New BinaryWriter(File.Create(Path.Combine(dir, "attract", "demo.avi")))
-            For Each part In avih
-                If TypeOf part Is String Then w.Write(Text.Encoding.ASCII.GetBytes(CStr(part))) Else w.Write(CInt(part))
-            Next
-        End Using
         Dim settings = Path.Combine(dir, "RalveRix.ini")
         File.WriteAllText(settings, Join({"[GENERAL]", "THEME=Default - Default", "XRESOLUTION=800", "YRESOLUTION=600", "AllowWindowResize=True",
             "DisableExit=True", "HideRestart=True", "HideShutDown=True", "HideLogOff=True",
-            "MAMEPATH=C:\mame", "MAMEEXE=mame.exe", "ROMPATH=C:\roms",
-            "AttractVideosEnabled=True", "AttractVideosPath=" & Path.Combine(dir, "attract"), "AttractVideosRatio=-1", ""}, vbCrLf))
+            "MAMEPATH=C:\mame", "MAMEEXE=mame.exe", "ROMPATH=C:\roms", ""}, vbCrLf))
         Dim ini As New IniReader(settings)
 
         ' A screen of its own.
         Dim xvfb = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        display = ":" & xvfb.StandardOutput.ReadLine().Trim()
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixModes.exe -quick") With {.UseShellExecute = False, .WorkingDirectory = dir}
-        info.EnvironmentVariables("MONO_IOMAP") = "all"
-        info.EnvironmentVariables("DISPLAY") = display
-        Dim app = Process.Start(info)
+        Display = ":" & xvfb.StandardOutput.ReadLine().Trim()
+        Dim app = Start(dir, "-quick")
         Try
-            Assert.True(Until(Function() app.HasExited OrElse Run("xdotool", "search --name ""^RalveRix\|Start\.\.""") <> "", 120), "start page")
-            Assert.False(app.HasExited)
-            Dim window = Run("xdotool", "search --name ""^RalveRix\|Start\.\.""")
+            Dim window = StartPage(app)
+            Assert.NotNull(window)
             ' The LCD text in the window title: RalveRix|page|item|fps|song.
-            Dim item = Function() Run("xdotool", "getwindowname " & window).Split("|"c)(2)
-            Dim keys = Sub(names As String)
-                           For Each k In names.Split(" "c)
-                               Run("xdotool", "key --window " & window & " " & k)
-                               Threading.Thread.Sleep(600)
-                           Next
-                       End Sub
+            Dim item = Function() Title(window).Split("|"c)(2)
+            Dim keys = Sub(names As String) ProgramRun.Press(window, names.Split(" "c))
             ' A key, again while nothing moved (a key can go by unseen while a list is drawn in).
             Dim press = Sub(k As String, done As Func(Of Boolean), what As String)
                             Dim before = item()
@@ -158,14 +124,9 @@ Public Class ScreenModesTests
 
             Assert.False(app.HasExited)
         Finally
-            If Not app.HasExited Then app.Kill()
-            app.WaitForExit()
-            For Each id In Covers(dir)
-                Process.GetProcessById(id).Kill()
-            Next
+            EndProgramsIn(dir)
             xvfb.Kill()
-            Run("rm", "-rf """ & dir & """")
-            display = Nothing
+            Display = Nothing
         End Try
     End Sub
 End Class

@@ -1,0 +1,88 @@
+Imports System.Diagnostics
+
+''' <summary>
+''' RalveRix.exe run as its user runs it, for the tests that drive it through its windows: a copy of
+''' bin/ in a folder of the test's own, the program in it as RalveRixTest.exe (its one-copy check
+''' counts the processes of its own name, and other processes are named after their runtime, such as
+''' the covers, hideos.exe, that other copies started), keys and window names through xdotool.
+''' </summary>
+Friend Module ProgramRun
+    ''' <summary>The X display for the programs started here; Nothing for the one the tests run under.</summary>
+    Public Display As String
+
+    Public Function Run(file As String, args As String, Optional folder As String = Nothing) As String
+        Dim info As New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        If Display IsNot Nothing Then info.EnvironmentVariables("DISPLAY") = Display
+        If folder IsNot Nothing Then info.WorkingDirectory = folder
+        Dim p = Process.Start(info)
+        Dim output = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Return output.Trim()
+    End Function
+
+    ''' <summary>The first window whose name matches pattern, waiting up to seconds; Nothing if none.</summary>
+    Public Function Window(pattern As String, Optional seconds As Integer = 0) As String
+        Dim clock = Stopwatch.StartNew()
+        Do
+            Dim id = Run("xdotool", "search --name """ & pattern & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
+            If id IsNot Nothing OrElse clock.Elapsed.TotalSeconds >= seconds Then Return id
+            Threading.Thread.Sleep(500)
+        Loop
+    End Function
+
+    ''' <summary>The window's name: for the program RalveRix|page|item|fps|song.</summary>
+    Public Function Title(window As String) As String
+        Return If(window Is Nothing, "", Run("xdotool", "getwindowname " & window))
+    End Function
+
+    Public Sub Press(window As String, ParamArray names As String())
+        For Each k In names
+            Run("xdotool", "key --window " & window & " " & k)
+            Threading.Thread.Sleep(1200)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A new folder RalveRix&lt;name&gt;… holding a copy of bin/ with RalveRixTest.exe, and its RalveRix.ini
+    ''' of the shipped theme and screen size and the given lines.
+    ''' </summary>
+    Public Function Copy(name As String, settings As String) As String
+        Dim built = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "bin"))
+        Dim dir = Path.Combine(Path.GetTempPath(), "RalveRix" & name & Guid.NewGuid().ToString("N"))
+        Run("cp", "-r """ & built & """ """ & dir & """")
+        File.Copy(Path.Combine(dir, "RalveRix.exe"), Path.Combine(dir, "RalveRixTest.exe"))
+        File.WriteAllText(Path.Combine(dir, "RalveRix.ini"), "[GENERAL]" & vbCrLf & "THEME=Default - Default" & vbCrLf & "XRESOLUTION=1024" & vbCrLf & "YRESOLUTION=768" & vbCrLf & settings)
+        Return dir
+    End Function
+
+    ''' <summary>Starts the copy in dir with the given switches, as its user does.</summary>
+    Public Function Start(dir As String, args As String, Optional home As String = Nothing) As Process
+        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixTest.exe " & args) With {.UseShellExecute = False, .WorkingDirectory = dir}
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        If Display IsNot Nothing Then info.EnvironmentVariables("DISPLAY") = Display
+        If home IsNot Nothing Then info.EnvironmentVariables("HOME") = home
+        Return Process.Start(info)
+    End Function
+
+    ''' <summary>Waits for the start page's window of the program started; Nothing if it doesn't come.</summary>
+    Public Function StartPage(app As Process) As String
+        Dim clock = Stopwatch.StartNew()
+        Dim found As String = Nothing
+        While found Is Nothing AndAlso clock.Elapsed.TotalSeconds < 120 AndAlso Not app.HasExited
+            Threading.Thread.Sleep(1000)
+            found = Window("^RalveRix\|Start\.\.\|")
+        End While
+        Return found
+    End Function
+
+    ''' <summary>Ends what was started from dir (the program, its cover and log windows, the games) and removes dir.</summary>
+    Public Sub EndProgramsIn(dir As String)
+        For Each p In Process.GetProcesses()
+            Try
+                If File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains(dir) Then p.Kill() : p.WaitForExit(5000)
+            Catch
+            End Try
+        Next
+        Run("rm", "-rf """ & dir & """")
+    End Sub
+End Module
