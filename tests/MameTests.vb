@@ -91,6 +91,30 @@ Public Class MameTests
         End Try
     End Sub
 
+    ' -createvideos, once confirmed, runs each parent game with no video yet in a window, which records
+    ' NAME.mng in the MAME folder; the program moves it to AVISnapPath. A clone whose parent then has
+    ' one is left out, and so is a game that has a video already. Then the program ends. The launch
+    ' animation lets the first 17 launches go by (LaunchSelectedMAMEGame): the second pass takes them.
+    <Fact> Public Sub CreateVideosRecordsTheGamesWithoutVideoAndEnds()
+        Dim games = Enumerable.Range(1, 17).Select(Function(i) "g" & i.ToString("00")).Concat({"galaga", "pacman"}).ToArray()
+        Dim dir = Setup("", games.Select(Function(g) g & "|" & g & ".c||Game " & g & "|1981|Namco|vertical|288|joy2way|good").Concat({"puckman|pacman.c|pacman|PuckMan|1980|Namco|vertical|288|joy4way|good"}).ToArray())
+        File.WriteAllText(Path.Combine(dir, "DATA", "gamelist.txt"), String.Concat(games.Select(Function(g) g & "|Game " & g & "|Namco|1981|True|Maze|True|V|288|224||||1P|0|False|False|joy2way" & vbCrLf)) &
+            "puckman|PuckMan|Namco|1980|True|Maze|True|V|288|224|pacman|||2P alt|0|False|False|joy4way" & vbCrLf & "FFFF" & vbCrLf)
+        Dim videos = Directory.CreateDirectory(Path.Combine(dir, "videos")).FullName
+        File.WriteAllText(Path.Combine(videos, "galaga.avi"), "")
+        File.AppendAllText(Path.Combine(dir, "RalveRix.ini"), "AVISnapPath=" & videos & vbCrLf)
+        Dim app = Start(dir, "-createvideos")
+        Try
+            Press(Window("^Create Videos for every MAME game$", 120), "Return")
+            Assert.True(app.WaitForExit(240000))
+            Assert.True(New FileInfo(Path.Combine(videos, "pacman.mng")).Length > 0)
+            Assert.Equal(games.Select(Function(g) g & If(g = "galaga", ".avi", ".mng")).OrderBy(Function(f) f), Directory.GetFiles(videos).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+            Assert.Empty(Directory.GetFiles(Path.Combine(dir, "mame"), "*.mng"))
+        Finally
+            EndProgramsIn(dir)
+        End Try
+    End Sub
+
     ' A clone's page: play, art from folders (its own marquee, its parent's cabinet), controls and
     ' favourite rows, then the recommended games; rows are named by their GameInfo or RomName.
     <Fact> Public Sub InfoPageListsArtControlsFavouriteAndRecommended()

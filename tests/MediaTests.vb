@@ -13,7 +13,7 @@ Public Class MediaTests
     End Function
 
     ' An AVI file whose 'avih' header gives 25 frames a second for the given seconds.
-    Private Shared Sub WriteAvi(file As String, seconds As Integer)
+    Friend Shared Sub WriteAvi(file As String, seconds As Integer)
         Dim avih As New MemoryStream(), w As New BinaryWriter(avih)
         For Each v As Integer In {40000, 0, 0, 0, seconds * 25, 0, 1, 0, 320, 240, 0, 0, 0, 0}
             w.Write(v)

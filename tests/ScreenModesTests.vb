@@ -20,6 +20,51 @@ Public Class ScreenModesTests
         RunningGame = False
     End Sub
 
+    ' The start page's screen saver row (Games & Apps, StartScreenSaver) plays an attract video through
+    ' RunScreenSaver, which needs a MAME list; a key ends it and the list is back.
+    <Fact> Public Sub ScreenSaverRowPlaysTheAttractVideoUntilAKey()
+        Dim dir = Copy("Attract", "")
+        Dim mame = Path.Combine(dir, "mame"), roms = Path.Combine(dir, "mame", "roms"), attract = Path.Combine(dir, "attract")
+        Directory.CreateDirectory(roms)
+        Directory.CreateDirectory(attract)
+        File.Copy(Path.Combine(dir, "emulator.exe"), Path.Combine(mame, "mame.exe"))
+        Using z = Compression.ZipFile.Open(Path.Combine(roms, "pacman.zip"), Compression.ZipArchiveMode.Create)
+            z.CreateEntry("pacman.1")
+        End Using
+        File.WriteAllText(Path.Combine(dir, "DATA", "gamelist.txt"), "pacman|Pac-Man|Namco|1980|True|Maze|True|V|288|224||||2P alt|0|False|False|joy4way" & vbCrLf & "FFFF" & vbCrLf)
+        MediaTests.WriteAvi(Path.Combine(attract, "demo.avi"), 60)
+        File.AppendAllText(Path.Combine(dir, "RalveRix.ini"), Join({"DisableMAME=False", "MAMEPATH=" & mame, "MAMEEXE=mame.exe", "ROMPATH=" & roms,
+            "AttractVideosEnabled=True", "AttractVideosPath=" & attract, "AttractVideosRatio=-1", ""}, vbCrLf))
+        Dim app = Start(dir, "-quick")
+        Try
+            Dim window = StartPage(app)
+            Assert.NotNull(window)
+            Dim log = Function() File.ReadAllText(Path.Combine(dir, "LOG", "log.txt"))
+            ' Presses key until the window shows item (a key can go by unseen while a list is drawn in).
+            Dim reach = Sub(key As String, item As String)
+                            Dim tries = 0
+                            While Not Title(window).Contains("|" & item & "|") AndAlso tries < 10
+                                Press(window, key) : tries += 1
+                            End While
+                            Assert.Contains("|" & item & "|", Title(window))
+                        End Sub
+            reach("Down", "More Games & Programs")
+            reach("Return", "Themes")
+            reach("Down", "StartScreenSaver")
+            For tries = 1 To 3
+                If log().Contains("Starting Attract Mode") Then Exit For
+                Press(window, "Return")
+                Until(Function() log().Contains("Starting Attract Mode"), 5)
+            Next
+            Assert.True(Until(Function() log().Contains("Playing: " & Path.Combine(attract, "demo.avi")), 20), "attract video")
+            Press(window, "Escape")
+            Assert.True(Until(Function() log().Contains("Keypress detected exiting attract mode"), 10), "key ends attract mode")
+            Assert.True(Until(Function() Title(window).Contains("|StartScreenSaver|"), 20), "list back")
+        Finally
+            EndProgramsIn(dir)
+        End Try
+    End Sub
+
     Private Shared Function Until(test As Func(Of Boolean), seconds As Integer) As Boolean
         Dim clock = Stopwatch.StartNew()
         While Not test()
