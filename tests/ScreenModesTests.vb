@@ -40,13 +40,17 @@ Public Class ScreenModesTests
             Dim window = StartPage(app)
             Assert.NotNull(window)
             Dim log = Function() File.ReadAllText(Path.Combine(dir, "LOG", "log.txt"))
-            ' Presses key until the window shows item (a key can go by unseen while a list is drawn in).
+            ' page|item of the window's name; key is pressed until it shows item, each time given 10 s to
+            ' move (a key can go by unseen while a list is drawn in).
+            Dim shown = Function() String.Join("|", Title(window).Split("|"c).Skip(1).Take(2))
             Dim reach = Sub(key As String, item As String)
-                            Dim tries = 0
-                            While Not Title(window).Contains("|" & item & "|") AndAlso tries < 10
-                                Press(window, key) : tries += 1
-                            End While
-                            Assert.Contains("|" & item & "|", Title(window))
+                            For tries = 1 To 8
+                                If shown().EndsWith("|" & item) Then Exit For
+                                Dim before = shown()
+                                Press(window, key)
+                                Until(Function() shown() <> before, 10)
+                            Next
+                            Assert.EndsWith("|" & item, shown())
                         End Sub
             reach("Down", "More Games & Programs")
             reach("Return", "Themes")
@@ -59,7 +63,7 @@ Public Class ScreenModesTests
             Assert.True(Until(Function() log().Contains("Playing: " & Path.Combine(attract, "demo.avi")), 20), "attract video")
             Press(window, "Escape")
             Assert.True(Until(Function() log().Contains("Keypress detected exiting attract mode"), 10), "key ends attract mode")
-            Assert.True(Until(Function() Title(window).Contains("|StartScreenSaver|"), 20), "list back")
+            Assert.True(Until(Function() shown() = "Games & Apps|StartScreenSaver", 20), "list back")
         Finally
             EndProgramsIn(dir)
         End Try
