@@ -93,7 +93,7 @@ Public Class EmulatorsTests
         Dim dir = Copy("Emus", "")
         prepare(dir)
         File.AppendAllText(Path.Combine(dir, "RalveRix.ini"), String.Join(vbLf, "DisableMAME=True", "AllowWindowResize=True", "[INTERNAL]", "WINDOWED=True", "WindowWidth=1024", "WindowHeight=768", settings.Replace("$", dir)))
-        Dim app = Start(dir, "-quick")
+        Dim app = Start(dir, "-quick", runtime:="RalveRixEmus")
         Try
             Dim main = StartPage(app)
             Assert.NotNull(main)

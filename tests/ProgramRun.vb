@@ -55,9 +55,14 @@ Friend Module ProgramRun
         Return dir
     End Function
 
-    ''' <summary>Starts the copy in dir with the given switches, as its user does.</summary>
-    Public Function Start(dir As String, args As String, Optional home As String = Nothing) As Process
-        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixTest.exe " & args) With {.UseShellExecute = False, .WorkingDirectory = dir}
+    ''' <summary>
+    ''' Starts the copy in dir with the given switches, as its user does. A runtime of another name
+    ''' keeps the programs it starts (cmd.exe) apart from every other process named RalveRix, since the
+    ''' program counts the processes of cmd.exe's name to see a launched game end.
+    ''' </summary>
+    Public Function Start(dir As String, args As String, Optional home As String = Nothing, Optional runtime As String = "RalveRix") As Process
+        If Not File.Exists(Path.Combine(dir, runtime)) Then Run("cp", """" & Path.Combine(dir, "RalveRix") & """ """ & Path.Combine(dir, runtime) & """")
+        Dim info As New ProcessStartInfo(Path.Combine(dir, runtime), "RalveRixTest.exe " & args) With {.UseShellExecute = False, .WorkingDirectory = dir}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         If Display IsNot Nothing Then info.EnvironmentVariables("DISPLAY") = Display
         If home IsNot Nothing Then info.EnvironmentVariables("HOME") = home
