@@ -113,7 +113,7 @@ Public Class EmulatorsTests
                     Assert.NotNull(game)
                     Assert.Contains(parts(1).Replace("%", dir.Replace("/", "\")), File.ReadAllLines(Path.Combine(dir, "DATA", "runitgame.bat")))
                     Thread.Sleep(1000)
-                    Run("xdotool", "key --window " & game & " Escape")
+                    Press(game, "Escape")
                 Else
                     Press(main, [step].Split(" "c))
                 End If

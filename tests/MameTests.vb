@@ -8,7 +8,7 @@ Imports M = RalveRix.Module1
 Public Class MameTests
     ' The program's folder copied from bin/, a MAME folder (the emulator stand-in as mame.exe, its
     ' drivers.xml, a zip per game) and settings naming them by this host's rooted paths.
-    Private Shared Function Setup(settings As String, ParamArray games As String()) As String
+    Friend Shared Function Setup(settings As String, ParamArray games As String()) As String
         Dim dir = Copy("Mame", "")
         Dim mame = Path.Combine(dir, "mame"), roms = Path.Combine(dir, "mame", "roms")
         Directory.CreateDirectory(roms)

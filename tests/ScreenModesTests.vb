@@ -23,18 +23,11 @@ Public Class ScreenModesTests
     ' The start page's screen saver row (Games & Apps, StartScreenSaver) plays an attract video through
     ' RunScreenSaver, which needs a MAME list; a key ends it and the list is back.
     <Fact> Public Sub ScreenSaverRowPlaysTheAttractVideoUntilAKey()
-        Dim dir = Copy("Attract", "")
-        Dim mame = Path.Combine(dir, "mame"), roms = Path.Combine(dir, "mame", "roms"), attract = Path.Combine(dir, "attract")
-        Directory.CreateDirectory(roms)
-        Directory.CreateDirectory(attract)
-        File.Copy(Path.Combine(dir, "emulator.exe"), Path.Combine(mame, "mame.exe"))
-        Using z = Compression.ZipFile.Open(Path.Combine(roms, "pacman.zip"), Compression.ZipArchiveMode.Create)
-            z.CreateEntry("pacman.1")
-        End Using
+        Dim dir = MameTests.Setup("", "pacman|pacman.c||Pac-Man|1980|Namco|vertical|288|joy4way|good")
+        Dim attract = Directory.CreateDirectory(Path.Combine(dir, "attract")).FullName
         File.WriteAllText(Path.Combine(dir, "DATA", "gamelist.txt"), "pacman|Pac-Man|Namco|1980|True|Maze|True|V|288|224||||2P alt|0|False|False|joy4way" & vbCrLf & "FFFF" & vbCrLf)
         MediaTests.WriteAvi(Path.Combine(attract, "demo.avi"), 60)
-        File.AppendAllText(Path.Combine(dir, "RalveRix.ini"), Join({"DisableMAME=False", "MAMEPATH=" & mame, "MAMEEXE=mame.exe", "ROMPATH=" & roms,
-            "AttractVideosEnabled=True", "AttractVideosPath=" & attract, "AttractVideosRatio=-1", ""}, vbCrLf))
+        File.AppendAllText(Path.Combine(dir, "RalveRix.ini"), Join({"AttractVideosEnabled=True", "AttractVideosPath=" & attract, "AttractVideosRatio=-1", ""}, vbCrLf))
         Dim app = Start(dir, "-quick")
         Try
             Dim window = StartPage(app)
