@@ -392,7 +392,7 @@ Partial Public Class mainform
     End Sub
 
 
-    Private Sub RalveRixMain_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
+    Private Sub RalveRixMain_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown, PictureBox1.MouseDown
 
         Dim x As Point = New Point(e.X, e.Y)
         Dim Video As String
@@ -430,7 +430,7 @@ Partial Public Class mainform
         End If
     End Sub
 
-    Private Sub RalveRixMain_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseUp
+    Private Sub RalveRixMain_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseUp, PictureBox1.MouseUp
 
 
         MouseIsDown = False

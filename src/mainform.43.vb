@@ -266,6 +266,7 @@ Partial Public Class mainform
                 ' Each matching process is first asked to close its window, then killed, closed
                 ' and disposed. Each step has its own Try, so a process that is already gone does
                 ' not stop the steps after it.
+                Try
                 For Each p As System.Diagnostics.Process In System.Diagnostics.Process.GetProcesses
                     ysysemp = p
                     If UCase(ysysemp.ProcessName) = UCase(appline) Then
@@ -302,6 +303,8 @@ Partial Public Class mainform
                         Sleep(300)
                     End If
                 Next p
+                Catch
+                End Try
                 Sleep(400)
                 Application.DoEvents()
                 ' A second pass catches instances that survived the first pass or were started by

@@ -607,6 +607,7 @@ Partial Public Class mainform
 
                     ' These three names are killed outright. The name matches are not
                     ' case-sensitive.
+                    Try
                     For Each p In System.Diagnostics.Process.GetProcesses
                         proc = p
                         If UCase(proc.ProcessName) = "VPAUTO" Then proc.Kill()
@@ -633,6 +634,8 @@ Partial Public Class mainform
 
                         End If
                     Next
+                    Catch
+                    End Try
                     Sleep(400)
                     System.Windows.Forms.Application.DoEvents()
                     Try

@@ -255,6 +255,7 @@ dawait:
         ' GetKeyState, which are set while a key is held.
         If ((GetAsyncKeyState(System.Windows.Forms.Keys.BrowserBack) <> 0 OrElse ((GetKeyState(System.Windows.Forms.Keys.D2) And &HF0000000) <> 0 AndAlso ((GetKeyState(System.Windows.Forms.Keys.D4) And &HF0000000) <> 0 OrElse (GetKeyState(System.Windows.Forms.Keys.D6) And &HF0000000) <> 0 AndAlso EnableSlikStik)) OrElse GetAsyncKeyState(System.Windows.Forms.Keys.Escape) <> 0 OrElse CheckJoystickExit() OrElse KeyPressStatusActual = "BACK") AndAlso IsON(gamelist(selectedgame).Manufacturer)) OrElse (CheckEhShell AndAlso UBound(Process.GetProcessesByName("ehshell")) >= 0) Then
 
+            Try
             For Each proc In Process.GetProcesses
                 ' The process name is the text of Category between its last "\" and its last ".".
                 ' For example, "C:\Games\foo.exe" gives "foo".
@@ -277,6 +278,8 @@ dawait:
 
                 End If
             Next
+            Catch
+            End Try
             Sleep(400)
             Application.DoEvents()
 
@@ -438,7 +441,7 @@ outloop:
 
 #Region " MouseWheel Logic "
 
-    Private Sub GameMediaExMain_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseWheel
+    Private Sub GameMediaExMain_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseWheel, PictureBox1.MouseWheel
         'this trick may not work on certain systems. Causes superfast browser in Win98SE at least.
         If e.Delta <= -1 Then
             KeyWait = 0

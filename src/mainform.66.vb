@@ -6,6 +6,9 @@ Partial Public Class mainform
     ''' </summary>
     Public Sub New()
         MyBase.New()
+        ' Windows sizes the form as its designer has it; Mono would scale it at load by its own
+        ' measure of the font against AutoScaleBaseSize, past the screen's edges.
+        AutoScale = False
         DeleteLogFile()
         If PrevInstance() Then Exit Sub
         ini = New IniReader(Application.StartupPath & "\RalveRix.ini")

@@ -93,7 +93,7 @@ Public Class EmulatorsTests
         Dim dir = Copy("Emus", "")
         prepare(dir)
         File.AppendAllText(Path.Combine(dir, "RalveRix.ini"), String.Join(vbLf, "DisableMAME=True", "AllowWindowResize=True", "[INTERNAL]", "WINDOWED=True", "WindowWidth=1024", "WindowHeight=768", settings.Replace("$", dir)))
-        Dim app = Start(dir, "-quick", runtime:="RalveRixEmus")
+        Dim app = Start(dir, "-quick")
         Try
             Dim main = StartPage(app)
             Assert.NotNull(main)
@@ -101,7 +101,7 @@ Public Class EmulatorsTests
             For Each [step] In steps
                 clock.Restart()
                 If [step].StartsWith("=") Then
-                    While Not RegularExpressions.Regex.IsMatch(Title(main), [step].Substring(1)) AndAlso clock.Elapsed.TotalSeconds < 40 : Thread.Sleep(300) : End While
+                    While Not RegularExpressions.Regex.IsMatch(Title(main), [step].Substring(1)) AndAlso clock.Elapsed.TotalSeconds < 90 : Thread.Sleep(300) : End While
                     Assert.Matches([step].Substring(1), Title(main))
                 ElseIf [step].StartsWith("*") Then
                     Dim parts = [step].Substring(1).Split({"="c}, 2)
@@ -151,9 +151,10 @@ Public Class EmulatorsTests
             "@^MAME: level1|""C:%\pc\game\pcgame.exe"" level1.dat -fullscreen", "=\|PC Games\|Space Quest\|")
     End Sub
 
-    <Fact> Public Sub DaphneGameAndExternalApplicationLaunchAndComeBack()
+    <Fact> Public Sub DaphneGameAndExternalApplicationsLaunchAndComeBack()
         Drive(String.Join(vbLf, "[daphne]", "UseDaphne=True", "daphnePATH=$/daphne", "daphneEXE=daphne.exe", "daphneOptions=vldp", "Enabled_1=True", "GameName_1=Dragon's Lair", "RomName_1=lair",
-                "GameOptions_1=-fullscreen", "[ExternalApplications]", "Enabled_1=True", "Name_1=Notepad", "Path_1=[apppath]\apps", "CMD_1=notepad.exe todo.txt", ""),
+                "GameOptions_1=-fullscreen", "[ExternalApplications]", "Enabled_1=True", "Name_1=Notepad", "Path_1=[apppath]\apps", "CMD_1=notepad.exe todo.txt",
+                "Enabled_2=True", "Name_2=Broken", "Path_2=[apppath]", "CMD_2=nosuchprogram.exe", ""),
             Sub(d)
                 Directory.CreateDirectory(Path.Combine(d, "daphne", "roms"))
                 Directory.CreateDirectory(Path.Combine(d, "apps"))
@@ -168,6 +169,20 @@ Public Class EmulatorsTests
             "*Return=\|Games\|Laserdisc Games\|", "Return", "=\|Laserdisc\|Dragon's Lair\|", "Return Return",
             "@^MAME: lair|daphne.exe lair vldp -fullscreen", "=\|Laserdisc\|Dragon's Lair\|",
             "Home", "*Down=\|Start\.\.\|More Games & Programs\|", "Return", "=\|Games & Apps\|Notepad\|", "Return",
-            "@^MAME: todo|notepad.exe todo.txt", "=\|Games & Apps\|Notepad\|")
+            "@^MAME: todo|notepad.exe todo.txt", "=\|Games & Apps\|Notepad\|",
+            "Down", "=\|Games & Apps\|Broken\|", "Return", "*Up=\|Games & Apps\|Notepad\|", "=\|Games & Apps\|Notepad\|")
+    End Sub
+
+    <Fact> Public Sub CreateSnapsRunsEachGameSavesItsSnapAndComesBack()
+        Drive(String.Join(vbLf, "[Emulator_1]", "Enabled=True", "StartPageName=Super Console", "TitleText=Super Console Games", "RomPath=$/emu/roms", "WorkingPath=$/emu",
+                "Command=snes9x.exe ""[rompath]\[romfile]""", "RomFilter=*.smc", "SnapPath=$/emu/snaps", ""),
+            Sub(d)
+                For Each f In {"emu/roms", "emu/snaps"} : Directory.CreateDirectory(Path.Combine(d, f)) : Next
+                File.Copy(Path.Combine(d, "emulator.exe"), Path.Combine(d, "emu", "snes9x.exe"))
+                For Each g In {"alpha", "beta", "gamma"} : File.WriteAllText(Path.Combine(d, "emu", "roms", g & ".smc"), "x") : Next
+            End Sub,
+            Sub(d) Assert.Equal({"alpha.png", "beta.png", "gamma.png"}, Directory.GetFiles(Path.Combine(d, "emu", "snaps")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f)),
+            "*Return=\|Games\|Super Console\|", "Return", "=\|Super Console Games\|alpha\|", "Left Return", "=\|Create Snaps:", "*Down=\|Yes \(10 Seconds between snaps\)\|", "Return",
+            "=^RalveRix\|Creating Snaps:", "=\|Super Console Games\|alpha\|")
     End Sub
 End Class

@@ -64,7 +64,7 @@ Public Class MameTests
         Dim dir = Setup("StartWait=True" & vbCrLf & "AllowWindowResize=True" & vbCrLf & "[INTERNAL]" & vbCrLf & "WINDOWED=True" & vbCrLf,
             "pacman|pacman.c||Pac-Man|1980|Namco|vertical|288|joy4way|good")
         File.WriteAllText(Path.Combine(dir, "DATA", "gamelist.txt"), "pacman|Pac-Man|Namco|1980|True|Maze|True|V|288|224||||2P alt|0|False|False|joy4way" & vbCrLf & "FFFF" & vbCrLf)
-        Dim app = Start(dir, "-quick", runtime:="RalveRixMame")
+        Dim app = Start(dir, "-quick")
         Try
             Dim front = Window("^RalveRix\|Start\.\.\|", 120)
             Assert.NotNull(front)
@@ -103,7 +103,7 @@ Public Class MameTests
         Dim videos = Directory.CreateDirectory(Path.Combine(dir, "videos")).FullName
         File.WriteAllText(Path.Combine(videos, "galaga.avi"), "")
         File.AppendAllText(Path.Combine(dir, "RalveRix.ini"), "AVISnapPath=" & videos & vbCrLf)
-        Dim app = Start(dir, "-createvideos", runtime:="RalveRixMame")
+        Dim app = Start(dir, "-createvideos")
         Try
             Press(Window("^Create Videos for every MAME game$", 120), "Return")
             Assert.True(app.WaitForExit(240000))

@@ -35,12 +35,27 @@ Friend Module ProgramRun
         Return If(window Is Nothing, "", Run("xdotool", "getwindowname " & window))
     End Function
 
+    ''' <summary>
+    ''' Presses each key, then waits (up to 8 s) for the window's name to move: a key that comes while the
+    ''' program is still between pages or rows is lost, or lands on the wrong row.
+    ''' </summary>
     Public Sub Press(window As String, ParamArray names As String())
         For Each k In names
+            Dim before = Shown(window), clock = Stopwatch.StartNew()
             Run("xdotool", "key --window " & window & " " & k)
             Threading.Thread.Sleep(1200)
+            While Shown(window) = before AndAlso clock.Elapsed.TotalSeconds < 8
+                Threading.Thread.Sleep(300)
+            End While
         Next
     End Sub
+
+    ''' <summary>The window's name without the frame rate (the program's fourth field).</summary>
+    Private Function Shown(window As String) As String
+        Dim fields = Title(window).Split("|"c).ToList()
+        If fields.Count > 4 Then fields.RemoveAt(3)
+        Return String.Join("|", fields)
+    End Function
 
     ''' <summary>
     ''' A new folder RalveRix&lt;name&gt;… holding a copy of bin/ with RalveRixTest.exe, and its RalveRix.ini
@@ -55,14 +70,9 @@ Friend Module ProgramRun
         Return dir
     End Function
 
-    ''' <summary>
-    ''' Starts the copy in dir with the given switches, as its user does. A runtime of another name
-    ''' keeps the programs it starts (cmd.exe) apart from every other process named RalveRix, since the
-    ''' program counts the processes of cmd.exe's name to see a launched game end.
-    ''' </summary>
-    Public Function Start(dir As String, args As String, Optional home As String = Nothing, Optional runtime As String = "RalveRix") As Process
-        If Not File.Exists(Path.Combine(dir, runtime)) Then Run("cp", """" & Path.Combine(dir, "RalveRix") & """ """ & Path.Combine(dir, runtime) & """")
-        Dim info As New ProcessStartInfo(Path.Combine(dir, runtime), "RalveRixTest.exe " & args) With {.UseShellExecute = False, .WorkingDirectory = dir}
+    ''' <summary>Starts the copy in dir with the given switches, as its user does.</summary>
+    Public Function Start(dir As String, args As String, Optional home As String = Nothing) As Process
+        Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixTest.exe " & args) With {.UseShellExecute = False, .WorkingDirectory = dir}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         If Display IsNot Nothing Then info.EnvironmentVariables("DISPLAY") = Display
         If home IsNot Nothing Then info.EnvironmentVariables("HOME") = home

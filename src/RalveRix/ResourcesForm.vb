@@ -38,6 +38,10 @@ Public Class ResourcesForm
     Sub New()
         MyBase.New()
         InitializeComponent()
+        ' As on Windows: no scaling by Mono's own measure of the font, and a form no wider than
+        ' the largest window (Windows' Form keeps to MaxWindowTrackSize; Mono's doesn't).
+        Me.AutoScale = False
+        Me.Width = Math.Min(Me.Width, SystemInformation.MaxWindowTrackSize.Width)
 
         If Not HideOSModule.issecond Then
             Me.Left = 0
@@ -185,7 +189,7 @@ Public Class ResourcesForm
                 End Try
             End Try
         Else
-            If UBound(System.Diagnostics.Process.GetProcessesByName("RalveRix")) < 0 OrElse HideOSModule.dohclose Then
+            If UBound(Array.FindAll(System.Diagnostics.Process.GetProcessesByName("RalveRix"), Function(p) p.Id <> System.Diagnostics.Process.GetCurrentProcess().Id)) < 0 OrElse HideOSModule.dohclose Then
                 HideOSModule.ShowTaskBar()
                 Me.Focus()
                 Me.Enabled = True ' Mono ignores Close on a disabled form

@@ -4,8 +4,9 @@
 ' [/WAIT] ["title"], program lines with quoted paths and arguments, "> file" and ">> file". A program
 ' line waits for the program; its exit code becomes cmd's. Windows paths become this host's ("\" is
 ' "/", a drive letter is dropped). A Windows program (MZ header) runs through a copy of the Mono
-' runtime named after it, since Mono names a process after its runtime binary: so the emulator's
-' process has the emulator's name, as on Windows.
+' runtime (the mono on PATH) named after it, since Mono names a process after its runtime binary: so
+' the emulator's process has the emulator's name, as on Windows. Built as a bundle with the runtime
+' (stubs/cmd/cmd.vbproj), so its own process is named cmd.
 Module Cmd
     Private exitCode As Integer
 
@@ -144,14 +145,14 @@ Module Cmd
         End Using
     End Function
 
-    ''' <summary>A copy of the runtime running this stand-in, named name (made once, in the temp folder).</summary>
+    ''' <summary>A copy of Mono's runtime, named name (made once, in the temp folder).</summary>
     Private Function RuntimeNamed(ByVal name As String) As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "RalveRixRuntimes")
         Dim copy As String = Path.Combine(folder, name)
         If Not File.Exists(copy) Then
             Directory.CreateDirectory(folder)
             Dim part As String = copy & "." & Process.GetCurrentProcess().Id
-            File.Copy("/proc/self/exe", part, True)
+            File.Copy(Find("mono"), part, True)
             Process.Start(New ProcessStartInfo("chmod", "+x """ & part & """") With {.UseShellExecute = False}).WaitForExit()
             Try
                 File.Move(part, copy)
