@@ -141,7 +141,7 @@ Partial Public Class mainform
                 Else
 
                     'Check for current exclusion
-                    If InStr(UCase(ExcludeList), UCase(Excluding)) = 0 Then
+                    If Excluding = "" OrElse InStr(UCase(ExcludeList), UCase(Excluding)) = 0 Then
                         ' Text is dropped after a tag listed in ExcludeList until the next tag or
                         ' entity starts.
                         StripHTML = StripHTML & Chr

@@ -22,7 +22,8 @@ Partial Public Class mainform
         ReachedEnd = False
         KaraNextPrev = 0
         Dim karaoke As Boolean = cdgName <> ""
-        Dim caption As String = gamelist(selectedgame).GameName
+        ' On a video's information page (399) the row is Play or Resume; tmpgamelist holds the video.
+        Dim caption As String = If(gamelist(selectedgame).RomName = tmpgamelist.RomName, tmpgamelist.GameName, gamelist(selectedgame).GameName)
         If karaoke Then
             ' The callers put the entry back afterwards; meanwhile it names the track.
             If title = "" Then title = Path.GetFileNameWithoutExtension(cdgName)

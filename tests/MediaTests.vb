@@ -134,6 +134,16 @@ Public Class MediaTests
             Assert.True(waitFor(Function() played().Length >= 4, 30))
             keys("BackSpace", "\|Videos\|[^|]*\|[^|]*\|$")
             Assert.Equal({"a", "b"}, played().Skip(2).Take(2).OrderBy(Function(s) s).ToArray())
+            ' Played from its information page, a video is shown by its name.
+            For tries = 1 To 4
+                If Title(window).Contains("|Videos|a|") Then Exit For
+                Press(window, "Down")
+            Next
+            keys("Return", "\|Play Video\|")
+            Run("xdotool", "key --window " & window & " Return")
+            Assert.True(waitFor(Function() Regex.IsMatch(Title(window), "\|Play Video\|[^|]*\|a$"), 15), Title(window))
+            Assert.True(waitFor(Function() Title(window).EndsWith("|"), 15), Title(window))
+            keys("BackSpace", "\|Videos\|a\|")
             ' The longer lists load in full again: the media page still has its last row.
             keys("BackSpace BackSpace", "\|Media\|Videos\|")
             keys("Down", "\|Media\|Pictures\|")

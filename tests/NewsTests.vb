@@ -75,7 +75,7 @@ Public Class NewsTests
     <Fact> Public Sub NewsListsFeedsThenItemsThenOpensAnItemsPageAndBackReturns()
         Dim web = Serve()
         pages("/a.xml") = "<?xml version=""1.0""?><rss version=""2.0""><channel><title>A News</title>" &
-            "<item><title>First story</title><link>" & web & "1.html</link><description>One.</description></item></channel></rss>"
+            "<item><title>First story</title><link>" & web & "1.html</link><description>Its &lt;b&gt;own&lt;/b&gt; text.</description></item></channel></rss>"
         pages("/c.xml") = "<?xml version=""1.0""?><rss version=""2.0""><channel><title>C Empty</title></channel></rss>"
         pages("/1.html") = "<html><body><h1>Story page 1</h1><p>Its text.</p></body></html>"
         Dim rdf = Path.Combine(dir, "b.rdf")
@@ -95,6 +95,10 @@ Public Class NewsTests
             Assert.True(Until("\|News\|- NO NEWS FOUND -\|"), lastTitle)
             Press(window, "BackSpace", "Up", "Up", "Return")
             Assert.True(Until("\|News\|First story *\|"), lastTitle)
+            ' The item's text, with what stands before its first tag.
+            Press(window, "Down")
+            Assert.True(Until("\|News\|Its own text\.\|"), lastTitle)
+            Press(window, "Up")
             Press(window, "Return")
             Assert.True(PageShown("Story page 1", True))
             SyncLock asked
