@@ -356,8 +356,9 @@ Partial Public Class mainform
         Dim UBinpr As Integer
         ' iret is the ID of the shell that runs the batch file. UBinpr is the number of same-named
         ' processes minus one. For example, with two cmd processes running UBinpr is 1, and when
-        ' ours ends UBound drops to 0.
-        className = (Process.GetProcessById(iret)).ProcessName
+        ' ours ends UBound drops to 0. The name is cmdprocess's (under Mono a new process bears its
+        ' starter's name until its program runs).
+        className = IO.Path.GetFileNameWithoutExtension(cmdprocess)
         UBinpr = UBound(Process.GetProcessesByName(className))
         If Not Emulators(Emu).AlsoLaunch = "" Then
             Log("Also Launching: " & ChrW(34) & Replace(LCase(Emulators(Emu).AlsoLaunch), "[apppath]", Application.StartupPath) & ChrW(34))

@@ -184,9 +184,10 @@ Partial Public Class mainform
         AmbMP3 = 0
 
         ' Shell returns the process id of the command interpreter running the batch file. The wait
-        ' below watches that interpreter's name, not the game's.
+        ' below watches that interpreter's name, not the game's: vcpath's, since under Mono a new
+        ' process bears its starter's name until its program runs.
         retCode = Microsoft.VisualBasic.Shell(vcpath & " /c " & ProgramToRun2, AppWinStyle.Hide, False)
-        NewProcessName = Process.GetProcessById(retCode).ProcessName
+        NewProcessName = IO.Path.GetFileNameWithoutExtension(vcpath)
 
         'The following lines add support for scripting a startup sequence.
         If iniReadString("ExternalApplications", "sendkeys_" & Replace(Str(gamelist(selectedgame).Zinc), " ", ""), "") <> "" Then

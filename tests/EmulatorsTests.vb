@@ -88,7 +88,8 @@ Public Class EmulatorsTests
     ' Copies bin/, writes the settings ($ = the folder), runs the program and drives it, then checks the folder.
     ' Steps: "keys"; "=pattern" waits for the window title; "*key=pattern" presses key until the title matches;
     ' "@window|line" waits for the game's window, finds line in the batch file written for it (% = the folder
-    ' with backslashes) and ends the game with Esc.
+    ' with backslashes), sees the program wait and ends the game with Esc.
+    ' "<" opens the left menu (Left until its first row shows: windowed, x 25-150, y 180-210) and points at that row.
     Private Shared Sub Drive(settings As String, prepare As Action(Of String), check As Action(Of String), ParamArray steps As String())
         Dim dir = Copy("Emus", "")
         prepare(dir)
@@ -106,6 +107,13 @@ Public Class EmulatorsTests
                 ElseIf [step].StartsWith("*") Then
                     Dim parts = [step].Substring(1).Split({"="c}, 2)
                     While Not RegularExpressions.Regex.IsMatch(Title(main), parts(1)) AndAlso clock.Elapsed.TotalSeconds < 40 : Press(main, parts(0)) : End While
+                ElseIf [step] = "<" Then
+                    For tries = 1 To 3
+                        If Lit(25, 180, 125, 30) > 0 Then Exit For
+                        Press(main, "Left")
+                    Next
+                    Assert.True(Lit(25, 180, 125, 30) > 0, "left menu")
+                    Run("xdotool", "mousemove --window " & main & " 90 195") : Thread.Sleep(1000)
                 ElseIf [step].StartsWith("@") Then
                     Dim parts = [step].Substring(1).Split("|"c)
                     Dim game As String = Nothing
@@ -113,6 +121,7 @@ Public Class EmulatorsTests
                     Assert.NotNull(game)
                     Assert.Contains(parts(1).Replace("%", dir.Replace("/", "\")), File.ReadAllLines(Path.Combine(dir, "DATA", "runitgame.bat")))
                     Thread.Sleep(1000)
+                    Assert.Contains("|Playing:|", Title(main)) ' the program waits while the game runs
                     Press(game, "Escape")
                 Else
                     Press(main, [step].Split(" "c))
@@ -182,7 +191,7 @@ Public Class EmulatorsTests
                 For Each g In {"alpha", "beta", "gamma"} : File.WriteAllText(Path.Combine(d, "emu", "roms", g & ".smc"), "x") : Next
             End Sub,
             Sub(d) Assert.Equal({"alpha.png", "beta.png", "gamma.png"}, Directory.GetFiles(Path.Combine(d, "emu", "snaps")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f)),
-            "*Return=\|Games\|Super Console\|", "Return", "=\|Super Console Games\|alpha\|", "Left Return", "=\|Create Snaps:", "*Down=\|Yes \(10 Seconds between snaps\)\|", "Return",
+            "*Return=\|Games\|Super Console\|", "Return", "=\|Super Console Games\|alpha\|", "<", "Return", "=\|Create Snaps:", "*Down=\|Yes \(10 Seconds between snaps\)\|", "Return",
             "=^RalveRix\|Creating Snaps:", "=\|Super Console Games\|alpha\|")
     End Sub
 End Class

@@ -50,6 +50,14 @@ Friend Module ProgramRun
         Next
     End Sub
 
+    ''' <summary>The count of bright pixels the screen shows in a rectangle.</summary>
+    Public Function Lit(x As Integer, y As Integer, width As Integer, height As Integer) As Integer
+        Using bmp As New Bitmap(width, height), g = Graphics.FromImage(bmp)
+            g.CopyFromScreen(x, y, 0, 0, bmp.Size)
+            Return Enumerable.Range(0, width * height).Count(Function(i) bmp.GetPixel(i Mod width, i \ width).GetBrightness() > 0.5)
+        End Using
+    End Function
+
     ''' <summary>The window's name without the frame rate (the program's fourth field).</summary>
     Private Function Shown(window As String) As String
         Dim fields = Title(window).Split("|"c).ToList()
@@ -90,7 +98,10 @@ Friend Module ProgramRun
         Return found
     End Function
 
-    ''' <summary>Ends what was started from dir (the program, its cover and log windows, the games) and removes dir.</summary>
+    ''' <summary>
+    ''' Ends what was started from dir (the program, its cover and log windows, the games), removes dir
+    ''' and puts the pointer back in the screen's middle, where the next program finds it.
+    ''' </summary>
     Public Sub EndProgramsIn(dir As String)
         For Each p In Process.GetProcesses()
             Try
@@ -99,5 +110,6 @@ Friend Module ProgramRun
             End Try
         Next
         Run("rm", "-rf """ & dir & """")
+        Run("xdotool", "mousemove 512 384")
     End Sub
 End Module

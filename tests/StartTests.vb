@@ -71,14 +71,6 @@ Public Class StartTests
         Run("xdotool", "mouseup " & button) : Threading.Thread.Sleep(2000)
     End Sub
 
-    ''' <summary>The count of bright pixels the screen shows in a rectangle.</summary>
-    Private Function Lit(x As Integer, y As Integer, width As Integer, height As Integer) As Integer
-        Using bmp As New Bitmap(width, height), g = Graphics.FromImage(bmp)
-            g.CopyFromScreen(x, y, 0, 0, bmp.Size)
-            Return Enumerable.Range(0, width * height).Count(Function(i) bmp.GetPixel(i Mod width, i \ width).GetBrightness() > 0.5)
-        End Using
-    End Function
-
     <Fact> Public Sub HideOSWordsSetItsFlags()
         ' "close" closes the cover at its first tick, so Main returns.
         ResourcesForm.Main({"quick", "close", "nothemes", "sec"})
