@@ -78,8 +78,13 @@ Friend Module ProgramRun
         Return dir
     End Function
 
-    ''' <summary>Starts the copy in dir with the given switches, as its user does.</summary>
+    ''' <summary>
+    ''' Starts the copy in dir with the given switches, as its user does. The pointer goes to the
+    ''' screen's corner, off the lists and the games' windows: Mono's Cursor.Position, which the
+    ''' program reads each frame, can loop on a window that goes away under the pointer.
+    ''' </summary>
     Public Function Start(dir As String, args As String, Optional home As String = Nothing) As Process
+        Run("xdotool", "mousemove 1023 767")
         Dim info As New ProcessStartInfo(Path.Combine(dir, "RalveRix"), "RalveRixTest.exe " & args) With {.UseShellExecute = False, .WorkingDirectory = dir}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         If Display IsNot Nothing Then info.EnvironmentVariables("DISPLAY") = Display
@@ -98,10 +103,7 @@ Friend Module ProgramRun
         Return found
     End Function
 
-    ''' <summary>
-    ''' Ends what was started from dir (the program, its cover and log windows, the games), removes dir
-    ''' and puts the pointer back in the screen's middle, where the next program finds it.
-    ''' </summary>
+    ''' <summary>Ends what was started from dir (the program, its cover and log windows, the games) and removes dir.</summary>
     Public Sub EndProgramsIn(dir As String)
         For Each p In Process.GetProcesses()
             Try
@@ -110,6 +112,5 @@ Friend Module ProgramRun
             End Try
         Next
         Run("rm", "-rf """ & dir & """")
-        Run("xdotool", "mousemove 512 384")
     End Sub
 End Module
