@@ -116,6 +116,18 @@ Public Class MediaTests
                        Press(window, k.Split(" "c))
                        Assert.True(waitFor(Function() Regex.IsMatch(Title(window), titled), 15), Title(window))
                    End Sub
+        ' Left menu: Create Snaps, Play All, Play Randomly; Return on the given row. Its rows leave the window's
+        ' name as it is, so a Down that moves the list's row shows that the Left came while the list was drawn
+        ' in again, and went by: Up, and Left again.
+        Dim menu = Sub(row As Integer)
+                       Dim at = Title(window).Split("|"c)(2)
+                       For tries = 1 To 3
+                           Press(window, "Left", "Down")
+                           If Title(window).Split("|"c)(2) = at Then Exit For
+                           Press(window, "Up")
+                       Next
+                       Press(window, Enumerable.Repeat("Down", row - 2).Concat({"Return"}).ToArray())
+                   End Sub
         Try
             window = StartPage(app)
             Assert.NotNull(window)
@@ -126,11 +138,10 @@ Public Class MediaTests
             keys("Return Down", "\|Pictures\|photo\|")
             keys("BackSpace BackSpace Up", "\|Media\|Videos\|")
             keys("Return Return", "\|Videos\|\[\\\] MORE\|")
-            ' Left menu: Create Snaps, Play All, Play Randomly.
-            keys("Left Down Return", "\|Videos\|")
+            menu(2)
             Assert.True(waitFor(Function() played().Length = 2 AndAlso Title(window).EndsWith("|"), 30), Title(window))
             Assert.Equal({"a", "b"}, played())
-            keys("Left Down Down Return", "\|Videos\|")
+            menu(3)
             Assert.True(waitFor(Function() played().Length >= 4, 30))
             keys("BackSpace", "\|Videos\|[^|]*\|[^|]*\|$")
             Assert.Equal({"a", "b"}, played().Skip(2).Take(2).OrderBy(Function(s) s).ToArray())
@@ -140,10 +151,16 @@ Public Class MediaTests
                 Press(window, "Down")
             Next
             keys("Return", "\|Play Video\|")
-            Run("xdotool", "key --window " & window & " Return")
-            Assert.True(waitFor(Function() Regex.IsMatch(Title(window), "\|Play Video\|[^|]*\|a$"), 15), Title(window))
+            ' Return again if the first went by while the page was drawn in.
+            Dim captioned = False
+            For tries = 1 To 3
+                Run("xdotool", "key --window " & window & " Return")
+                captioned = waitFor(Function() Regex.IsMatch(Title(window), "\|Play Video\|[^|]*\|a$"), 10)
+                If captioned Then Exit For
+            Next
+            Assert.True(captioned, Title(window))
             Assert.True(waitFor(Function() Title(window).EndsWith("|"), 15), Title(window))
-            keys("BackSpace", "\|Videos\|a\|")
+            Reach(window, "BackSpace", "\|Videos\|a\|")
             ' The longer lists load in full again: the media page still has its last row.
             keys("BackSpace BackSpace", "\|Media\|Videos\|")
             keys("Down", "\|Media\|Pictures\|")

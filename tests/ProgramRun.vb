@@ -50,6 +50,18 @@ Friend Module ProgramRun
         Next
     End Sub
 
+    ''' <summary>
+    ''' Presses key until the window's name matches pattern, 8 times at most (a key that comes while a page
+    ''' is drawn in goes by), and asserts that it matches.
+    ''' </summary>
+    Public Sub Reach(window As String, key As String, pattern As String)
+        For tries = 1 To 8
+            If Text.RegularExpressions.Regex.IsMatch(Title(window), pattern) Then Exit For
+            Press(window, key)
+        Next
+        Assert.Matches(pattern, Title(window))
+    End Sub
+
     ''' <summary>The count of bright pixels the screen shows in a rectangle.</summary>
     Public Function Lit(x As Integer, y As Integer, width As Integer, height As Integer) As Integer
         Using bmp As New Bitmap(width, height), g = Graphics.FromImage(bmp)

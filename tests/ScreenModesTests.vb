@@ -33,21 +33,11 @@ Public Class ScreenModesTests
             Dim window = StartPage(app)
             Assert.NotNull(window)
             Dim log = Function() File.ReadAllText(Path.Combine(dir, "LOG", "log.txt"))
-            ' page|item of the window's name; key is pressed until it shows item, each time given 10 s to
-            ' move (a key can go by unseen while a list is drawn in).
+            ' page|item of the window's name.
             Dim shown = Function() String.Join("|", Title(window).Split("|"c).Skip(1).Take(2))
-            Dim reach = Sub(key As String, item As String)
-                            For tries = 1 To 8
-                                If shown().EndsWith("|" & item) Then Exit For
-                                Dim before = shown()
-                                Press(window, key)
-                                Until(Function() shown() <> before, 10)
-                            Next
-                            Assert.EndsWith("|" & item, shown())
-                        End Sub
-            reach("Down", "More Games & Programs")
-            reach("Return", "Themes")
-            reach("Down", "StartScreenSaver")
+            Reach(window, "Down", "^RalveRix\|[^|]*\|More Games & Programs\|")
+            Reach(window, "Return", "^RalveRix\|[^|]*\|Themes\|")
+            Reach(window, "Down", "^RalveRix\|[^|]*\|StartScreenSaver\|")
             For tries = 1 To 3
                 If log().Contains("Starting Attract Mode") Then Exit For
                 Press(window, "Return")
