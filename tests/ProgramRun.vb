@@ -52,12 +52,17 @@ Friend Module ProgramRun
 
     ''' <summary>
     ''' Presses key until the window's name matches pattern, 8 times at most (a key that comes while a page
-    ''' is drawn in goes by), and asserts that it matches.
+    ''' is drawn in goes by), and asserts that it matches. A busy program acts on a key late, so each key
+    ''' gets 10 s more to move the name before the next.
     ''' </summary>
     Public Sub Reach(window As String, key As String, pattern As String)
         For tries = 1 To 8
             If Text.RegularExpressions.Regex.IsMatch(Title(window), pattern) Then Exit For
+            Dim before = Shown(window), clock = Stopwatch.StartNew()
             Press(window, key)
+            While Shown(window) = before AndAlso clock.Elapsed.TotalSeconds < 18
+                Threading.Thread.Sleep(500)
+            End While
         Next
         Assert.Matches(pattern, Title(window))
     End Sub
