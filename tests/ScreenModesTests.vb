@@ -25,7 +25,9 @@ Public Class ScreenModesTests
     <Fact> Public Sub ScreenSaverRowPlaysTheAttractVideoUntilAKey()
         Dim dir = MameTests.Setup("", "pacman|pacman.c||Pac-Man|1980|Namco|vertical|288|joy4way|good")
         Dim attract = Directory.CreateDirectory(Path.Combine(dir, "attract")).FullName
-        File.WriteAllText(Path.Combine(dir, "DATA", "gamelist.txt"), "pacman|Pac-Man|Namco|1980|True|Maze|True|V|288|224||||2P alt|0|False|False|joy4way" & vbCrLf & "FFFF" & vbCrLf)
+        ' The demo game is drawn from 12000 slots in 35001 tries: with one game in the list no game is found
+        ' one time in twenty, and attract mode ends at once; six make that one in some forty million.
+        File.WriteAllText(Path.Combine(dir, "DATA", "gamelist.txt"), String.Join(vbCrLf, {"pacman", "puckman", "pacmanf", "pacplus", "mspacman", "hangly"}.Select(Function(rom) rom & "|Pac-Man|Namco|1980|True|Maze|True|V|288|224||||2P alt|0|False|False|joy4way")) & vbCrLf & "FFFF" & vbCrLf)
         MediaTests.WriteAvi(Path.Combine(attract, "demo.avi"), 60)
         File.AppendAllText(Path.Combine(dir, "RalveRix.ini"), Join({"AttractVideosEnabled=True", "AttractVideosPath=" & attract, "AttractVideosRatio=-1", ""}, vbCrLf))
         Dim app = Start(dir, "-quick")
