@@ -239,8 +239,10 @@ Partial Public Class mainform
         Dim pid As Integer
         ' Shell returns the id of the command shell, not of the emulator, so gamepid holds the
         ' shell's process name and the loop below watches how many processes of that name exist.
+        ' The name is ehshell's (under Mono a new process bears its starter's name until its
+        ' program runs).
         pid = Shell(ehshell & " /c " & command, AppWinStyle.MaximizedFocus, False, -1)
-        Dim gamepid = Process.GetProcessById(pid).ProcessName
+        Dim gamepid = IO.Path.GetFileNameWithoutExtension(ehshell)
 
         Sleep(200)
         Dim processcnt As Integer = 1

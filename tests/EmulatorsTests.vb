@@ -88,7 +88,7 @@ Public Class EmulatorsTests
     ' Copies bin/, writes the settings ($ = the folder), runs the program and drives it, then checks the folder.
     ' Steps: "keys"; "=pattern" waits for the window title; "*key=pattern" presses key until the title matches;
     ' "@window|line" waits for the game's window, finds line in the batch file written for it (% = the folder
-    ' with backslashes), sees the program wait and ends the game with Esc.
+    ' with backslashes), sees the program wait (at once and 5 s later) and ends the game with Esc.
     ' "<" opens the left menu (Left until its first row shows: windowed, x 25-150, y 180-210) and points at that row.
     Private Shared Sub Drive(settings As String, prepare As Action(Of String), check As Action(Of String), ParamArray steps As String())
         Dim dir = Copy("Emus", "")
@@ -121,7 +121,9 @@ Public Class EmulatorsTests
                     Assert.NotNull(game)
                     Assert.Contains(parts(1).Replace("%", dir.Replace("/", "\")), File.ReadAllLines(Path.Combine(dir, "DATA", "runitgame.bat")))
                     Thread.Sleep(1000)
-                    Assert.Contains("|Playing:|", Title(main)) ' the program waits while the game runs
+                    Assert.Contains("|Playing:|", Title(main)) ' the program waits while the game runs,
+                    Thread.Sleep(5000)
+                    Assert.Contains("|Playing:|", Title(main)) ' and still does once its wait for the game has begun
                     Press(game, "Escape")
                 Else
                     Press(main, [step].Split(" "c))
