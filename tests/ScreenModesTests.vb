@@ -100,7 +100,7 @@ Public Class ScreenModesTests
         Dim ini As New IniReader(settings)
 
         ' A screen of its own.
-        Dim xvfb = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim xvfb = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp -noreset") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Display = ":" & xvfb.StandardOutput.ReadLine().Trim()
         Dim app = Start(dir, "-quick")
         Try
