@@ -67,11 +67,13 @@ Partial Public Class mainform
                 ' CreateText replaces any existing file with this name.
                 Dim sw As System.IO.StreamWriter = _
                 System.IO.File.CreateText(Application.StartupPath & "\DATA\gamelist.txt")
+                Dim lastslot As Integer = Math.Min(UBound(gamelist, 1), UBound(gamelistmemory, 1))
+                Try
 
 
                 ' Each pass writes three consecutive entries (1, 2, 3, then 4, 5, 6), so the end
                 ' condition is checked only once every three rows.
-                Do While gamelistmemory(writeme).RomName <> "" AndAlso writeme <= UBound(gamelist, 1)
+                Do While writeme <= lastslot AndAlso gamelistmemory(writeme).RomName <> ""
                     With gamelistmemory(writeme)
 
                         ' There are 18 pipe-separated fields per row. Whatever reads this file
@@ -97,6 +99,7 @@ Partial Public Class mainform
                         (.Control))
                     End With
 
+                    If writeme + 1 <= lastslot AndAlso gamelistmemory(writeme + 1).RomName <> "" Then
                     With gamelistmemory(writeme + 1)
                         sw.WriteLine( _
                         .RomName & "|" & _
@@ -118,7 +121,9 @@ Partial Public Class mainform
                         (.Cocktail) & "|" & _
                         (.Control))
                     End With
+                    End If
 
+                    If writeme + 2 <= lastslot AndAlso gamelistmemory(writeme + 2).RomName <> "" Then
                     With gamelistmemory(writeme + 2)
                         sw.WriteLine( _
                         .RomName & "|" & _
@@ -140,6 +145,7 @@ Partial Public Class mainform
                         (.Cocktail) & "|" & _
                         (.Control))
                     End With
+                    End If
 
                     writeme = writeme + 3
                 Loop
@@ -150,7 +156,9 @@ Partial Public Class mainform
                 sw.WriteLine("FFFF")
                 ' FFFF marks the end of the rows.
                 sw.Flush()
+                Finally
                 sw.Close()
+                End Try
 
                 ' Two 100 ms pauses, with pending window messages handled between them.
                 System.Windows.Forms.Application.DoEvents()
