@@ -38,6 +38,7 @@ Partial Public Class mainform
                     surfacevideos(int) = Nothing
                 Next int
                 surfacebak.Dispose()
+                savesurfacebak.Dispose()
                 surfacecp.Dispose()
                 surfacegameexlogo.Dispose()
                 startsurfacebak.Dispose()
@@ -56,6 +57,7 @@ Partial Public Class mainform
                 surfacetopmid.Dispose()
                 surfaceintrologo.Dispose()
                 surfaceunselected.Dispose()
+                surfacemenufont.Dispose()
                 surfacegamefont.Dispose()
                 surfacegamefontstandard.Dispose()
                 surfaceblackgamefont.Dispose()
@@ -488,6 +490,9 @@ Partial Public Class mainform
                 End If
 
                 description.Clear()
+                gTemp.Dispose()
+                bmpTemp.Dispose()
+                imgForeground.Dispose()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "videobak.png") Then
                     imgForeground = BitmapFromFile(Application.StartupPath & themedir & "videobak.png")
                 Else
@@ -531,6 +536,9 @@ Partial Public Class mainform
                 End If
 
                 description.Clear()
+                gTemp.Dispose()
+                bmpTemp.Dispose()
+                imgForeground.Dispose()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "jukeboxbak.png") Then
                     imgForeground = BitmapFromFile(Application.StartupPath & themedir & "jukeboxbak.png")
                 Else
@@ -576,6 +584,9 @@ Partial Public Class mainform
                 End If
 
                 description.Clear()
+                gTemp.Dispose()
+                bmpTemp.Dispose()
+                imgForeground.Dispose()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "radiobak.png") Then
                     imgForeground = BitmapFromFile(Application.StartupPath & themedir & "radiobak.png")
                 Else
@@ -620,6 +631,9 @@ Partial Public Class mainform
                 End If
 
                 description.Clear()
+                gTemp.Dispose()
+                bmpTemp.Dispose()
+                imgForeground.Dispose()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "picturesbak.png") Then
                     imgForeground = BitmapFromFile(Application.StartupPath & themedir & "picturesbak.png")
                 Else
@@ -663,6 +677,9 @@ Partial Public Class mainform
                 End If
 
                 description.Clear()
+                gTemp.Dispose()
+                bmpTemp.Dispose()
+                imgForeground.Dispose()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "emubak.png") Then
                     imgForeground = BitmapFromFile(Application.StartupPath & themedir & "emubak.png")
                 Else
@@ -706,6 +723,9 @@ Partial Public Class mainform
                 End If
 
                 description.Clear()
+                gTemp.Dispose()
+                bmpTemp.Dispose()
+                imgForeground.Dispose()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "startbak.png") Then
                     imgForeground = BitmapFromFile(Application.StartupPath & themedir & "startbak.png")
                 Else
@@ -749,6 +769,9 @@ Partial Public Class mainform
                 End If
 
                 description.Clear()
+                gTemp.Dispose()
+                bmpTemp.Dispose()
+                imgForeground.Dispose()
                 If System.IO.File.Exists(Application.StartupPath & themedir & "daphnebak.png") Then
                     imgForeground = BitmapFromFile(Application.StartupPath & themedir & "daphnebak.png")
                 Else
@@ -807,6 +830,8 @@ Partial Public Class mainform
             videosurfacebak.SetColorKey(ColorKeyFlags.SourceDraw, ck)
             jukesurfacebak.SetColorKey(ColorKeyFlags.SourceDraw, ck)
             daphsurfacebak.SetColorKey(ColorKeyFlags.SourceDraw, ck)
+            Radiosurfacebak.SetColorKey(ColorKeyFlags.SourceDraw, ck)
+            picsurfacebak.SetColorKey(ColorKeyFlags.SourceDraw, ck)
         End If
         ' The back buffer gets the same colour key as the theme surfaces.
         back.SetColorKey(ColorKeyFlags.SourceDraw, ck)
