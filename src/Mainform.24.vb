@@ -127,6 +127,7 @@ Partial Public Class mainform
 
                         Exit Sub
                     End If
+                End If
                     ltstart += 1
                     If ArcadeMode = False OrElse ArcadeMode = True AndAlso UseLargeFonts = True Then
                         ' Row step example: FontSizeExtra 2 and FontMultiply 1 give 24 pixels.
@@ -136,7 +137,6 @@ Partial Public Class mainform
                     End If
 
 
-                End If
             Loop
         End If
     End Sub
