@@ -137,13 +137,17 @@ Public Class ResourcesForm
                 End If
                 Dim objResponse As System.Net.WebResponse = objRequest.GetResponse
                 Dim fileDate As Date
-                If TypeOf objResponse Is System.Net.HttpWebResponse Then
-                    fileDate = CType(objResponse, System.Net.HttpWebResponse).LastModified
-                End If
-                Dim stream As System.IO.Stream = objResponse.GetResponseStream()
-                Dim tempBinaryReader As New System.IO.BinaryReader(stream)
-                Dim tempByteArray() As Byte = tempBinaryReader.ReadBytes(20971520)
-                objResponse.Close()
+                Dim tempByteArray() As Byte = Nothing
+                Try
+                    If TypeOf objResponse Is System.Net.HttpWebResponse Then
+                        fileDate = CType(objResponse, System.Net.HttpWebResponse).LastModified
+                    End If
+                    Dim stream As System.IO.Stream = objResponse.GetResponseStream()
+                    Dim tempBinaryReader As New System.IO.BinaryReader(stream)
+                    tempByteArray = tempBinaryReader.ReadBytes(20971520)
+                Finally
+                    objResponse.Close()
+                End Try
                 If Not System.IO.Directory.Exists(Application.StartupPath & "\DATA\AutoUpdate") Then
                     System.IO.Directory.CreateDirectory(Application.StartupPath & "\DATA\AutoUpdate")
                 End If
@@ -179,8 +183,16 @@ Public Class ResourcesForm
                     Me.Close()
                 Catch
                 End Try
-            Catch
+            Catch ex As Exception
+                Timer1.Stop()
                 HideOSModule.ShowTaskBar()
+                MessageBox.Show(Me, "Auto update could not be completed: " & ex.Message, "RalveRix")
+                Try
+                    If UBound(System.Diagnostics.Process.GetProcessesByName("ralverix")) < 0 Then
+                        Shell("""" & Application.StartupPath & "\ralverix.exe"" -quick", AppWinStyle.NormalFocus)
+                    End If
+                Catch
+                End Try
                 Try
                     Me.Focus()
                     Me.Enabled = True ' Mono ignores Close on a disabled form
