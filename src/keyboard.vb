@@ -139,8 +139,8 @@ Public Class keyboard
         if GameListType = 400 And IsKeyPressed("prevtrack") then KeyPressed = "LEFT"
         If IsKeyPressed("s") or IsKeyPressed("nexttrack") Then Songchange = 1
         if GameListType = 400 And isKeyPressed("nexttrack") Then KeyPressed = "RIGHT"
-        If IsKeyPressed("leftalt") and IsKeyPressed("d1") Then KeyPressed = "RECORD" 
-        If IsKeyPressed("leftalt") and IsKeyPressed("d1") Then KeyPressed = "MENU"
+        If IsKeyPressed("leftalt") and IsKeyPressed("d1") And Not IsKeyPressed("leftcontrol") Then KeyPressed = "RECORD" 
+        If IsKeyPressed("leftalt") and IsKeyPressed("d1") And Not IsKeyPressed("leftcontrol") Then KeyPressed = "MENU"
         If IsKeyPressed("leftalt") and IsKeyPressed("return") Then KeyPressed = "MENU"
         ' Ctrl alone gives "1" only when no other command matched this poll.
         if KeyPressed = "" And IsKeyPressed("leftcontrol") Then KeyPressed = "1"
@@ -154,7 +154,7 @@ Public Class keyboard
                 If IsKeyPressed("d7") And (IsKeyPressed("left") Or IsKeyPressed("arrowleft") or IsKeyPressed("leftarrow") or IsKeyPressed("numpad4")) Then KeyPressed = "ALPHAPAGEUP"
                 If IsKeyPressed("d7") And (IsKeyPressed("right") Or IsKeyPressed("arrowright") or IsKeyPressed("rightarrow") or IsKeyPressed("numpad6")) Then KeyPressed = "ALPHAPAGEDOWN"
             End If
-            If (IsKeyPressed("h") Or IsKeyPressed("l")) And (IsKeyPressed("arrowup") Or IsKeyPressed("uparrow") or IsKeyPressed("numpad8")) then KeyPressed = "VOLUP"
+            If (IsKeyPressed("h") Or IsKeyPressed("l")) And (IsKeyPressed("up") Or IsKeyPressed("arrowup") Or IsKeyPressed("uparrow") or IsKeyPressed("numpad8")) then KeyPressed = "VOLUP"
             If (IsKeyPressed("h") Or IsKeyPressed("l")) And (IsKeyPressed("down") Or IsKeyPressed("arrowdown") or IsKeyPressed("downarrow") or IsKeyPressed("numpad2")) then KeyPressed = "VOLDOWN"
             If IsKeyPressed("d7") And (IsKeyPressed("h") Or IsKeyPressed("l")) then KeyPressed = "HOME"
             If IsKeyPressed("d7") And IsKeyPressed("d9") Then KeyPressed = "HOME"
@@ -343,7 +343,7 @@ Public Class keyboard
         Dim i As Integer
         IsKeyPressedCode = false
         ' An empty pressed-key array means no key is down.
-        If UBound(state) = -1 Then Return False
+        If state Is Nothing OrElse UBound(state) = -1 Then Return False
         For i = 0 To UBound(state)
             If state(i) = keytocheck Then IsKeyPressedCode = True
         Next i
@@ -353,7 +353,7 @@ Public Class keyboard
     Public Function IsKeyPressed(ByVal keytocheck As String) As Boolean
         Dim i As Integer
         IsKeyPressed = false
-        If UBound(state) = -1 Then Return False
+        If state Is Nothing OrElse UBound(state) = -1 Then Return False
         For i = 0 To UBound(state)
             ' The key's enum name is compared without case, so callers pass names such as
             ' "numpad2".
@@ -364,7 +364,7 @@ Public Class keyboard
     Public Function GetFirstKey() As String
         ' Empty string when no key is down. Otherwise the first entry of the pressed-key array,
         ' lower-cased.
-        If UBound(state) = -1 Then Return ""
+        If state Is Nothing OrElse UBound(state) = -1 Then Return ""
         Return LCase(state(0).ToString)
     End Function
 

@@ -133,8 +133,8 @@ Public Class InputDevicesTests
                         kb.ProcessInput()
                         Return status
                     End Function
-        Dim combos = {"Down", "NumPad8", "Left", "Return", "Back", "BrowserBack", "Space", "ControlKey Up", "PageDown", "Menu Down", "Menu Return", "ControlKey"}
-        Assert.Equal({"DOWN", "UP", "LEFT", "ENTER", "BACK", "BACK", "BACK", "PAGEUP", "PAGEDOWN", "VOLDOWN", "MENU", "1"}, combos.Select(press))
+        Dim combos = {"Down", "NumPad8", "Left", "Return", "Back", "BrowserBack", "Space", "ControlKey Up", "PageDown", "Menu Down", "Menu Return", "Menu D1", "ControlKey Menu D1", "ControlKey"}
+        Assert.Equal({"DOWN", "UP", "LEFT", "ENTER", "BACK", "BACK", "BACK", "PAGEUP", "PAGEDOWN", "VOLDOWN", "MENU", "MENU", "INFO", "1"}, combos.Select(press))
 
         ' Letters and phone-pad digits jump to the first game of that letter in a game list.
         gamestage = 5 : GameListType = 20
