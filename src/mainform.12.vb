@@ -253,13 +253,13 @@ Partial Public Class mainform
                 isMNG = False
                 If BassLib2.Bass.BASS_ChannelIsActive(gamemp3stream) <> BassLib2.Bass.PlayingMode.Stopped Then
                     BassLib2.Bass.BASS_ChannelStop(gamemp3stream)
-                    Try
-
-                        BassLib2.Bass.BASS_StreamFree(gamemp3stream)
-                    Catch ex As Exception
-
-                    End Try
                 End If
+                Try
+
+                    BassLib2.Bass.BASS_StreamFree(gamemp3stream)
+                Catch ex As Exception
+
+                End Try
 
                 ' For these lists, if tmpgamelist is the same set or its parent, the LCD shows
                 ' tmpgamelist's name instead of the row's.
@@ -888,17 +888,20 @@ bactosnaps:
 
                                     Dim read As Integer
 
-                                    ' A single Read call of up to 999999 bytes is made, and the
-                                    ' file gets exactly the count that call returned.
-                                    read = readzip.Read(buffer, 0, 999999)
+                                    ' Read calls of up to 999999 bytes are repeated until one
+                                    ' returns nothing, and each count returned is written.
                                     Dim fs As New IO.FileStream(snapfilename, IO.FileMode.Create)
-
-                                    fs.Write(buffer, 0, read)
+                                    read = readzip.Read(buffer, 0, 999999)
+                                    Do While read > 0
+                                        fs.Write(buffer, 0, read)
+                                        read = readzip.Read(buffer, 0, 999999)
+                                    Loop
                                     fs.Close()
                                 End If
                             Catch ex As Exception
-
+                                snapfilename = ""
                             End Try
+                            readzip.Close()
                         Catch ex As Exception
                         End Try
 
@@ -1211,6 +1214,13 @@ baknormal1:
                                                                 hdc = back.GetDc()
                                                                 OpenVideo(snapfilename, hdc, AVIAudio)
                                                                 back.ReleaseDc(hdc)
+                                                                BassLib2.Bass.BASS_ChannelStop(gamemp3stream)
+                                                                Try
+
+                                                                    BassLib2.Bass.BASS_StreamFree(gamemp3stream)
+                                                                Catch ex As Exception
+
+                                                                End Try
                                                                 If AVIAudio = True Then
                                                                     Try
 
