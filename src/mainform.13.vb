@@ -219,7 +219,7 @@ Partial Public Class mainform
             ' A V2 theme replaces the tier font, but it keeps the tier's rowheight and spacediff.
             font = New Font(fontfamily, ThemePositions.TitleFontSize, FontStyle.Bold, GraphicsUnit.Pixel)
 
-            If ThemePositions.TitleFontSize < 59 Then
+            If ThemePositions.TitleFontSize < 59 AndAlso (rowheight + 2) * 8 <= 996 Then
                 vBmp = New Bitmap(800, 996)
             Else
                 vBmp = New Bitmap(1152, 1516)
@@ -461,6 +461,15 @@ Partial Public Class mainform
         Catch
 
         End Try
+
+        gr.Dispose()
+        vBmp.Dispose()
+        font.Dispose()
+        fontfamily.Dispose()
+        foreBrush.Dispose()
+        backBrush.Dispose()
+        myBrush.Dispose()
+        myFontFormat.Dispose()
     End Sub
 
 #End Region
