@@ -99,6 +99,8 @@ Partial Public Class mainform
         ' stops the method here, so callers must handle it.
         If fontarrayerror = True Then
             Log("Error: Font " & GameFont & " does not exist")
+            MyDraw.Dispose()
+            back.ReleaseDc(MyDC)
             Err.Raise(2)
         End If
 
@@ -235,6 +237,14 @@ Partial Public Class mainform
         ' the glyphs.
         surfacemenufont.SetColorKey(ColorKeyFlags.SourceDraw, ck)
 
+        f.Dispose()
+        myarraybox.Dispose()
+        mysolidarray.Dispose()
+        mysolidblack.Dispose()
+        myoutline.Dispose()
+        myfontname.Dispose()
+        mygamefont.Dispose()
+
     End Sub
 
     Sub CreateGameFontFaded()
@@ -320,9 +330,10 @@ Partial Public Class mainform
 
         If iniReadString("GENERAL", "TextColor", "") <> "" Then
             If iniReadInteger("GENERAL", "TextColor", -1) <> -1 Then
-                ' The constants add up to subtracting 0x55000000, so the faded text keeps the
-                ' setting's colour with its alpha lowered by 85; 0xFF000000 becomes 0xAA000000.
-                mysolid4 = New SolidBrush(Color.FromArgb(16777216 + iniReadInteger("GENERAL", "TextColor", -1) - 1442840576))
+                ' The faded text keeps the setting's colour with its alpha lowered by 85, but not
+                ' below 0; 0xFF000000 becomes 0xAA000000.
+                Dim fadedtextcolor As Color = Color.FromArgb(iniReadInteger("GENERAL", "TextColor", -1))
+                mysolid4 = New SolidBrush(Color.FromArgb(Math.Max(0, CInt(fadedtextcolor.A) - 85), fadedtextcolor))
                 If Use16BitColour = False Then
                     mysolidarray = New SolidBrush(Color.FromArgb(1, 1, 1))
                     ck.ColorSpaceHighValue = Color.FromArgb(1, 1, 1).ToArgb()
