@@ -157,6 +157,7 @@ Partial Public Class mainform
                             Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).RomName & ".ico", 1, 0, 0, &H10)
                             bm = System.Drawing.Bitmap.FromHicon(icn)
                             grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                            bm.Dispose()
                             ' Each handle is released once drawn, so up to 7,000 icon handles do
                             ' not pile up.
                             DestroyIcon(icn)
@@ -168,6 +169,7 @@ Partial Public Class mainform
                                     Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).CloneOf & ".ico", 1, 0, 0, &H10)
                                     bm = System.Drawing.Bitmap.FromHicon(icn)
                                     grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                    bm.Dispose()
                                     DestroyIcon(icn)
                                 End If
                             End If
@@ -196,7 +198,11 @@ Partial Public Class mainform
                 SurfaceICONS = New Surface(bmp1, description, draw)
                 ' The file is written only if this block found at least one icon. A block with no
                 ' icons still gets a surface but no file, and a later reload skips it.
-                If imageexists = True Then bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                If imageexists = True Then
+                    bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS.bmp") Then
+                    File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS.bmp")
+                End If
                 SurfaceICONS.SetColorKey(ColorKeyFlags.SourceDraw, ck)
             End If
 
@@ -223,6 +229,7 @@ Partial Public Class mainform
                                 Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).RomName & ".ico", 1, 0, 0, &H10)
                                 bm = System.Drawing.Bitmap.FromHicon(icn)
                                 grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                bm.Dispose()
                                 DestroyIcon(icn)
                             End If
                         ElseIf gamelistmemory(i).CloneOf <> "" Then
@@ -233,6 +240,7 @@ Partial Public Class mainform
                                     Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).CloneOf & ".ico", 1, 0, 0, &H10)
                                     bm = System.Drawing.Bitmap.FromHicon(icn)
                                     grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                    bm.Dispose()
                                     DestroyIcon(icn)
                                 End If
                             End If
@@ -253,7 +261,11 @@ Partial Public Class mainform
             Next i
             If UseCached = False Then
                 SurfaceICONS1 = New Surface(bmp1, description, draw)
-                If imageexists = True Then bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS1.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                If imageexists = True Then
+                    bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS1.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS1.bmp") Then
+                    File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS1.bmp")
+                End If
                 SurfaceICONS1.SetColorKey(ColorKeyFlags.SourceDraw, ck)
             End If
 
@@ -278,6 +290,7 @@ Partial Public Class mainform
                                 Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).RomName & ".ico", 1, 0, 0, &H10)
                                 bm = System.Drawing.Bitmap.FromHicon(icn)
                                 grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                bm.Dispose()
                                 DestroyIcon(icn)
                             End If
                         ElseIf gamelistmemory(i).CloneOf <> "" Then
@@ -288,6 +301,7 @@ Partial Public Class mainform
                                     Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).CloneOf & ".ico", 1, 0, 0, &H10)
                                     bm = System.Drawing.Bitmap.FromHicon(icn)
                                     grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                    bm.Dispose()
                                     DestroyIcon(icn)
                                 End If
                             End If
@@ -308,7 +322,11 @@ Partial Public Class mainform
             Next i
             If UseCached = False Then
                 SurfaceICONS2 = New Surface(bmp1, description, draw)
-                If imageexists = True Then bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS2.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                If imageexists = True Then
+                    bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS2.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS2.bmp") Then
+                    File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS2.bmp")
+                End If
                 SurfaceICONS2.SetColorKey(ColorKeyFlags.SourceDraw, ck)
             End If
 
@@ -335,6 +353,7 @@ Partial Public Class mainform
                                 Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).RomName & ".ico", 1, 0, 0, &H10)
                                 bm = System.Drawing.Bitmap.FromHicon(icn)
                                 grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                bm.Dispose()
                                 DestroyIcon(icn)
                             End If
                         ElseIf gamelistmemory(i).CloneOf <> "" Then
@@ -345,6 +364,7 @@ Partial Public Class mainform
                                     Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).CloneOf & ".ico", 1, 0, 0, &H10)
                                     bm = System.Drawing.Bitmap.FromHicon(icn)
                                     grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                    bm.Dispose()
                                     DestroyIcon(icn)
                                 End If
                             End If
@@ -365,7 +385,11 @@ Partial Public Class mainform
             Next i
             If UseCached = False Then
                 SurfaceICONS3 = New Surface(bmp1, description, draw)
-                If imageexists = True Then bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS3.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                If imageexists = True Then
+                    bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS3.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS3.bmp") Then
+                    File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS3.bmp")
+                End If
                 SurfaceICONS3.SetColorKey(ColorKeyFlags.SourceDraw, ck)
             End If
 
@@ -390,6 +414,7 @@ Partial Public Class mainform
                                 Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).RomName & ".ico", 1, 0, 0, &H10)
                                 bm = System.Drawing.Bitmap.FromHicon(icn)
                                 grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                bm.Dispose()
                                 DestroyIcon(icn)
                             End If
                         ElseIf gamelistmemory(i).CloneOf <> "" Then
@@ -400,6 +425,7 @@ Partial Public Class mainform
                                     Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).CloneOf & ".ico", 1, 0, 0, &H10)
                                     bm = System.Drawing.Bitmap.FromHicon(icn)
                                     grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                    bm.Dispose()
                                     DestroyIcon(icn)
                                 End If
                             End If
@@ -418,13 +444,17 @@ Partial Public Class mainform
                     count1 = 0
                 End If
             Next i
-            ' Sheets 4 to 6 are built only when the list's upper bound goes past the first index
+            ' Sheets 4 to 6 are built only when the list's upper bound reaches the first index
             ' of their block, while sheets 0 to 3 are always built on a rebuild, even if empty.
             ' When skipped, the surface field keeps its earlier value.
-            If UBound(gamelistmemory) > 4001 Then
+            If UBound(gamelistmemory) >= 4001 Then
                 If UseCached = False Then
                     SurfaceICONS4 = New Surface(bmp1, description, draw)
-                    If imageexists = True Then bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS4.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                    If imageexists = True Then
+                        bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS4.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                    ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS4.bmp") Then
+                        File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS4.bmp")
+                    End If
                     SurfaceICONS4.SetColorKey(ColorKeyFlags.SourceDraw, ck)
                 End If
             End If
@@ -450,6 +480,7 @@ Partial Public Class mainform
                                 Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).RomName & ".ico", 1, 0, 0, &H10)
                                 bm = System.Drawing.Bitmap.FromHicon(icn)
                                 grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                bm.Dispose()
                                 DestroyIcon(icn)
                             End If
                         ElseIf gamelistmemory(i).CloneOf <> "" Then
@@ -460,6 +491,7 @@ Partial Public Class mainform
                                     Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).CloneOf & ".ico", 1, 0, 0, &H10)
                                     bm = System.Drawing.Bitmap.FromHicon(icn)
                                     grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                    bm.Dispose()
                                     DestroyIcon(icn)
                                 End If
                             End If
@@ -478,10 +510,14 @@ Partial Public Class mainform
                     count1 = 0
                 End If
             Next i
-            If UBound(gamelistmemory) > 5001 Then
+            If UBound(gamelistmemory) >= 5001 Then
                 If UseCached = False Then
                     SurfaceICONS5 = New Surface(bmp1, description, draw)
-                    If imageexists = True Then bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS5.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                    If imageexists = True Then
+                        bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS5.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                    ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS5.bmp") Then
+                        File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS5.bmp")
+                    End If
                     SurfaceICONS5.SetColorKey(ColorKeyFlags.SourceDraw, ck)
                 End If
             End If
@@ -507,6 +543,7 @@ Partial Public Class mainform
                                 Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).RomName & ".ico", 1, 0, 0, &H10)
                                 bm = System.Drawing.Bitmap.FromHicon(icn)
                                 grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                bm.Dispose()
                                 DestroyIcon(icn)
                             End If
                         ElseIf gamelistmemory(i).CloneOf <> "" Then
@@ -517,6 +554,7 @@ Partial Public Class mainform
                                     Dim icn As IntPtr = LoadImage(0, ICONPath & "\" & gamelistmemory(i).CloneOf & ".ico", 1, 0, 0, &H10)
                                     bm = System.Drawing.Bitmap.FromHicon(icn)
                                     grf1.DrawImage(bm, xcount * 32, ycount * 32, 32, 32)
+                                    bm.Dispose()
                                     DestroyIcon(icn)
                                 End If
                             End If
@@ -536,9 +574,13 @@ Partial Public Class mainform
                 End If
             Next i
             If UseCached = False Then
-                If UBound(gamelistmemory) > 6001 Then
+                If UBound(gamelistmemory) >= 6001 Then
                     SurfaceICONS6 = New Surface(bmp1, description, draw)
-                    If imageexists = True Then bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS6.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                    If imageexists = True Then
+                        bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS6.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
+                    ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS6.bmp") Then
+                        File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS6.bmp")
+                    End If
                     SurfaceICONS6.SetColorKey(ColorKeyFlags.SourceDraw, ck)
                 End If
             End If
