@@ -23,8 +23,8 @@ Partial Public Class mainform
         MyDraw = Graphics.FromHdc(MyDC)
         ' In 16-bit mode the background is filled black, and the text brush stays off pure black
         ' so it differs from that fill.
-        If Use16BitColour Then AB = New SolidBrush(Color.FromArgb(11, 11, 11))
-        If DialogTextWhite Then AB = New SolidBrush(Color.FromArgb(255, 255, 255, 255))
+        If Use16BitColour Then AB.Dispose() : AB = New SolidBrush(Color.FromArgb(11, 11, 11))
+        If DialogTextWhite Then AB.Dispose() : AB = New SolidBrush(Color.FromArgb(255, 255, 255, 255))
         Dim fn As String = titletext
         Dim MyFontFamily As New FontFamily(GameFont)
         'SizeF.width= maximum width of the text rectangle. 
@@ -42,9 +42,9 @@ Partial Public Class mainform
         If myfont Is Nothing Then myfont = New Font(MyFontFamily, 18, FontStyle.Bold, GraphicsUnit.Pixel)
         ' Later thresholds replace earlier fonts, so the highest one passed sets the size (22, 24
         ' or 30 px).
-        If FontSizeExtra > 0 Then myfont = New Font(MyFontFamily, 22, FontStyle.Bold, GraphicsUnit.Pixel)
-        If FontSizeExtra > 5 Then myfont = New Font(MyFontFamily, 24, FontStyle.Bold, GraphicsUnit.Pixel)
-        If FontSizeExtra > 14 Then myfont = New Font(MyFontFamily, 30, FontStyle.Bold, GraphicsUnit.Pixel) 'large launchbox bug fix
+        If FontSizeExtra > 0 Then myfont.Dispose() : myfont = New Font(MyFontFamily, 22, FontStyle.Bold, GraphicsUnit.Pixel)
+        If FontSizeExtra > 5 Then myfont.Dispose() : myfont = New Font(MyFontFamily, 24, FontStyle.Bold, GraphicsUnit.Pixel)
+        If FontSizeExtra > 14 Then myfont.Dispose() : myfont = New Font(MyFontFamily, 30, FontStyle.Bold, GraphicsUnit.Pixel) 'large launchbox bug fix
         SetAntiAlias(MyDraw)
         Dim g1 As String = "MMMMMM"
         'max size control will take up to draw text...not actual measure of text  
@@ -59,13 +59,14 @@ Partial Public Class mainform
         tmpbmp2 = New System.Drawing.Bitmap(740, 600)
         MG2 = Graphics.FromImage(tmpbmp2)
         Dim oBrush As New SolidBrush(Color.FromArgb(180, 180, 180))
-        If Use16BitColour Then oBrush = New SolidBrush(Color.FromArgb(0, 0, 0))
+        If Use16BitColour Then oBrush.Dispose() : oBrush = New SolidBrush(Color.FromArgb(0, 0, 0))
         Dim DestinationArea As Rectangle
         DestinationArea.X = 0
         DestinationArea.Y = 0
         DestinationArea.Width = tmpbmp2.Width
         DestinationArea.Height = tmpbmp2.Height
         MG2.FillRectangle(oBrush, DestinationArea)
+        oBrush.Dispose()
         ' The key matches the grey background fill, so only the glyphs survive a colour-keyed
         ' blit.
         ck.ColorSpaceHighValue = Color.FromArgb(180, 180, 180).ToArgb
@@ -222,9 +223,9 @@ Partial Public Class mainform
         End If
         ' These thresholds run in order and each replaces the font, so the highest one passed
         ' wins. For example, FontSizeExtra 10 with FontMultiply 1.5 gives CInt(22 * 1.5) = 33 px.
-        If FontSizeExtra > 0 Then myfont = New Font(MyFontFamily, CInt(18 * FontMultiply), FontStyle.Bold, GraphicsUnit.Pixel)
-        If FontSizeExtra > 5 Then myfont = New Font(MyFontFamily, CInt(22 * FontMultiply), FontStyle.Bold, GraphicsUnit.Pixel)
-        If FontSizeExtra > 14 Then myfont = New Font(MyFontFamily, CInt(28 * FontMultiply), FontStyle.Bold, GraphicsUnit.Pixel)
+        If FontSizeExtra > 0 Then myfont.Dispose() : myfont = New Font(MyFontFamily, CInt(18 * FontMultiply), FontStyle.Bold, GraphicsUnit.Pixel)
+        If FontSizeExtra > 5 Then myfont.Dispose() : myfont = New Font(MyFontFamily, CInt(22 * FontMultiply), FontStyle.Bold, GraphicsUnit.Pixel)
+        If FontSizeExtra > 14 Then myfont.Dispose() : myfont = New Font(MyFontFamily, CInt(28 * FontMultiply), FontStyle.Bold, GraphicsUnit.Pixel)
         Dim g1 As String = "MMMMMM"
         mytextlayout = New System.Drawing.SizeF(800.0F, 400.0F)
         Dim textformat As New StringFormat
@@ -240,7 +241,7 @@ Partial Public Class mainform
         tmpbmp = New Bitmap(800, 800)
         Dim MG As Graphics = Graphics.FromImage(tmpbmp)
         Dim j3 As SolidBrush = New SolidBrush(Color.FromArgb(115, 115, 255))
-        If Use16BitColour Then j3 = New SolidBrush(Color.FromArgb(0, 0, 0))
+        If Use16BitColour Then j3.Dispose() : j3 = New SolidBrush(Color.FromArgb(0, 0, 0))
 
         ' Background fill and colour key must stay the same colour so the unused sheet area is
         ' transparent when blitted with SourceDraw.
@@ -255,6 +256,7 @@ Partial Public Class mainform
                 AB = New SolidBrush(Color.FromArgb(&H1000000 + iniReadInteger("GENERAL", "TextColor", -1) + -16777216))
                 If Use16BitColour = False Then
                     'black doesn't work in 16bit colour-future if black color=black go to 1,1,1
+                    j3.Dispose()
                     j3 = New SolidBrush(Color.FromArgb(1, 1, 1))
                     ck.ColorSpaceHighValue = Color.FromArgb(1, 1, 1).ToArgb
                     ck.ColorSpaceLowValue = Color.FromArgb(1, 1, 1).ToArgb
@@ -270,6 +272,7 @@ Partial Public Class mainform
                 AC = New SolidBrush(Color.FromArgb(&H1000000 + iniReadInteger("GENERAL", "OutlineColor", -16777216) + -16777216))
                 If Use16BitColour = False Then
                     'black doesn't work in 16bit colour
+                    j3.Dispose()
                     j3 = New SolidBrush(Color.FromArgb(1, 1, 1))
                     ck.ColorSpaceHighValue = Color.FromArgb(1, 1, 1).ToArgb
                     ck.ColorSpaceLowValue = Color.FromArgb(1, 1, 1).ToArgb
@@ -283,6 +286,7 @@ Partial Public Class mainform
         DestinationArea.Width = tmpbmp.Width
         DestinationArea.Height = tmpbmp.Height
         MG.FillRectangle(j3, DestinationArea)
+        j3.Dispose()
         If Use16BitColour Then setckblack()
         ' Shifts every frame one pixel right except in arcade mode without large fonts.
         If ArcadeMode = True AndAlso UseLargeFonts = False Then pad = 0 Else pad = 1
