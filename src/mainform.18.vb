@@ -95,6 +95,7 @@ Partial Public Class mainform
             For w = 1 To Len(textstring)
 
                 If menutextframe3(Asc(Mid(textstring, w, 1))).Width < 1 Then
+                    srcrecttx = menutextframe3(45)
                     desrecttx.X = x + amountoftext
                     desrecttx.Y = y
                     ' Sizes are divided by LeftMenuScale2 and rounded by CInt (banker's rounding:
@@ -601,6 +602,7 @@ Partial Public Class mainform
             For w = 1 To Len(textstring)
 
                 If menutextframe4(Asc(Mid(textstring, w, 1))).Width < 1 Then
+                    srcrecttx = menutextframe4(45)
                     desrecttx.X = x + amountoftext
                     desrecttx.Width = CInt(menutextframe3(45).Width / LeftMenuScale2)
                     desrecttx.Height = CInt(menutextframe4(1).Height / LeftMenuScale2)
