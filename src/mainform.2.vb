@@ -102,7 +102,7 @@ Partial Public Class mainform
                                 ElseIf CmdArgs(yy + 1) Like "*=*" AndAlso Len(CmdArgs(yy + 1)) > 1 Then
                                     CmdArgs(yy) = CmdArgs(yy) + CmdArgs(yy + 1)
                                     CmdArgs(yy + 1) = ""
-                                Else
+                                ElseIf Strings.Left(CmdArgs(yy), 1) <> "-" AndAlso Strings.Left(CmdArgs(yy + 1), 1) <> "-" Then
                                     CmdArgs(yy) = CmdArgs(yy) + CmdArgs(yy + 1)
                                     CmdArgs(yy + 1) = ""
                                 End If
@@ -204,7 +204,7 @@ Partial Public Class mainform
         pic.Image = Nothing
     End Sub
     Public Sub SaveScreenbitmap(ByVal FileName As String, ByVal IMGFormat As ImageFormat, ByVal width As Integer, ByVal height As Integer)
-        Dim bmp As System.Drawing.Bitmap = New System.Drawing.Bitmap(width, height)
+        Dim bmp As System.Drawing.Bitmap = Nothing
 
         bmp = ScreenCapture.GrabWindow(PictureBox1.Handle.ToInt32())
         bmp.Save(FileName, IMGFormat)
@@ -373,6 +373,7 @@ Partial Public Class mainform
             End If
         Catch
             snapfilename = ""
+            img = New System.Drawing.Bitmap(snapbitmap2.Width, snapbitmap2.Height)
         End Try
 
         ins = snapmargin * snameareawidth
@@ -638,6 +639,8 @@ Partial Public Class mainform
             g.Dispose()
             g = Nothing
         End If
+        dimbrush.Dispose()
+        areabrush.Dispose()
 
     End Sub
 #End Region

@@ -43,7 +43,7 @@ Public Class MameTests
         File.WriteAllText(Path.Combine(data, "catver.ini"), "[Category]" & vbCrLf & "pacman=Maze" & vbCrLf & "asteroid=Shooter / Space" & vbCrLf & "mslug=Platform" & vbCrLf & "sf2=Fighter / Versus" & vbCrLf & "[VerAdded]" & vbCrLf & String.Concat(Enumerable.Range(1, 60).Select(Function(i) $"game{i}=.{i}{vbCrLf}")))
         File.WriteAllText(Path.Combine(data, "nplayers.ini"), "[NPlayers]" & vbCrLf & "sf2=2P sim" & vbCrLf & "pacman=2P alt" & vbCrLf & String.Concat(Enumerable.Range(1, 60).Select(Function(i) $"game{i}=1P{vbCrLf}")))
         File.WriteAllText(Path.Combine(data, "history.dat"), "$info=pacman," & vbCrLf & "$bio" & vbCrLf & "A yellow circle eats dots." & vbCrLf & "$end" & vbCrLf & New String(" "c, 40) & vbCrLf)
-        Dim app = Start(dir, "-listupdate")
+        Dim app = Start(dir, "-quick -listupdate")
         Try
             Assert.True(app.WaitForExit(180000))
             ' Each row: rom|name|maker|year|working|category|fully working|orientation|width|height|parent|history|recommended|players|zinc|favourite|cocktail|control
