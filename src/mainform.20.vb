@@ -440,7 +440,7 @@ skipme:
                                 If currentmenuitem >= 1 Then
                                     If currentmenuitem <= 5 Then
                                         If currentmenuitem = 1 Then
-                                            If HideUpdateList = False Or GameListType = 10 Or GameListType = 11 Or GameListType = 410 Or GameListType = 12 Or GameListType = 13 Or GameListType = 14 Or GameListType = 15 Or GameListType = 17 Or GameListType = 16 Or GameListType = 110 Or GameListType = 111 Or GameListType = 112 Or GameListType = 113 Or GameListType = 114 Or GameListType = 115 Or GameListType = 117 Or GameListType = 116 Then
+                                            If (HideUpdateList = False And GameListType <> 40) Or GameListType = 10 Or GameListType = 11 Or GameListType = 410 Or GameListType = 12 Or GameListType = 13 Or GameListType = 14 Or GameListType = 15 Or GameListType = 17 Or GameListType = 16 Or GameListType = 110 Or GameListType = 111 Or GameListType = 112 Or GameListType = 113 Or GameListType = 114 Or GameListType = 115 Or GameListType = 117 Or GameListType = 116 Then
                                                 currentmenuitem = 5
                                             Else
                                                 currentmenuitem = 4
@@ -695,7 +695,7 @@ skipme:
                                         gamestage = 16
                                         DoneMenuAniLeft = False
                                         DoneMenuAniRight = False
-                                        GameListType = 401
+                                        GameListType = 402
                                         GameListTypedone = False
                                     End If
                                 Else
