@@ -105,6 +105,7 @@ Partial Public Class mainform
                                 ' 8) Or (GlobalStartMenu > 0). The press branch runs on every
                                 ' frame the button is held. This test is what stops the reset
                                 ' repeating once the start page top level is showing.
+                                Dim wasDvdList As Boolean = (GameListType = 400)
                                 If Not GameListType = 8 Or GlobalStartMenu > 0 Then
                                     GlobalStartMenu = 0
                                     SpecialFilter = ""
@@ -117,7 +118,7 @@ Partial Public Class mainform
                                     VidStop = True
                                     oldselectedgame = -20
 
-                                    If GameListType = 400 Then
+                                    If wasDvdList Then
                                         DoneMenuAniRight = True
                                         KeyPressStatusActual = "BACK"
                                         VidStop = True
@@ -167,6 +168,7 @@ Partial Public Class mainform
                             back.DrawFast(ThemePositions.MCEButtonDown.X, ThemePositions.MCEButtonDown.Y, surfaceMCEselect, (DrawFastWait Or DrawFastFlags.SourceColorKey))
 
                             If EnableStartPage Then
+                                Dim wasDvdList As Boolean = (GameListType = 400)
                                 If Not GameListType = 8 Or GlobalStartMenu > 0 Then
                                     GlobalStartMenu = 0
                                     SpecialFilter = ""
@@ -179,7 +181,7 @@ Partial Public Class mainform
                                     VidStop = True
                                     oldselectedgame = -20
 
-                                    If GameListType = 400 Then
+                                    If wasDvdList Then
                                         DoneMenuAniRight = True
                                         KeyPressStatusActual = "BACK"
                                         VidStop = True
@@ -868,7 +870,7 @@ Partial Public Class mainform
                 ' per side.
                 If mouseposx3 > ThemePositions.BackButtonOver.X + (ThemePositions.BackButtonOver.Width / 7.5) And _
                 mouseposx3 < ThemePositions.BackButtonOver.X + ThemePositions.BackButtonOver.Width - (ThemePositions.BackButtonOver.Width / 7.5) And _
-                mouseposy3 > ThemePositions.BackButtonOver.Y + (ThemePositions.BackButtonOver.Width / 8) And _
+                mouseposy3 > ThemePositions.BackButtonOver.Y + (ThemePositions.BackButtonOver.Height / 8) And _
                 mouseposy3 < ThemePositions.BackButtonOver.Y + ThemePositions.BackButtonOver.Height - (ThemePositions.BackButtonOver.Height / 8) Then
 
                     If HideToolbar < 2 Then
@@ -908,8 +910,8 @@ Partial Public Class mainform
             Else
                 If mouseposx3 > ThemePositions.HelpButtonOver.X + (ThemePositions.HelpButtonOver.Width / 7.5) And _
               mouseposx3 < ThemePositions.HelpButtonOver.X + ThemePositions.HelpButtonOver.Width - (ThemePositions.HelpButtonOver.Width / 7.5) And _
-              mouseposy3 > ThemePositions.BackButtonOver.Y + (ThemePositions.BackButtonOver.Height / 8) And _
-              mouseposy3 < ThemePositions.BackButtonOver.Y + ThemePositions.BackButtonOver.Height - (ThemePositions.BackButtonOver.Height / 8) Then
+              mouseposy3 > ThemePositions.HelpButtonOver.Y + (ThemePositions.HelpButtonOver.Height / 8) And _
+              mouseposy3 < ThemePositions.HelpButtonOver.Y + ThemePositions.HelpButtonOver.Height - (ThemePositions.HelpButtonOver.Height / 8) Then
                     If HideToolbar < 2 Then
                         If MouseIsDown = True Then
                             tdown = True
