@@ -35,7 +35,7 @@ Partial Public Class mainform
             templen = Len(catverinfo)
             holdpos = 1
             ReDim catverarray(15000, 2)
-            catverinfo = Replace(catverinfo, vbTab, " ")
+            catverinfo = Replace(catverinfo, vbTab, " ") & vbNewLine
 
             count = 1
 
@@ -64,8 +64,8 @@ Partial Public Class mainform
                 ' InStr gives the position of the CR, so adding 1 more skips the two-character
                 ' vbNewLine and lands on the first character of the next line.
                 holdpos = holdpos + InStr(1, Mid(catverinfo, holdpos, 400), vbNewLine) + 1
-                ' Parsing ends once holdpos is within 600 characters of the end of the text.
-                If holdpos > templen - 600 Then Exit For
+                ' Parsing ends once holdpos passes the end of the text.
+                If holdpos > templen Then Exit For
             Next counter
             cc = 0
             For counter = 1 To UBound(gamelist)
@@ -122,7 +122,7 @@ Partial Public Class mainform
             templen = Len(nplayersinfo)
             holdpos = 1
             ReDim nplayersarray(15000, 2)
-            nplayersinfo = Replace(nplayersinfo, vbTab, " ")
+            nplayersinfo = Replace(nplayersinfo, vbTab, " ") & vbNewLine
             count = 1
 
             For counter = 1 To 10000
@@ -142,7 +142,7 @@ Partial Public Class mainform
                     End If
                 End If
                 holdpos = holdpos + InStr(1, Mid(nplayersinfo, holdpos, 400), vbNewLine) + 1
-                If holdpos > templen - 600 Then Exit For
+                If holdpos > templen Then Exit For
             Next counter
             cc = 0
             For counter = 1 To UBound(gamelist)
@@ -261,7 +261,7 @@ gotinfo:
             myfile.Close()
             bcc = 0
             For counter = 1 To UBound(gamelist)
-                For g = 1 To 9000
+                For g = 1 To UBound(HistoryArray, 1)
                     Gotinmatch = False
                     templist = Split(LCase(HistoryArray(g, 1)), ",")
                     For c = 0 To UBound(templist)

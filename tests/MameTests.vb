@@ -39,9 +39,9 @@ Public Class MameTests
             "zzunowned|zz.c||Unowned|1985|Sega|horizontal|256|joy4way|good")
         File.WriteAllText(Path.Combine(dir, "mame", "roms", "badset.zip"), "not a zip")
         Dim data = Path.Combine(dir, "DATA")
-        ' The data files as they ship: CRLF lines, and more text after the entries than the readers skip at the end.
+        ' The data files as they ship: CRLF lines; nplayers.ini ends with its last entry.
         File.WriteAllText(Path.Combine(data, "catver.ini"), "[Category]" & vbCrLf & "pacman=Maze" & vbCrLf & "asteroid=Shooter / Space" & vbCrLf & "mslug=Platform" & vbCrLf & "sf2=Fighter / Versus" & vbCrLf & "[VerAdded]" & vbCrLf & String.Concat(Enumerable.Range(1, 60).Select(Function(i) $"game{i}=.{i}{vbCrLf}")))
-        File.WriteAllText(Path.Combine(data, "nplayers.ini"), "[NPlayers]" & vbCrLf & "sf2=2P sim" & vbCrLf & "pacman=2P alt" & vbCrLf & String.Concat(Enumerable.Range(1, 60).Select(Function(i) $"game{i}=1P{vbCrLf}")))
+        File.WriteAllText(Path.Combine(data, "nplayers.ini"), "[NPlayers]" & vbCrLf & "sf2=2P sim" & vbCrLf & "pacman=2P alt" & vbCrLf)
         File.WriteAllText(Path.Combine(data, "history.dat"), "$info=pacman," & vbCrLf & "$bio" & vbCrLf & "A yellow circle eats dots." & vbCrLf & "$end" & vbCrLf & New String(" "c, 40) & vbCrLf)
         Dim app = Start(dir, "-quick -listupdate")
         Try
