@@ -163,6 +163,7 @@ ReDimda:
             TextReader.Close()
         Else
             Log("ERROR: Listinfo.dat not created")
+            GoTo start2
         End If
 stopit:
 
@@ -243,6 +244,7 @@ stopreading:
             End If
         End If
 start:
+        If zincreaders IsNot Nothing Then zincreaders.Close()
 
         Dim setsfilfile As Boolean
         setsfilfile = False
@@ -321,12 +323,11 @@ ReDimdv:
 
             Log("Processing Verify.dat")
 
-            ' This holds bad sets at indexes 1..11000. One more overruns the array, and the Catch
-            ' below handles that like a parse failure.
+            ' This holds bad sets from index 1 and grows when more than 11000 are found.
             ReDim Preserve VerifyArray(11000)
             ReDim Preserve VerifyArray2(11000)
 
-            Do While Len(VerifyInfo) >= 3
+            Do While Len(VerifyInfo) >= 3 AndAlso myline <= Len(VerifyInfo)
                 Try
                     ' This takes the text up to and including the next line break within 130
                     ' characters. A longer line yields an empty string and is skipped.
@@ -344,6 +345,10 @@ ReDimdv:
                         If UCase(myverifyline) Like "*IS BAD*" Then
 
                             Count2 = Count2 + 1
+                            If Count2 > UBound(VerifyArray) Then
+                                ReDim Preserve VerifyArray(Count2)
+                                ReDim Preserve VerifyArray2(Count2)
+                            End If
                             VerifyArray(Count2) = tempstring
 
                             If UCase(myverifyline) Like "*BEST AVAIL*" Then
