@@ -29,7 +29,7 @@ Partial Public Class mainform
 
         If DoAlphaAni And gamestage = 16 Then
             lscale = 1
-            lscale = 1
+            lscale2 = 1
         Else
             lscale = LeftMenuScale
             lscale2 = LeftMenuScale2
@@ -343,7 +343,7 @@ Partial Public Class mainform
                             If gamelist(listpos).MemoryNumber > 4000 AndAlso gamelist(listpos).MemoryNumber < 5001 AndAlso SurfaceICONS4 IsNot Nothing Then
                                 back.Draw(iconrect, (SurfaceICONS4), (ICONframe(gamelist(listpos).MemoryNumber)), DrawWait Or DrawFlags.KeySource)
                             End If
-                            If gamelist(listpos).MemoryNumber > 5000 AndAlso gamelist(listpos).MemoryNumber < 6000 AndAlso SurfaceICONS5 IsNot Nothing Then
+                            If gamelist(listpos).MemoryNumber > 5000 AndAlso gamelist(listpos).MemoryNumber < 6001 AndAlso SurfaceICONS5 IsNot Nothing Then
                                 back.Draw(iconrect, (SurfaceICONS5), (ICONframe(gamelist(listpos).MemoryNumber)), DrawWait Or DrawFlags.KeySource)
                             End If
                             If gamelist(listpos).MemoryNumber > 6000 AndAlso gamelist(listpos).MemoryNumber < 7001 AndAlso SurfaceICONS6 IsNot Nothing Then
