@@ -107,10 +107,10 @@ gotCDdrivenumber_renamed:
         If resultCode = "210" Or resultCode = "211" Then
             Dim result As QueryResult
             Dim entry As CDEntry = Nothing
-            ' With several matches, this leaves firstResult on the last one returned, not the
-            ' first.
+            ' With several matches, this leaves firstResult on the first one returned.
             For Each result In QueryResults
                 firstResult = result
+                Exit For
             Next result
         End If
         FreeDBQuery.Read(firstResult, myentry)
