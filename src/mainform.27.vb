@@ -102,7 +102,7 @@ Partial Public Class mainform
                 ' A saved playlist other than the all-music entry is used only after startup;
                 ' startup always loads the whole library. Only the first playlist with that name
                 ' is taken.
-                If iniReadString("GENERAL", "JukeboxPlayList", "") <> "" AndAlso LCase(iniReadString("GENERAL", "JukeboxPlayList", "")) <> LCase(LangText.allmusic) AndAlso Not startup Then
+                If iniReadString("GENERAL", "JukeboxPlayList", "") <> "" AndAlso LCase(iniReadString("GENERAL", "JukeboxPlayList", "")) <> LCase(LangText.allmusic) AndAlso Not startup AndAlso wm.playlistCollection.getByName(iniReadString("GENERAL", "JukeboxPlayList", "")).count > 0 Then
                     wmpList = wm.playlistCollection.getByName(iniReadString("GENERAL", "JukeboxPlayList", "")).Item(0)
                 Else
 
@@ -226,9 +226,10 @@ Partial Public Class mainform
 
                         ' Each cache line holds eight fields: path, track, title, artist, album,
                         ' genre, duration and source, joined by -||-. The data starts with an
-                        ' empty line, which has no separator and is skipped.
+                        ' empty line, which has no separator and is skipped, as is any line
+                        ' with fewer than eight fields.
                         For lineNo = 0 To UBound(files2)
-                            If InStr(files2(lineNo), "-||-") > 0 Then
+                            If UBound(Split(files2(lineNo), "-||-")) >= 7 Then
 
                                 Dim Title() As String
                                 Title = Split(files2(lineNo), "-||-")
@@ -477,8 +478,9 @@ Partial Public Class mainform
             Dim i2 As Integer
             If ShufflePlayLists Then
 
-                ' Randomize reseeds from the system timer only when a draw exceeds 85, roughly one
-                ' call in seven; otherwise the Rnd sequence simply continues.
+                ' Randomize seeds from the system timer before the first draw, and reseeds again
+                ' only when a draw exceeds 85, roughly one call in seven.
+                Randomize()
                 If Rnd() * 100 > 85 Then
                     Randomize()
 
