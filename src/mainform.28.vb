@@ -315,7 +315,7 @@ quitnow:
 
     currentsong = 0
 
-    SW.Close()
+    If SW IsNot Nothing Then SW.Close()
 
 
   End Sub
