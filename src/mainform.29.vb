@@ -486,10 +486,9 @@ Partial Public Class mainform
                     ShowApps = True
                 End If
 
-                ' Only slots 1 to 25 are probed here, and slot 99 needs just its Enabled flag,
-                ' while the Apps page below lists slots 1 to 250. An application set only in
-                ' another slot appears on the Apps page but does not by itself add the Apps entry.
-                For n = 1 To 25
+                ' Slots 1 to 250 are probed here, the same slots the Apps page below lists, and
+                ' slot 99 needs just its Enabled flag.
+                For n = 1 To 250
                     ' Str puts a leading space before a positive number, and the Replace removes
                     ' it. Str(7) is " 7", which gives the key "Enabled_7".
                     If IsON(iniReadString("ExternalApplications", "Enabled_" & Replace(Str(n), " ", ""), "False")) = True Then
@@ -505,9 +504,9 @@ Partial Public Class mainform
 
                 'HTML Applications
                 If UseHTMLApps = True Then
-                    ' HTML applications work the same way: slots 1 to 20 are tested here, while
+                    ' HTML applications work the same way: slots 1 to 90 are tested here, as
                     ' the Apps page lists slots 1 to 90.
-                    For n = 1 To 20
+                    For n = 1 To 90
                         If IsON(iniReadString("HTMLApplications", "Enabled_" & Replace(Str(n), " ", ""), "False")) = True Then
                             If iniReadString("HTMLApplications", "Name_" & Replace(Str(n), " ", ""), "") <> "" Then
                                 ShowApps = True
@@ -615,9 +614,9 @@ Partial Public Class mainform
 
         If flatstartpage = False Then
             If Menu = 0 Then
-                ' HideStandBy is not part of this test. A machine where only standby is allowed
-                ' gets no Control entry, even though Menu 5 would list standby.
-                If DisableExit = False Or HideRestart = False Or HideShutDown = False Or HideLogOff = False Or ServiceMode = True Then
+                ' HideStandBy is part of this test, so a machine where only standby is allowed
+                ' still gets the Control entry, and Menu 5 lists standby.
+                If DisableExit = False Or HideRestart = False Or HideShutDown = False Or HideLogOff = False Or HideStandBy = False Or ServiceMode = True Then
                     FilterCount = FilterCount + 1
                     gamelist(FilterCount).GameName = LangText.StartControl
                     gamelist(FilterCount).RomName = "CONTROL"
@@ -627,7 +626,7 @@ Partial Public Class mainform
         End If
 
         If flatstartpage = True Then
-            If DisableExit = False Or HideRestart = False Or HideShutDown = False Or HideLogOff = False Or ServiceMode = True Then
+            If DisableExit = False Or HideRestart = False Or HideShutDown = False Or HideLogOff = False Or HideStandBy = False Or ServiceMode = True Then
                 FilterCount = FilterCount + 1
                 ' On the flat page a blank text row, marked by "||TEXT||", separates the power
                 ' options from the entries above. It uses the same condition as the Control entry.

@@ -95,7 +95,7 @@ Public Class ScreenModesTests
         File.WriteAllText(Path.Combine(dir, "DATA", "gamelist.txt"), "pacman|Pac-Man|Namco|1980|True|Maze" & vbCrLf)
         Dim settings = Path.Combine(dir, "RalveRix.ini")
         File.WriteAllText(settings, Join({"[GENERAL]", "THEME=Default - Default", "XRESOLUTION=800", "YRESOLUTION=600", "AllowWindowResize=True",
-            "DisableExit=True", "HideRestart=True", "HideShutDown=True", "HideLogOff=True",
+            "DisableExit=True", "HideRestart=True", "HideShutDown=True", "HideLogOff=True", "HideStandBy=True",
             "MAMEPATH=C:\mame", "MAMEEXE=mame.exe", "ROMPATH=C:\roms", ""}, vbCrLf))
         Dim ini As New IniReader(settings)
 
