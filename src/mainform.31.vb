@@ -171,12 +171,15 @@ Partial Public Class mainform
                             End If
                         End Try
                     End Try
+                    tmpzr.Close()
 
                     If foundpng = True Then
-                        gamelist(c) = tmpgamelist
-                        gamelist(c).GameName = LangText.Marquee
-                        gamelist(c).RomName = pref
-                        gamelist(c).GameInfo = "Marquee"
+                        If noc = False Then
+                            gamelist(c) = tmpgamelist
+                            gamelist(c).GameName = LangText.Marquee
+                            gamelist(c).RomName = pref
+                            gamelist(c).GameInfo = "Marquee"
+                        End If
                         c += 1
                     End If
 
@@ -260,12 +263,15 @@ Partial Public Class mainform
                             End If
                         End Try
                     End Try
+                    tmpzr.Close()
 
                     If foundpng = True Then
-                        gamelist(c) = tmpgamelist
-                        gamelist(c).GameName = LangText.Flyer
-                        gamelist(c).RomName = pref
-                        gamelist(c).GameInfo = "Flyer"
+                        If noc = False Then
+                            gamelist(c) = tmpgamelist
+                            gamelist(c).GameName = LangText.Flyer
+                            gamelist(c).RomName = pref
+                            gamelist(c).GameInfo = "Flyer"
+                        End If
                         c += 1
                     End If
 
@@ -346,12 +352,15 @@ Partial Public Class mainform
                             End If
                         End Try
                     End Try
+                    tmpzr.Close()
 
                     If foundpng = True Then
-                        gamelist(c) = tmpgamelist
-                        gamelist(c).GameName = LangText.Panel
-                        gamelist(c).RomName = pref
-                        gamelist(c).GameInfo = "Panel"
+                        If noc = False Then
+                            gamelist(c) = tmpgamelist
+                            gamelist(c).GameName = LangText.Panel
+                            gamelist(c).RomName = pref
+                            gamelist(c).GameInfo = "Panel"
+                        End If
                         c += 1
                     End If
                 Catch
@@ -430,6 +439,7 @@ Partial Public Class mainform
                             End If
                         End Try
                     End Try
+                    tmpzr.Close()
 
                     If foundpng = True Then
 
@@ -518,6 +528,7 @@ Partial Public Class mainform
                             End If
                         End Try
                     End Try
+                    tmpzr.Close()
 
                     If foundpng = True Then
                         If noc = False Then
@@ -548,7 +559,7 @@ Partial Public Class mainform
 
             End If
         End If
-        If EnableFavorites Then
+        If EnableFavorites AndAlso i% <= UBound(gamelistmemory) Then
             ' CurFavorite is the gamelistmemory index found by the search above. The label offers
             ' removal or addition according to that entry's current Favorite flag.
             CurFavorite = i%
