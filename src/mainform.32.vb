@@ -411,7 +411,6 @@ Partial Public Class mainform
         gamelist(intx).Manufacturer = ""
         gamelist(intx).GameInfo = ""
 
-        intx += 1
 
         If GameListType >= 10 AndAlso GameListType <= 17 Then
 
