@@ -95,9 +95,10 @@ Public Sub Loadmapfile(ByVal mapfile As String, ByVal emunum As Integer, ByVal c
                     dbok = True
                     g += 1
                     If Emulators(emunum).databaseloaded = True Then
-                        ' dset is looked up by g, the count of non-excluded lines, so these
-                        ' filters only hold if dset entries follow the same order as the lines of
-                        ' this file.
+                        ' dset is looked up by the game's cut name, so these filters do not
+                        ' depend on the order of the lines of this file. A name with no dset
+                        ' entry gives index 0, which holds no data.
+                        g = FindDsetIndex(emunum, ItemToDisplay)
                         If yr <> "" And Emulators(emunum).dset(g).Year <> yr Then dbok = False
                         If cat <> "" And Emulators(emunum).dset(g).Category <> cat Then dbok = False
                         If manu <> "" And Emulators(emunum).dset(g).Developer <> manu Then dbok = False
@@ -124,15 +125,15 @@ Public Sub Loadmapfile(ByVal mapfile As String, ByVal emunum As Integer, ByVal c
     ' least one game was read. Any failure or a run with no match clears DatabaseNAME, so it is
     ' not tried again.
     If Emulators(emunum).databaseloaded = False And Emulators(emunum).DatabaseNAME <> "" And gamelist(1).RomName <> "" Then
+        Dim cn As OleDbConnection = Nothing
+        Dim dr As OleDbDataReader = Nothing
         Try
             ' The list is sorted before dset is sized, so the dset indices filled below refer to
             ' the sorted gamelist positions.
             sorgamelist()
             ReDim Emulators(emunum).dset(maxgames)
             Dim sqlstring As String = "SELECT * From GameData" & " order by goodname"
-            Dim cn As OleDbConnection
             Dim cmd As OleDbCommand
-            Dim dr As OleDbDataReader
             Dim EmuDataSource As String
             EmuDataSource = "Provider=Microsoft.Jet.OLEDB.4.0; Data source=" & Application.StartupPath & "\data\emulators\" & Emulators(emunum).DatabaseNAME & ".mdb"
             cn = New OleDbConnection(EmuDataSource)
@@ -269,10 +270,23 @@ Public Sub Loadmapfile(ByVal mapfile As String, ByVal emunum As Integer, ByVal c
                 Emulators(emunum).DatabaseNAME = ""
             End If
         Catch
+            If Not dr Is Nothing AndAlso Not dr.IsClosed Then dr.Close()
+            If Not cn Is Nothing Then cn.Dispose()
             Emulators(emunum).DatabaseNAME = ""
         End Try
     End If
 End Sub
+
+Private Function FindDsetIndex(ByVal emunum As Integer, ByVal romname As String) As Integer
+    Dim goodname As String = romname
+    If InStr(goodname, "(") > 1 Then goodname = Mid(goodname, 1, (InStr(goodname, "(") - 1))
+    If InStr(goodname, "[") > 1 Then goodname = Mid(goodname, 1, (InStr(goodname, "[") - 1))
+    goodname = LCase(Trim(goodname))
+    For k As Integer = 1 To UBound(Emulators(emunum).dset)
+        If LCase(Trim(Emulators(emunum).dset(k).GoodName)) = goodname Then Return k
+    Next
+    Return 0
+End Function
 
     ''' <summary>
     ''' In favourites mode this fills gamelist with systems marked "||syslist||". Otherwise it fills
