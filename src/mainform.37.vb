@@ -33,7 +33,7 @@ Inherits System.Windows.Forms.Form
                 ' NPlayers is packed first so Array.Sort orders games by that field, with the rest
                 ' of the string breaking ties. The split indexes below must follow this exact
                 ' field order.
-                sourcearray(d) = gamelist(c).NPlayers & "|--|||--|" & gamelist(c).Category & "|--|||--|" & gamelist(c).CloneOf & "|--|||--|" & gamelist(c).Favorite & "|--|||--|" & gamelist(c).FullyWorking.ToString & "|--|||--|" & gamelist(c).GameInfo & "|--|||--|" & gamelist(c).Manufacturer & "|--|||--|" & gamelist(c).GameName & " |--|||--|" & gamelist(c).Orientation & "|--|||--|" & gamelist(c).Recommended & "|--|||--|" & gamelist(c).RomName & "|--|||--|" & gamelist(c).Working.ToString & "|--|||--|" & gamelist(c).XRes.ToString & "|--|||--|" & gamelist(c).Year & "|--|||--|" & gamelist(c).GameInfo2 & "|--|||--|" & gamelist(c).Yres.ToString & "|--|||--|" & gamelist(c).Zinc.ToString & "|--|||--|" & gamelist(c).Control & "|--|||--|" & gamelist(c).Cocktail.ToString
+                sourcearray(d) = gamelist(c).NPlayers & "|--|||--|" & gamelist(c).Category & "|--|||--|" & gamelist(c).CloneOf & "|--|||--|" & gamelist(c).Favorite & "|--|||--|" & gamelist(c).FullyWorking.ToString & "|--|||--|" & gamelist(c).GameInfo & "|--|||--|" & gamelist(c).Manufacturer & "|--|||--|" & gamelist(c).GameName & " |--|||--|" & gamelist(c).Orientation & "|--|||--|" & gamelist(c).Recommended & "|--|||--|" & gamelist(c).RomName & "|--|||--|" & gamelist(c).Working.ToString & "|--|||--|" & gamelist(c).XRes.ToString & "|--|||--|" & gamelist(c).Year & "|--|||--|" & gamelist(c).GameInfo2 & "|--|||--|" & gamelist(c).Yres.ToString & "|--|||--|" & gamelist(c).Zinc.ToString & "|--|||--|" & gamelist(c).Control & "|--|||--|" & gamelist(c).Cocktail.ToString & "|--|||--|" & Trim(CStr(gamelist(c).TimesPlayed))
                 d = d + 1
             End If
         Next
@@ -75,6 +75,7 @@ Inherits System.Windows.Forms.Form
                 gamelist(d).Zinc = CInt(sourcearray2(16))
                 gamelist(d).Control = sourcearray2(17)
                 gamelist(d).Cocktail = CBool(sourcearray2(18))
+                gamelist(d).TimesPlayed = CInt(Trim(sourcearray2(19)))
 
                 d = d + 1
 
@@ -174,7 +175,7 @@ Inherits System.Windows.Forms.Form
             ' The whole fixed 200-slot range is scanned for duplicates, so at most 200 distinct
             ' years fit.
             For z As Integer = 1 To 200
-                If gamelist(y).Year = YearList(z) And Not gamelist(y).Year = "" Then
+                If gamelist(y).Year = YearList(z) Or gamelist(y).Year = "" Then
                     found = True
                 End If
             Next
@@ -203,7 +204,7 @@ Inherits System.Windows.Forms.Form
             End If
             found = False
             For z As Integer = 1 To 1500
-                If gamelist(y).Manufacturer = ManuList(z) And Not gamelist(y).Manufacturer = "" Then
+                If gamelist(y).Manufacturer = ManuList(z) Or gamelist(y).Manufacturer = "" Then
                     found = True
                 End If
             Next
@@ -230,7 +231,7 @@ Inherits System.Windows.Forms.Form
             End If
             found = False
             For z As Integer = 1 To 1500
-                If gamelist(y).Category = catlist(z) And Not gamelist(y).Category = "" Then
+                If gamelist(y).Category = catlist(z) Or gamelist(y).Category = "" Then
                     found = True
                 End If
             Next
