@@ -2883,9 +2883,10 @@ Partial Public Class mainform
                                 Dim objReader2 As System.IO.StreamWriter = System.IO.File.CreateText(Application.StartupPath & "\DATA\gamelist.txt")
 
 
-                                ' Three rows are written per pass, and the loop stops when the
-                                ' row at i has an empty RomName.
-                                Do While gamelistmemory(i).RomName <> ""
+                                Try
+                                ' Up to three rows are written per pass, and the loop stops at the
+                                ' first row with an empty RomName or at the end of the array.
+                                Do While i <= UBound(gamelistmemory) AndAlso gamelistmemory(i).RomName <> ""
                                     If i > UBound(gamelistmemory) Then
                                         Exit Do
                                     End If
@@ -2899,6 +2900,7 @@ Partial Public Class mainform
                                      & "|" & Trim(Str(gamelistmemory(i).XRes)) & "|" & Trim(Str(gamelistmemory(i).Yres)) & "|" & Trim(gamelistmemory(i).CloneOf) _
                                      & "|" & Trim(gamelistmemory(i).GameInfo) & "|" & Trim(gamelistmemory(i).Recommended) & "|" & Trim(gamelistmemory(i).NPlayers) _
                                      & "|" & gamelistmemory(i).Zinc.ToString & "|" & Str(False) & "|" & gamelistmemory(i).Cocktail & "|" & gamelistmemory(i).Control)
+                                    If i + 1 > UBound(gamelistmemory) OrElse gamelistmemory(i + 1).RomName = "" Then Exit Do
                                     objReader2.WriteLine(gamelistmemory(i + 1).RomName & "|" & gamelistmemory(i + 1).Gamename & "|" _
                                     & gamelistmemory(i + 1).Manufacturer & "|" & gamelistmemory(i + 1).Year & "|" & _
                                     Str(gamelistmemory(i + 1).Working) & "|" & _
@@ -2906,6 +2908,7 @@ Partial Public Class mainform
                                     & "|" & Trim(Str(gamelistmemory(i + 1).XRes)) & "|" & Trim(Str(gamelistmemory(i + 1).Yres)) & "|" & Trim(gamelistmemory(i + 1).CloneOf) _
                                     & "|" & Trim(gamelistmemory(i + 1).GameInfo) & "|" & Trim(gamelistmemory(i + 1).Recommended) & "|" & Trim(gamelistmemory(i + 1).NPlayers) _
                                     & "|" & gamelistmemory(i + 1).Zinc.ToString & "|" & Str(False) & "|" & gamelistmemory(i + 1).Cocktail & "|" & gamelistmemory(i + 1).Control)
+                                    If i + 2 > UBound(gamelistmemory) OrElse gamelistmemory(i + 2).RomName = "" Then Exit Do
 
                                     objReader2.WriteLine(gamelistmemory(i + 2).RomName & "|" & gamelistmemory(i + 2).Gamename & "|" _
                                     & gamelistmemory(i + 2).Manufacturer & "|" & gamelistmemory(i + 2).Year & "|" & _
@@ -2922,7 +2925,9 @@ Partial Public Class mainform
                                 ' "FFFF" is the end-of-list line after the last row.
                                 objReader2.WriteLine("FFFF")
                                 objReader2.Flush()
-                                objReader2.Close()
+                                Finally
+                                    objReader2.Close()
+                                End Try
                             End If
 
 
