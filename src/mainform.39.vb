@@ -43,7 +43,7 @@ Partial Public Class mainform
         fade = 0
         ' When the info page or service mode is active, the name comes from tmpgamelist instead of
         ' the list entry.
-        If ShowGameInfoPage = False Or ServiceMode = True Then
+        If ShowGameInfoPage = False And ServiceMode = False Then
             DrawBlackGameText(15, 56 + heightScreen - surfacedialog.SurfaceDescription.Height, Strings.Left(gamelist(selectedgame).GameName, 70))
         Else
             DrawBlackGameText(15, 56 + heightScreen - surfacedialog.SurfaceDescription.Height, Strings.Left(tmpgamelist.GameName, 70))
@@ -329,6 +329,10 @@ OrElse (CheckEhShell = True AndAlso (UBound(Process.GetProcessesByName("ehshell"
                         Sleep(500)
                         System.Windows.Forms.Application.DoEvents()
                         Bass.BASS_Init(1, 44100, 0, Me.Handle.ToInt32, 0)
+                        If ambpos > 0 Then
+                            PlayAmbienceFile()
+                            Bass.BASS_ChannelSetPosition(AmbMP3, ambpos * 1000)
+                        End If
                         If SoundOn = True Then
                             LoadSoundFiles()
                         End If
