@@ -279,7 +279,7 @@ Partial Public Class mainform
         objStreamWriter = File.CreateText(Application.StartupPath & "\DATA\runitgame.bat")
         objStreamWriter.WriteLine("@ECHO OFF")
 
-        objStreamWriter.WriteLine(ShellBeforeLaunch(sYResAVGA, sYResAVGA, False))
+        objStreamWriter.WriteLine(ShellBeforeLaunch(sXResAVGA, sYResAVGA, False))
 
 
         Dim IsVector As Boolean = False
@@ -930,7 +930,7 @@ closeemulator:
                             Try
                                 ' The "emulator" process is asked to close and is killed a second
                                 ' later either way. Every m2loader process is then killed too.
-                                If processt.ProcessName = "emulator" Then
+                                If LCase(processt.ProcessName) = "emulator" Then
 
                                     Try
                                         processt.CloseMainWindow()
@@ -999,6 +999,7 @@ closeemulator:
 ' This point is reached when the shell is gone or after closing the emulator. Nothing here runs
 ' when CreateVideos is set.
 gamedone:
+        If cpimage1 IsNot Nothing Then cpimage1.Dispose()
         If Not CreateVideos Then
 
             If MAMEAudioMode = 1 Or MAMEAudioMode = 3 Then
