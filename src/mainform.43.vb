@@ -187,18 +187,25 @@ Partial Public Class mainform
         Application.DoEvents()
         ' This must run while the shell is still alive, because GetProcessById throws once that
         ' process has exited.
-        yprocactivename = Process.GetProcessById(npid).ProcessName
+        Try
+            yprocactivename = Process.GetProcessById(npid).ProcessName
+        Catch
+            Me.Visible = True
+            Exit Sub
+        End Try
 
         ' UBound is one less than the count of processes with that name, and -1 when there are
         ' none.
         yroms = UBound(Process.GetProcessesByName(yprocactivename))
 
         ' This derives the process name to close from the command. For example, "..\mame.exe
-        ' pacman" becomes "..mame" once the slashes are removed and then "mame" once the dots are
-        ' stripped. Process names carry no ".exe", so the cut before ".exe" lets them match. Up to
+        ' pacman" becomes "mame" once everything up to the last slash is dropped. Process names
+        ' carry no ".exe", so the cut before ".exe" lets them match. Up to
         ' nine leading spaces and eight leading dots are removed.
         If InStr(gamar, ".exe") > 0 Then
             appline = Mid(gamar, 1, InStr(gamar, ".exe") - 1)
+            appline = Mid(appline, InStrRev(appline, "\") + 1)
+            appline = Mid(appline, InStrRev(appline, "/") + 1)
             appline = Replace(appline, "/", "")
             appline = Replace(appline, "\", "")
             If Mid(appline, 1, 1) = " " Then appline = Mid(appline, 2)
