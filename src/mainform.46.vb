@@ -258,9 +258,10 @@ dawait:
 
             Try
             For Each proc In Process.GetProcesses
-                ' The process name is the text of Category between its last "\" and its last ".".
+                ' The process name is the text of Category between its last "\" and its last ".",
+                ' or to its end when no "." follows the last "\".
                 ' For example, "C:\Games\foo.exe" gives "foo".
-                If UCase(proc.ProcessName) = UCase(Mid(gamelist(selectedgame).Category, InStrRev(gamelist(selectedgame).Category, "\") + 1, InStrRev(gamelist(selectedgame).Category, ".") - 1 - InStrRev(gamelist(selectedgame).Category, "\"))) Then
+                If UCase(proc.ProcessName) = UCase(CategoryProcessName(gamelist(selectedgame).Category)) Then
                     proc.CloseMainWindow()
                     Application.DoEvents()
                     Sleep(400)
@@ -289,7 +290,7 @@ dawait:
                 ' left running. Errors here are swallowed so the return path is always reached.
                 For Each proc In Process.GetProcesses
 
-                    If UCase(proc.ProcessName) = UCase(Mid(gamelist(selectedgame).Category, InStrRev(gamelist(selectedgame).Category, "\") + 1, InStrRev(gamelist(selectedgame).Category, ".") - 1 - InStrRev(gamelist(selectedgame).Category, "\"))) Then
+                    If UCase(proc.ProcessName) = UCase(CategoryProcessName(gamelist(selectedgame).Category)) Then
 
 
                         Try
@@ -437,6 +438,13 @@ outloop:
         If KeyboardDirectInput Then keyboard.RefreshDevice()
 
     End Sub
+
+    Private Function CategoryProcessName(ByVal cmd As String) As String
+        Dim s As Integer = InStrRev(cmd, "\")
+        Dim d As Integer = InStrRev(cmd, ".")
+        If d <= s Then Return Mid(cmd, s + 1)
+        Return Mid(cmd, s + 1, d - 1 - s)
+    End Function
 
 #End Region
 
