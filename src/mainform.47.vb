@@ -410,6 +410,7 @@ Partial Public Class mainform
             ' the startup folder and the file name.
             Dim objImage As Image = Image.FromFile(Application.StartupPath & themedir & "controlpanel.png")
             g.DrawImage(objImage, rect)
+            objImage.Dispose()
         End If
         ' Both ratios read surfacecp's size, so surfacecp must already be loaded even when drawing
         ' into a bitmap; only the control panel image itself comes from controlpanel.png in that
@@ -496,6 +497,7 @@ Partial Public Class mainform
             ky = 0
             kx = kx + 438
         End If
+        If Not g Is Nothing Then g.Dispose()
         widthScreen = oldwidth
         heightScreen = oldheight
     End Sub
