@@ -215,9 +215,9 @@ Partial Public Class mainform
                     description.Clear()
                     description.SurfaceCaps.PrimarySurface = True
                     Try
-                        front.Dispose()
+                        If Not front Is Nothing Then front.Dispose()
                         front = Nothing
-                        back.Dispose()
+                        If Not back Is Nothing Then back.Dispose()
                         back = Nothing
 
 
@@ -234,6 +234,10 @@ Partial Public Class mainform
                         ' The two extra surfaces exist only when DoAlphaAni is set, and both end
                         ' up the same size as back.
                         If DoAlphaAni = True Then
+                            If Not BackBak2 Is Nothing Then BackBak2.Dispose()
+                            BackBak2 = Nothing
+                            If Not backbak3 Is Nothing Then backbak3.Dispose()
+                            backbak3 = Nothing
                             BackBak2 = New Surface(description, draw)
                             BackBak2.SetColorKey(ColorKeyFlags.SourceDraw, ck)
                             description.Clear()
