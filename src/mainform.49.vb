@@ -54,10 +54,6 @@ Partial Public Class mainform
                 Else
                     drawison = False
                 End If
-                If HideToolbar <> 0 Then
-                    drawison = False
-
-                End If
             End If
         Else
 
@@ -513,8 +509,9 @@ Partial Public Class mainform
             End If
             CurrentStationURL = URL
 
-            ' The old stream is stopped before its handle is replaced.
+            ' The old stream is stopped and freed before its handle is replaced.
             BassLib2.Bass.BASS_ChannelStop(mp3stream)
+            BassLib2.Bass.BASS_StreamFree(mp3stream)
             Sleep(100)
             ' Three attempts in order: BASS URL stream, WMA stream, then fetch the URL as text and
             ' scan it for stream links.
@@ -539,14 +536,17 @@ Partial Public Class mainform
                         End If
 
                         ' Get the response.
-                        Dim response As System.Net.WebResponse = request.GetResponse()
-                        ' Read the content.
-                        Dim dataStream As System.IO.Stream = response.GetResponseStream()
-                        ' The response is read whole as ASCII.
-                        Dim reader As System.IO.StreamReader = New System.IO.StreamReader(dataStream, System.Text.Encoding.ASCII)
-                        tmpstring = reader.ReadToEnd()
-                        ' Cleanup the streams and the response.
-                        response.Close()
+                        Using response As System.Net.WebResponse = request.GetResponse()
+                            ' Read the content.
+                            Using dataStream As System.IO.Stream = response.GetResponseStream()
+                                ' The response is read whole as ASCII.
+                                Using reader As System.IO.StreamReader = New System.IO.StreamReader(dataStream, System.Text.Encoding.ASCII)
+                                    tmpstring = reader.ReadToEnd()
+                                End Using
+                            End Using
+                            ' Cleanup the streams and the response.
+                            response.Close()
+                        End Using
                     Catch
                         ' Any request failure clears the station and gives up.
                         CurrentStation = ""
