@@ -365,6 +365,8 @@ main:
             imggraph.FillRectangle(brunshesPO, 0, 0, picrect.Width, picrect.Height)
 
             imggraph.DrawImage(img, 0, 0, picrect.Width, picrect.Height)
+            imggraph.Dispose()
+            brunshesPO.Dispose()
             ' The surfaces from the previous picture are disposed before new ones are made. The
             ' Try covers the first pass, when they are still Nothing.
             Try
@@ -382,6 +384,7 @@ main:
 
             surfacesnap1 = New Surface(imagerealsize, description, draw)
             surfacesnap2 = New Surface(imagerealsize, description, draw)
+            imagerealsize.Dispose()
             surfacesnap2.ColorFill(0)
 
             Dim direction As Integer
