@@ -19,10 +19,10 @@ Partial Public Class mainform
         curRom = RomPath
 
         If InStr(RomPath, "(") > 1 Then curRom = Mid(curRom, 1, InStr(curRom, "(") - 1)
-        ' This test reads gamelist(ReusedInt), so on entry ReusedInt must hold a valid gamelist
-        ' index. The loop at 40 overwrites it.
-        If InStr(gamelist(ReusedInt).GameName, "[") > 1 Then curRom = Mid(curRom, 1, InStr(curRom, "[") - 1)
-        If InStr(gamelist(ReusedInt).GameName, ".") > 1 Then curRom = Mid(curRom, 1, InStrRev(curRom, ".") - 1)
+        ' These tests read curRom itself, so they do not depend on gamelist or ReusedInt. The loop
+        ' at 40 overwrites ReusedInt.
+        If InStr(curRom, "[") > 1 Then curRom = Mid(curRom, 1, InStr(curRom, "[") - 1)
+        If InStr(curRom, ".") > 1 Then curRom = Mid(curRom, 1, InStrRev(curRom, ".") - 1)
 
         ' The key is lowercased and trimmed, so the match at 42 ignores case and outer spaces. For
         ' example, "Sonic (USA)" becomes "sonic".
@@ -75,7 +75,7 @@ Partial Public Class mainform
 
         Dim romfprev As String
 
-        If InStr(romcat, ".") > 0 Then
+        If InStrRev(romcat, ".") > InStrRev(romcat, "\") Then
             ' The length works out to dot position minus slash position, so the dot is included
             ' and 74 removes it. For "C:\roms\Sonic.zip", the slash is at 8 and the dot at 14, so
             ' Mid(…, 9, 6) gives "Sonic." and then "Sonic".
