@@ -248,15 +248,17 @@ Partial Public Class mainform
             Dim RomsMissing(UBound(gamelist)) As String
 
             DrawUpdateGameListInfo("Writing MAME Game List To File")
+            Dim listWriter As StreamWriter = Nothing
             Try
                 Dim zn_file As StreamWriter
                 Dim flag As Boolean, romflag As Boolean
 
 
                 zn_file = File.CreateText(Application.StartupPath & "\DATA\gamelist.txt")
+                listWriter = zn_file
                 ' The list ends at the first blank rom name. Entries after a gap are never
                 ' written.
-                While gamelist(j).RomName <> "" And j <= UBound(gamelist)
+                While j <= UBound(gamelist) AndAlso gamelist(j).RomName <> ""
 
                     flag = True
 
@@ -411,7 +413,7 @@ Partial Public Class mainform
                                     ArrFav = Split(LCase(GameFilter), ";")
                                     For tempint = 0 To UBound(ArrFav)
                                         If Replace(ArrFav(tempint), " ", "") <> "" Then
-                                            If InStr(LCase(gamelist(j).GameName), ArrFav(tempint)) > 0 Then
+                                            If InStr(LCase(gamelist(j).GameName), Trim(ArrFav(tempint))) > 0 Then
                                                 flag = False
                                             End If
                                         End If
@@ -426,7 +428,7 @@ Partial Public Class mainform
                             ArrFav = Split(LCase(GameFilter), ";")
                             For tempint = 0 To UBound(ArrFav)
                                 If Replace(ArrFav(tempint), " ", "") <> "" Then
-                                    If InStr(LCase(gamelist(j).GameName), ArrFav(tempint)) > 0 Then
+                                    If InStr(LCase(gamelist(j).GameName), Trim(ArrFav(tempint))) > 0 Then
                                         flag = False
                                     End If
                                 End If
@@ -529,6 +531,8 @@ Partial Public Class mainform
                 zn_file.Close()
 
             Catch
+            Finally
+                If listWriter IsNot Nothing Then listWriter.Close()
             End Try
 
             Application.DoEvents()
@@ -567,7 +571,7 @@ Partial Public Class mainform
                 zn_file = File.CreateText(Application.StartupPath & "\DATA\gamelist.txt")
                 ' This second pass copies the sorted list, leaving out every parent recorded in
                 ' RomsMissing. The comparison ignores case.
-                While gamelist(j).RomName <> "" And j <= UBound(gamelist)
+                While j <= UBound(gamelist) AndAlso gamelist(j).RomName <> ""
                     flag = False
                     tempCount += 1
                     For i = 1 To UBound(RomsMissing)
