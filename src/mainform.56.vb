@@ -36,6 +36,7 @@ Partial Public Class mainform
             resumetrack = CLng(BASS_ChannelGetPosition(mp3stream) / 100)
         End If
         BASS_ChannelPause(mp3stream)
+        BASS_StreamFree(mp3stream)
         mp3stream = 0
 
 
@@ -289,6 +290,15 @@ Partial Public Class mainform
                     End If
 
                     TimerPlayList.Enabled = True
+                    PictureBox1.Image = Nothing
+                    g.Dispose()
+                    bit.Dispose()
+                    myBrushWhite.Dispose()
+                    myBrushBlack.Dispose()
+                    myPen.Dispose()
+                    DisplayFont.Dispose()
+                    myFontFamily.Dispose()
+                    string_format1.Dispose()
                     Sleep(900)
                     Exit Sub
                 End If
@@ -574,7 +584,7 @@ back:
                     LeftMenuScale = -1
                     CurEmulator = itr2(itr, 1)
                     LoadEmu(itr2(itr, 1), "", "", "")
-                    selectedgame = ran - itr2(itr, 2)
+                    selectedgame = ran - itr2(itr, 2) + 1
                     LoadGameInfoEMU(gamelist(selectedgame).GameInfo, False)
                     selectedgame = 1
                     LaunchEmu()
