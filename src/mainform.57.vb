@@ -86,6 +86,11 @@ Partial Public Class mainform
         ' Enabled is cleared before the file is read, so an emulator without a config file ends up
         ' disabled.
         AdvEmuConfig.Enabled = False
+        AdvEmuConfig.MapBack = False
+        AdvEmuConfig.MapEscape = False
+        AdvEmuConfig.MapGamePadExit = False
+        AdvEmuConfig.JoyMappingEnabled = False
+        AdvEmuConfig.WaitForKey = False
         If Not configfile = "" Then
             ' The config file is looked up as CONFIG\EMULATORS\<configFile>.ini under the startup
             ' folder.
@@ -129,7 +134,7 @@ Partial Public Class mainform
                 AdvEmuConfig.GamePadExitCont.Up = IsON(iniadv.ReadString("GAMEPADEXIT", "UP", "False"))
                 AdvEmuConfig.GamePadExitCont.Down = IsON(iniadv.ReadString("GAMEPADEXIT", "DOWN", "False"))
 
-                If AdvEmuConfig.MapGamePadExit = False And AdvEmuConfig.GamePadExitCont.Right = False And AdvEmuConfig.GamePadExitCont.Up = False And AdvEmuConfig.GamePadExitCont.Down = False And AdvEmuConfig.GamePadExitCont.Button1 = False And AdvEmuConfig.GamePadExitCont.Button2 = False And AdvEmuConfig.GamePadExitCont.Button3 = False And AdvEmuConfig.GamePadExitCont.Button4 = False And AdvEmuConfig.GamePadExitCont.Button5 = False And AdvEmuConfig.GamePadExitCont.Button6 = False Then
+                If AdvEmuConfig.MapGamePadExit = True And AdvEmuConfig.GamePadExitCont.Left = False And AdvEmuConfig.GamePadExitCont.Right = False And AdvEmuConfig.GamePadExitCont.Up = False And AdvEmuConfig.GamePadExitCont.Down = False And AdvEmuConfig.GamePadExitCont.Button1 = False And AdvEmuConfig.GamePadExitCont.Button2 = False And AdvEmuConfig.GamePadExitCont.Button3 = False And AdvEmuConfig.GamePadExitCont.Button4 = False And AdvEmuConfig.GamePadExitCont.Button5 = False And AdvEmuConfig.GamePadExitCont.Button6 = False And AdvEmuConfig.GamePadExitCont.Button7 = False And AdvEmuConfig.GamePadExitCont.Button8 = False And AdvEmuConfig.GamePadExitCont.Button9 = False And AdvEmuConfig.GamePadExitCont.Button10 = False Then
                     AdvEmuConfig.MapGamePadExit = False
                 End If
 
@@ -279,6 +284,7 @@ Partial Public Class mainform
             mfi = New FileInfo(Application.StartupPath & "\DATA\gamelist.ini")
             Dim mylen As Long = mfi.Length
             Dim sr As System.IO.StreamReader = System.IO.File.OpenText(Application.StartupPath & "\DATA\gamelist.ini")
+            Try
 
 
             ' The loop stops once the counted bytes reach the file length. Each line counts as its
@@ -401,7 +407,9 @@ Partial Public Class mainform
                 End If
             End While
 
-            sr.Close()
+            Finally
+                sr.Close()
+            End Try
 
         End If
 
