@@ -275,8 +275,8 @@ lbl1:
             Dim leftLevel As Integer
             Dim rightLevel As Integer
             ' BASS packs the left level in the low word and the right level in the high word.
-            leftLevel = LoWord(lv)
-            rightLevel = HiWord(lv)
+            leftLevel = LoWord(lv) And &HFFFF
+            rightLevel = HiWord(lv) And &HFFFF
             If leftLevel > 0 Then
                 ' Without a SpeakOutRect, the bars sit relative to ChanOutPutPos, and their full
                 ' height is the top-left surface height divided by 1.89.
@@ -554,7 +554,14 @@ lbl1:
                 ' The buffer is resized to the byte count actually read, so UBound + 1 is exactly
                 ' that count. A read of 176400 bytes gives an upper bound of 176399 and a write of
                 ' 176400.
-                ReDim Preserve ebuffer(Bass.BASS_ChannelGetData(mp3stream, ebuffer(0), 200000) - 1) '  read everything from the stream
+                ReDim ebuffer(199999)
+                Dim bytesread As Integer = Bass.BASS_ChannelGetData(mp3stream, ebuffer(0), 200000)
+                If bytesread <= 0 Then
+                    Bass.BASS_WMA_EncodeClose(encoder)
+                    Bass.BASS_StreamFree(mp3stream)
+                    Err.Raise(vbObjectError + 513, , "Error")
+                End If
+                ReDim Preserve ebuffer(bytesread - 1) '  read everything from the stream
 
                 Bass.BASS_WMA_EncodeWrite(encoder, ebuffer(0), UBound(ebuffer) + 1) ' write to the encoder (this actually just buffers the data)
                 ' If the form closes mid-track, the encoder and stream are freed before raising,
