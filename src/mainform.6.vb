@@ -78,10 +78,10 @@ newsnap:
         lastpic = lastpic - 1
         If lastpic = 0 Then lastpic = 1
 increasepic:
-        ' Or and And do not short-circuit here, so gamelist(picnum + 1) is read even when picnum
-        ' is -1, which reads index 0. A negative picnum (LEFT on the first picture) or stepping
+        ' OrElse and AndAlso short-circuit here, so gamelist(picnum + 1) is read only when moving
+        ' back with picnum not negative. A negative picnum (LEFT on the first picture) or stepping
         ' back onto a skipped "1000" entry wraps to the last listed picture.
-        If picnum < 0 Or (movetoend And gamelist(picnum + 1).Recommended = "1000") Then
+        If picnum < 0 OrElse (movetoend AndAlso gamelist(picnum + 1).Recommended = "1000") Then
             picnum = lastpic - 1
         End If
         picnum = picnum + 1
@@ -420,6 +420,11 @@ increasepic:
             s1 = Nothing
         Catch ex As Exception
         End Try
+        Try
+            s2.Dispose()
+            s2 = Nothing
+        Catch ex As Exception
+        End Try
         oldselectedgame = -20
         ' Cleared so the key that ended the show is not acted on again.
         KeyPressStatus = ""
@@ -441,7 +446,9 @@ increasepic:
 
             i = 1
 
+            Dim oldimage As Image = PictureBox1.Image
             PictureBox1.Image = Nothing
+            If oldimage IsNot Nothing Then oldimage.Dispose()
             PictureBox1.Image = Image.FromFile(Application.StartupPath & "\black.bmp")
 
             back.ColorFill(0)
@@ -454,7 +461,7 @@ increasepic:
 
                     ' An empty RomName marks the end of the list.
                     If gamelist(i1).RomName = "" Then
-                        GoTo gone
+                        Exit For
                     End If
                     ' Keeps the file name up to and including its last dot, then adds "png".
                     ' Example: "C:\Vids\pacman.avi" gives MEDIA\VIDEOS\pacman.png under the
