@@ -255,10 +255,10 @@ L0:
                     DrawNewFrame(HDC, surfacevideos(curBak).SurfaceDescription.Width, surfacevideos(curBak).SurfaceDescription.Height, alpha)
                     surfacevideos(curBak).ReleaseDC(HDC)
 
-                    ' Only the size is taken from the video surface. X and Y keep any pan offset
-                    ' set above.
-                    srcrect.Width = surfacevideos(curBak).SurfaceDescription.Width
-                    srcrect.Height = surfacevideos(curBak).SurfaceDescription.Height
+                    ' The size is taken from the video surface, less any pan crop set above. X and
+                    ' Y keep any pan offset set above.
+                    srcrect.Width = surfacevideos(curBak).SurfaceDescription.Width - (surfacebak.SurfaceDescription.Width - srcrect.Width)
+                    srcrect.Height = surfacevideos(curBak).SurfaceDescription.Height - (surfacebak.SurfaceDescription.Height - srcrect.Height)
                     back.Draw(desrect, surfacevideos(curBak), srcrect, DrawWait)
                     ' Reset so that later draws do not inherit the video's blend level.
                     alpha = 0
@@ -422,7 +422,9 @@ L0:
                 ' Both surfaces stay locked only while the pixels are copied. They must be
                 ' unlocked before either one is blitted to the front surface.
                 hdc = SurfaceBackRotatedSrc.Lock(LockFlags.Wait Or LockFlags.ReadOnly).Data.InternalData
+                Try
                 HDC2 = SurfaceBackRotated.Lock(LockFlags.DoNotWait Or LockFlags.WriteOnly).Data.InternalData
+                Try
                 ' The 16-bit and 32-bit routines differ because the pixel width in the locked
                 ' memory differs.
                 If dc16BitColour Then
@@ -430,8 +432,12 @@ L0:
                 Else
                     SurfaceRotate(hdc, HDC2, widthScreen, heightScreen)
                 End If
-                SurfaceBackRotatedSrc.Unlock()
+                Finally
                 SurfaceBackRotated.Unlock()
+                End Try
+                Finally
+                SurfaceBackRotatedSrc.Unlock()
+                End Try
                 If RotatedFlip = False Then
                     If DeadZoneApplied = False Then
                         front.DrawFast(0, 0, SurfaceBackRotated, DrawFastWait)
@@ -557,10 +563,16 @@ L0:
                         ' always stored as bezel.png and bezelmask.png, whatever their source
                         ' names are.
                         Dim bezelZip As New ZipWriter(mamepath & "\artwork\" & RomName & ".zip")
+                        Try
                         AddFileToZip(bezelZip, Application.StartupPath & "\MEDIA\BEZEL\bezel.art", RomName & ".art")
                         AddFileToZip(bezelZip, Application.StartupPath & "\MEDIA\BEZEL\" & BezelImage, "bezel.png")
                         AddFileToZip(bezelZip, Application.StartupPath & "\MEDIA\BEZEL\" & BezelMask, "bezelmask.png")
                         bezelZip.Close()
+                        Catch
+                            bezelZip.Close()
+                            File.Delete(mamepath & "\artwork\" & RomName & ".zip")
+                            Return False
+                        End Try
                         Return True
                     Else
                         Return False
@@ -594,9 +606,9 @@ L0:
         Dim NewFilesInZip As ZipEntry = New ZipEntry(FileNameForZip)
         zipfile.AddEntry(NewFilesInZip)
 
-        ' The buffer holds 921601 bytes. A file larger than 921600 bytes makes the read below
-        ' throw, because it asks for filesize+1 bytes.
-        ReDim Buffer(921600)
+        ' The buffer holds the file size plus one byte, because the read below asks for
+        ' filesize+1 bytes.
+        ReDim Buffer(CInt(New FileInfo(FilePath).Length))
         LenOfBuffer = GetByteArrayFromFile(FilePath, Buffer)
         zipfile.Write(Buffer, 0, LenOfBuffer)
 
@@ -607,13 +619,16 @@ L0:
     Private Function GetByteArrayFromFile(ByVal FilePath As String, ByRef Buffer() As Byte) As Integer
 
         Dim fs As FileStream = File.OpenRead(FilePath)
+        Try
         Dim info As New FileInfo(FilePath)
         Dim filesize As Integer = CInt(info.Length)
 
         ' Read returns the number of bytes actually read, so the extra byte requested adds nothing
         ' to the entry.
         GetByteArrayFromFile = fs.Read(Buffer, 0, filesize + 1)
+        Finally
         fs.Close()
+        End Try
 
     End Function
 
