@@ -209,6 +209,8 @@ Partial Public Class mainform
                         Dim bit As Bitmap = New Bitmap(widthScreen, heightScreen)
                         g = Graphics.FromImage(bit)
                         g.DrawImage(img, 0, 0, widthScreen, heightScreen)
+                        g.Dispose()
+                        img.Dispose()
 
                         ' The old surface is released before it is replaced. Errors during
                         ' disposal are ignored.
