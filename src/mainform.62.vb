@@ -128,6 +128,7 @@ NewGame:
         End If
 
         ' With an empty list or MAME disabled, it leaves before any state is changed.
+        If (gamelisthidden(1).RomName = "" Or DisableMAME = True) AndAlso gxbitmap IsNot Nothing Then gxbitmap.Dispose()
         If gamelisthidden(1).RomName = "" Or DisableMAME = True Then KeyPressTimerCount = 0 : tmpgamelist = gamelistbkup : Exit Sub
 
         ' The timers are stopped and RunningGame is set so the menu neither redraws nor restarts
@@ -165,6 +166,7 @@ NewGame:
             pc = pc + 1
         Loop Until pc > 35000
 
+        If hidselected = 0 AndAlso gxbitmap IsNot Nothing Then gxbitmap.Dispose()
         If hidselected = 0 Then KeyPressTimerCount = 0 : tmpgamelist = gamelistbkup : Exit Sub
 
         If attracktype = True Then
@@ -479,7 +481,7 @@ NewGame:
         Dim newstrtlineparameters As String
         Dim newstrtline As String
         sw.WriteLine("@ECHO OFF")
-        sw.WriteLine(ShellBeforeLaunch(mameresy, mameresy, True))
+        sw.WriteLine(ShellBeforeLaunch(mameresx, mameresy, True))
         If UseAdvanceMAME = False Then
             ' For a path such as "C:\..." the drive line comes first, since CD alone does not
             ' switch drives in cmd. tmpdrive stays empty otherwise.
@@ -1184,6 +1186,7 @@ ForceClose2:
         End If
         If AttractModeAudio = 1 Or AttractModeAudio = 3 Then If CurrentStation <> "" Then If CurrentStationURL <> "" Then PlayStation(CurrentStationURL, False)
 
+        If gxbitmap IsNot Nothing Then gxbitmap.Dispose()
         tmpgamelist = gamelistbkup
         KeyPressStatusActual = ""
         KeyPressStatus = ""
