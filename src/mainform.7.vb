@@ -2210,8 +2210,8 @@ done2:
                                             ' and stops at the first entry with no name.
                                             If gamelist(listindex).Recommended <> "1000" Then
                                                 Dim tmp As MameGameList
-                                                tmp = gamelist(selectedgame)
                                                 selectedgame = listindex
+                                                tmp = gamelist(selectedgame)
                                                 If skipit Then
                                                     PlayVideoMedia(True, True, "", "", False)
                                                 Else
@@ -2288,8 +2288,8 @@ done2:
                                                     If gamelist(listindex).Recommended <> "1000" Then
 
                                                         Dim tmpGame As MameGameList
-                                                        tmpGame = gamelist(selectedgame)
                                                         selectedgame = listindex
+                                                        tmpGame = gamelist(selectedgame)
                                                         If listindex = UBound(gamelist) Then
                                                             If skipit Then
                                                                 PlayVideoMedia(False, True, "", "", False)
@@ -3834,7 +3834,7 @@ done2:
                             End If
                             SurfaceBackRotatedSrc.DrawFast(0, 0, back, DrawFastWait)
                             hdc = SurfaceBackRotatedSrc.Lock(LockFlags.Wait Or LockFlags.ReadOnly).Data.InternalData
-                            HDC2 = SurfaceBackRotated.Lock(LockFlags.DoNotWait Or LockFlags.WriteOnly).Data.InternalData
+                            HDC2 = SurfaceBackRotated.Lock(LockFlags.Wait Or LockFlags.WriteOnly).Data.InternalData
                             If dc16BitColour = True Then
                                 SurfaceRotateSix(hdc, HDC2, widthScreen, heightScreen)
                             Else
