@@ -87,7 +87,9 @@ Partial Public Class mainform
             Sleep(15)
 
             Application.DoEvents()
-        Catch
+        Catch ex As Exception
+            System.Diagnostics.Debug.WriteLine(ex.Message)
+            If gamestage = 15 And heightScreen > 480 Then ResumePleaseWaitAni()
         End Try
 
     End Sub
