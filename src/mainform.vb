@@ -447,8 +447,7 @@ Partial Public Class mainform
                     Return MCEButton.DVDMenu
                 End If
                 Return MCEButton.Unknown
-            Case 32
-            Case 37
+            Case 32, 37
                 Return MCEButton.LiveTV
             Case 70
                 Return MCEButton.MyTV
