@@ -1050,9 +1050,9 @@ Partial Public Class mainform
             Dim k As Microsoft.DirectX.DirectInput.Key
             ' The file is rewritten on every first start.
             myFile = File.CreateText(Application.StartupPath & "\config\scancodes.txt")
-            ' Codes 0 to WM_INPUT are tried as DirectInput Key values. A code with no Key name
+            ' Codes 0 to 255 are tried as DirectInput Key values. A code with no Key name
             ' comes back from ToString as its number and is skipped by the IsNumeric test.
-            For scancodenum = 0 To WM_INPUT
+            For scancodenum = 0 To 255
                 k = scancodenum
                 If IsNumeric(k.ToString()) = False Then
                     ' The code is padded to five characters before the name, so 30 gives "30   "
@@ -1493,9 +1493,9 @@ Partial Public Class mainform
 
         SetSizing()
 
-        ' This equals WM_KEYDOWN + plusw whenever that sum is at most widthScreen. Above that, the
+        ' This equals 256 + plusw whenever that sum is at most widthScreen. Above that, the
         ' result mirrors back: widthScreen minus the excess.
-        GameListTextX = Int(widthScreen - Math.Abs(WM_KEYDOWN + plusw - widthScreen) * 1)
+        GameListTextX = Int(widthScreen - Math.Abs(256 + plusw - widthScreen) * 1)
 
         If Windowed = False Then
             ' Exit Function returns the Boolean default, False. hideos.exe and the taskbar hiding

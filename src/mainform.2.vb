@@ -555,9 +555,9 @@ Partial Public Class mainform
 
         End If
 
-        ' WM_INPUT is 255 here, so it acts as the full alpha. SnapBrightness 200 gives an overlay
+        ' 255 is the full alpha. SnapBrightness 200 gives an overlay
         ' alpha of 55. A SnapBrightness outside 0..255 makes FromArgb throw.
-        Dim dimbrush As New SolidBrush(Color.FromArgb(WM_INPUT - SnapBrightness, 0, 0, 0))
+        Dim dimbrush As New SolidBrush(Color.FromArgb(255 - SnapBrightness, 0, 0, 0))
         If DisplayBakSnap Then
             g.FillRectangle(dimbrush, 0, 0, snapbitmap2.Width, snapbitmap2.Height)
             If AlphaBlendVideos Then

@@ -361,9 +361,9 @@ Partial Public Class mainform
                     If Not IsV2Theme Then
                         ' "||TEXT||" rows are plain text entries, drawn faded.
                         If gamelist(listpos).RomName = "||TEXT||" Then
-                            DrawGameTextFaded(iconmove + Int(widthScreen - Math.Abs(WM_KEYDOWN + plusw - widthScreen) * lscale), desrect22.Y - 1, gamelist(listpos).GameName)
+                            DrawGameTextFaded(iconmove + Int(widthScreen - Math.Abs(256 + plusw - widthScreen) * lscale), desrect22.Y - 1, gamelist(listpos).GameName)
                         Else
-                            DrawGameText(iconmove + Int(widthScreen - Math.Abs(WM_KEYDOWN + plusw - widthScreen) * lscale), desrect22.Y - 1, gamelist(listpos).GameName, False)
+                            DrawGameText(iconmove + Int(widthScreen - Math.Abs(256 + plusw - widthScreen) * lscale), desrect22.Y - 1, gamelist(listpos).GameName, False)
                         End If
                     Else
                         If gamelist(listpos).RomName = "||TEXT||" Then
@@ -445,9 +445,9 @@ Partial Public Class mainform
                     If Not ArcadeMode Then
                         ' Str puts a leading space before non-negative numbers, hence Trim.
                         ' Example: "12 of 340".
-                        DrawGameText(WM_KEYDOWN + plusw, desrect22.Y + Math.Round(4 * FontMultiply) - Math.Round(12 / FontMultiply), Trim(Str(selectedgame)) + " " + LangText.Of + " " + Trim(Str(maxgames)) + fulltext, False)
+                        DrawGameText(256 + plusw, desrect22.Y + Math.Round(4 * FontMultiply) - Math.Round(12 / FontMultiply), Trim(Str(selectedgame)) + " " + LangText.Of + " " + Trim(Str(maxgames)) + fulltext, False)
                     Else
-                        DrawGameText(WM_KEYDOWN + plusw, desrect22.Y + Math.Round(4 * FontMultiply) - Math.Round(12 / FontMultiply), Trim(Str(selectedgame)) + " " + LangText.Of + " " + Trim(Str(maxgames)) + fulltext, False)
+                        DrawGameText(256 + plusw, desrect22.Y + Math.Round(4 * FontMultiply) - Math.Round(12 / FontMultiply), Trim(Str(selectedgame)) + " " + LangText.Of + " " + Trim(Str(maxgames)) + fulltext, False)
                     End If
                 Else
                     DrawGameText(ThemePositions.ListNum.X, ThemePositions.ListNum.Y, Trim(Str(selectedgame)) + " " + LangText.Of + " " + Trim(Str(maxgames)) + fulltext, False)

@@ -335,12 +335,12 @@ Partial Public Class mainform
                     End If
 
                     'Draw Text
-                    Dim myBrush00 As New SolidBrush(System.Drawing.Color.FromArgb(WM_INPUT, WM_INPUT, WM_INPUT, WM_INPUT))
-                    Dim myBrush33 As New SolidBrush(System.Drawing.Color.FromArgb(WM_INPUT, 0, 0, 0))
+                    Dim myBrush00 As New SolidBrush(System.Drawing.Color.FromArgb(255, 255, 255, 255))
+                    Dim myBrush33 As New SolidBrush(System.Drawing.Color.FromArgb(255, 0, 0, 0))
                     If Use16BitColour = True Then
                         myBrush33 = New SolidBrush(System.Drawing.Color.FromArgb(11, 11, 11))
                     End If
-                    Dim myHaloBrush As New SolidBrush(System.Drawing.Color.FromArgb(115, 115, WM_INPUT))
+                    Dim myHaloBrush As New SolidBrush(System.Drawing.Color.FromArgb(115, 115, 255))
                     myHaloBrush = New SolidBrush(System.Drawing.Color.FromArgb(0, 0, 0))
                     Dim fontstring As String = titletext
                     Dim gamefontfam As New FontFamily(GameFont)

@@ -194,7 +194,7 @@ NewGame:
         If playedvid = True Or (attracktype = True And attractratio = -1) Then
             'play video
             For dorounds As Integer = 1 To 3
-                For key = 1 To WM_INPUT
+                For key = 1 To 255
                     oldkeystate = GetAsyncKeyState(key)
                 Next key
             Next dorounds
@@ -207,7 +207,7 @@ NewGame:
             GC.Collect()
 
             For dorounds As Integer = 1 To 3
-                For key = 1 To WM_INPUT
+                For key = 1 To 255
                     oldkeystate = GetAsyncKeyState(key)
                 Next key
             Next dorounds
@@ -304,7 +304,7 @@ NewGame:
                     ' The DC is released before back.Draw, because a DirectDraw surface stays
                     ' locked while its DC is held.
                     hdc = surfacesnap2.GetDc
-                    Functions.DrawNewFrame(hdc, description.Width, description.Height, WM_INPUT)
+                    Functions.DrawNewFrame(hdc, description.Width, description.Height, 255)
                     surfacesnap2.ReleaseDc(hdc)
                     back.Draw(New Rectangle(0, 0, widthScreen, heightScreen), surfacesnap2, New Rectangle(0, 0, description.Width, description.Height), DrawWait)
                     FlipSurfaces(True)
@@ -591,7 +591,7 @@ NewGame:
 
         ' This drains presses made while the emulator was launching.
         For dorounds As Integer = 1 To 5
-            For key = 1 To WM_INPUT
+            For key = 1 To 255
                 oldkeystate = GetAsyncKeyState(key)
             Next key
         Next dorounds
@@ -764,7 +764,7 @@ NewGame:
         ' the demo loop from taking them for a user press.
         For doloops As Integer = 1 To 30
 
-            For escapecounter As Integer = 1 To WM_INPUT
+            For escapecounter As Integer = 1 To 255
                 Dim ll As Integer
                 ll = GetAsyncKeyState(escapecounter)
             Next escapecounter
@@ -775,7 +775,7 @@ NewGame:
 
         For doloops As Integer = 1 To 30
 
-            For escapecounter As Integer = 1 To WM_INPUT
+            For escapecounter As Integer = 1 To 255
                 Dim ll As Integer
                 ll = GetAsyncKeyState(escapecounter)
             Next escapecounter

@@ -3827,7 +3827,7 @@ done2:
                                 End Try
                             End If
                             If OrigNag Then
-                                back.ForeColor = System.Drawing.Color.FromArgb(WM_INPUT, WM_INPUT, WM_INPUT)
+                                back.ForeColor = System.Drawing.Color.FromArgb(255, 255, 255)
                                 DrawGameText(20, (heightScreen) - 125, "ROTATION IS A REGISTERED VERSION FEATURE.", False)
                                 DrawGameText(20, (heightScreen) - 100, "REGISTRATION OF RALVERIX WILL REMOVE THIS TEXT.", False)
 

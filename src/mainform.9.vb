@@ -529,7 +529,7 @@ Partial Public Class mainform
 
             ' Worked example with plusw 0: a width of 800 gives 800 - |256 - 800| = 256, and a
             ' width of 200 gives 200 - 56 = 144.
-            GameListTextX = Int(widthScreen - Math.Abs(WM_KEYDOWN + plusw - widthScreen) * 1)
+            GameListTextX = Int(widthScreen - Math.Abs(256 + plusw - widthScreen) * 1)
 
             If (LogMainLoop = True AndAlso IsON(iniReadString("GENERAL", "ShowLoadingScreen", "True")) = False) Then ' Edit 2010 - New option to turn off the GE is Loading... background image
                 PictureBox1.Visible = False
@@ -653,7 +653,7 @@ Partial Public Class mainform
         End If
 
         ' Recomputed because the rotation swap may have changed widthScreen.
-        GameListTextX = Int(widthScreen - Math.Abs(WM_KEYDOWN + plusw - widthScreen) * 1)
+        GameListTextX = Int(widthScreen - Math.Abs(256 + plusw - widthScreen) * 1)
 
         ' Both please-wait surfaces are always created together, so a non-null surfacepleasewait
         ' means surfacepleasewaitbar can be disposed too. Releasing them here keeps
