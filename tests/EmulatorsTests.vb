@@ -4,7 +4,7 @@ Imports System.Text
 Imports System.Threading
 Imports RalveRix.RalveRix
 
-''' <summary>Other emulators, PC game shortcuts, create snaps, external applications and Daphne (J9-J11).</summary>
+''' <summary>Other emulators, PC game shortcuts, create snaps, external applications and Daphne.</summary>
 Public Class EmulatorsTests
     Private Shared ReadOnly Form As mainform = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(mainform)), mainform)
     Private Const Flags As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance

@@ -5,7 +5,7 @@ Imports System.Runtime.Serialization
 Imports Microsoft.DirectX.DirectInput
 Imports RalveRix.RalveRix
 
-''' <summary>The Media Center remote, the DirectInput keyboard and the joystick (jobs J25, J26).</summary>
+''' <summary>The Media Center remote, the DirectInput keyboard and the joystick.</summary>
 Public Class InputDevicesTests
     Private Const WM_APPCOMMAND As Integer = &H319, WM_INPUT As Integer = &HFF
 

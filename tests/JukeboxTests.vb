@@ -7,7 +7,7 @@ Imports System.Threading
 Imports RalveRix.RalveRix
 Imports RalveRix.BassLib2.Bass
 
-''' <summary>Jukebox, CD rows, karaoke, radio and the visualizer (J12-J15): the program's own code over files and a radio server made here.</summary>
+''' <summary>Jukebox, CD rows, karaoke, radio and the visualizer: the program's own code over files and a radio server made here.</summary>
 Public Class JukeboxTests
     Private Shared ReadOnly Form As mainform = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(mainform)), mainform)
     Private Const Flags As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance

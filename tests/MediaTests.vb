@@ -4,7 +4,7 @@ Imports System.Text.RegularExpressions
 Imports RalveRix.RalveRix
 Imports M = RalveRix.Module1
 
-''' <summary>Pictures, videos and DVD (jobs J16-J18).</summary>
+''' <summary>Pictures, videos and DVD.</summary>
 Public Class MediaTests
     Private Shared Function NewFolder() As String
         Dim dir = Path.Combine(Path.GetTempPath(), "RalveRixMedia" & Guid.NewGuid().ToString("N"))

@@ -2,7 +2,7 @@ Imports System.Diagnostics
 Imports System.Net
 Imports System.Text.RegularExpressions
 
-''' <summary>News feeds and web pages (jobs J19, J20), run as their user runs them; feeds and pages served from 127.0.0.1.</summary>
+''' <summary>News feeds and web pages, run as their user runs them; feeds and pages served from 127.0.0.1.</summary>
 Public Class NewsTests
     Private ReadOnly dir As String = Copy("News", "DisableMAME=True" & vbCrLf)
     Private ReadOnly asked As New List(Of String), pages As New Dictionary(Of String, String)

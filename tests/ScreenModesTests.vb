@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports RalveRix.RalveRix
 
 ''' <summary>
-''' Screen saver, theme picker, rotation and window mode, LCD text and service mode (issue 15), as
+''' Screen saver, theme picker, rotation and window mode, LCD text and service mode, as
 ''' the user drives them, and the idle timer they rest on.
 ''' </summary>
 Public Class ScreenModesTests
