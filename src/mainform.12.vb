@@ -843,14 +843,14 @@ bactosnaps:
                                 snapfilename = (Application.StartupPath & "\DATA\" & "tmp.png")
 
                                 foundzippedblank = True
-                            Catch exgrg As Exception
+                            Catch nopng As Exception
 
                                 Try
 
                                     readzip.Seek(gamelist(selectedgame).RomName & ".jpg")
                                     foundzippedblank = True
                                     snapfilename = (Application.StartupPath & "\DATA\" & "tmp.jpg")
-                                Catch exgvd As Exception
+                                Catch nojpg As Exception
                                     If Not gamelist(selectedgame).CloneOf = "" Then
                                         Try
                                             readzip.Seek(gamelist(selectedgame).CloneOf & ".png")
@@ -858,14 +858,14 @@ bactosnaps:
                                             snapfilename = (Application.StartupPath & "\DATA\" & "tmp.png")
 
                                             foundzippedblank = True
-                                        Catch exgrcg As Exception
+                                        Catch noclonepng As Exception
 
                                             Try
 
                                                 readzip.Seek(gamelist(selectedgame).CloneOf & ".jpg")
                                                 foundzippedblank = True
                                                 snapfilename = (Application.StartupPath & "\DATA\" & "tmp.jpg")
-                                            Catch exgvvdf As Exception
+                                            Catch noclonejpg As Exception
 
                                             End Try
 

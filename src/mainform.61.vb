@@ -153,7 +153,7 @@ Partial Public Class mainform
                 If HasCustomBak = True Then
                     description.Clear()
 
-                    Dim thisener As BakSelected = BakSelected.emu
+                    Dim emubakslot As BakSelected = BakSelected.emu
                     ' An empty Background uses the theme's emubak files. Otherwise the emulator's
                     ' named background is used.
                     If Emulators(CurEmulator).Background = "" Then
@@ -170,7 +170,7 @@ Partial Public Class mainform
                             ' stopped and reset, so it is not left playing.
                             OpenVideo(tmp, hdc, False)
 
-                            With BackgroundVideos(thisener)
+                            With BackgroundVideos(emubakslot)
                                 .used = True
                                 .filename = tmp
                                 .width = GetVideoSize().width
@@ -182,15 +182,15 @@ Partial Public Class mainform
                             ' The pixel format is taken from back, and the size is replaced with
                             ' the video size.
                             description = back.SurfaceDescription
-                            description.Width = BackgroundVideos(thisener).width
-                            description.Height = BackgroundVideos(thisener).height
+                            description.Width = BackgroundVideos(emubakslot).width
+                            description.Height = BackgroundVideos(emubakslot).height
 
-                            surfacevideos(thisener) = New Surface(description, draw)
+                            surfacevideos(emubakslot) = New Surface(description, draw)
                             StopVideo()
                             UninitializeVideoPlayer()
                             InitializeVideoPlayer()
                         Else
-                            BackgroundVideos(thisener).used = False
+                            BackgroundVideos(emubakslot).used = False
                         End If
 
                         ' Cleared so that the video size does not carry over into the image
@@ -242,7 +242,7 @@ Partial Public Class mainform
                         ' name.
                         tmp = VideoExists(Application.StartupPath & themedir & Emulators(CurEmulator).Background)
 
-                        thisener = BakSelected.emu
+                        emubakslot = BakSelected.emu
 
                         If tmp <> "" Then
                             If Functions2.IsPlaying() Then
@@ -253,7 +253,7 @@ Partial Public Class mainform
 
                             OpenVideo(tmp, hdc, False)
 
-                            With BackgroundVideos(thisener)
+                            With BackgroundVideos(emubakslot)
                                 .used = True
                                 .filename = tmp
                                 .width = GetVideoSize().width
@@ -262,10 +262,10 @@ Partial Public Class mainform
 
                             description.Clear()
                             description = back.SurfaceDescription
-                            description.Width = BackgroundVideos(thisener).width
-                            description.Height = BackgroundVideos(thisener).height
+                            description.Width = BackgroundVideos(emubakslot).width
+                            description.Height = BackgroundVideos(emubakslot).height
 
-                            surfacevideos(thisener) = New Surface(description, draw)
+                            surfacevideos(emubakslot) = New Surface(description, draw)
                             StopVideo()
                             UninitializeVideoPlayer()
                             InitializeVideoPlayer()
@@ -285,7 +285,7 @@ Partial Public Class mainform
 
                             emusurfacebak = New Surface(bit, description, draw)
                         Else
-                            BackgroundVideos(thisener).used = False
+                            BackgroundVideos(emubakslot).used = False
 
 
                             ' The order tried is custom PNG, custom BMP, emubak PNG, then emubak

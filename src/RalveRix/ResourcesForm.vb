@@ -207,15 +207,15 @@ Public Class ResourcesForm
                 Me.Enabled = True ' Mono ignores Close on a disabled form
                 Me.Close()
             Else
-                Dim IsojFors As Boolean
-                IsojFors = False
+                Dim OtherAppRunning As Boolean
+                OtherAppRunning = False
                 If UBound(System.Diagnostics.Process.GetProcessesByName("daphne")) >= 0 OrElse UBound(System.Diagnostics.Process.GetProcessesByName("gameexconfig")) >= 0 Then
                     'I tried using windows API calls to disable the cursor and other clicks, but this method was hard to code while still allowing
                     ' a launched program (daphne) to get cursor movement from the mouse.  This takes the mouse out of the way until the program quits
-                    IsojFors = True
+                    OtherAppRunning = True
                     If Me.TopMost Then Me.TopMost = False
                 End If
-                If Not IsojFors AndAlso Not (Me.TopMost) Then Me.TopMost = True
+                If Not OtherAppRunning AndAlso Not (Me.TopMost) Then Me.TopMost = True
             End If
         End If
     End Sub
