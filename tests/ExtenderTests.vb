@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 
-''' <summary>The extender (src/mainform.58.vb) of RalveRix.exe run with [RalveRixTender] settings, asked over 127.0.0.1.</summary>
+''' <summary>The extender (src/mainform.GameExtender.vb) of RalveRix.exe run with [RalveRixTender] settings, asked over 127.0.0.1.</summary>
 Public Class ExtenderTests
     Private Shared Function Ask(port As Integer, request As String) As Byte()
         Using client As New TcpClient("127.0.0.1", port), reply As New MemoryStream()

@@ -66,7 +66,7 @@ Public Class Functions
     ''' <summary>
     ''' Blends the rectangle (srcX, srcY, srcW, srcH) of srcDC over (destX, destY, destW, destH) of
     ''' destDC at alpha/255, stretching. The callers pass the picture first and the target second
-    ''' (mainform.5.vb, 6.vb, 7.vb). Only HDCs handed out by DirectDraw surfaces can be read.
+    ''' (ShowPictureFullScreen, PlaySlideShow, DisplayFrame). Only HDCs handed out by DirectDraw surfaces can be read.
     ''' </summary>
     Public Shared Function AlphaBlendDCs(ByVal srcX As Integer, ByVal srcY As Integer, ByVal srcW As Integer, ByVal srcH As Integer, ByVal destX As Integer, ByVal destY As Integer, ByVal destW As Integer, ByVal destH As Integer, ByVal srcDC As IntPtr, ByVal destDC As IntPtr, ByVal alpha As Integer) As Integer
         Dim src As Bitmap = StandIn.DirectDrawDc.BitmapOf(srcDC)

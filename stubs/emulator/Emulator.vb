@@ -9,7 +9,7 @@
 '                       until Esc; without GAME's zip it says so and ends with 2. GAME may be a ROM
 '                       file's path (as the other emulators are given it): that file is played.
 '   -mngwrite FILE      records the game: a one-frame MNG of the window into FILE.
-'   -window -nomax      as -createvideos runs MAME (mainform.40.vb): records GAME.mng in the current
+'   -window -nomax      as -createvideos runs MAME (mainform.LaunchMAME.vb): records GAME.mng in the current
 '                       folder, then ends. It stands in for the recording that the helper DLL's key
 '                       timeline starts in MAME and for the closing of MAME's window found by its title,
 '                       which can't reach another program under Mono (Process.MainWindowTitle is empty).

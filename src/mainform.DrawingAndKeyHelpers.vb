@@ -66,7 +66,7 @@ Partial Public Class mainform
         End If
     End Sub
 
-    ' The key timeline of video creation (mainform.40.vb:615-635) does its own waiting between
+    ' The key timeline of video creation (LaunchSelectedMAMEGame) does its own waiting between
     ' these calls, so each one just sends the keys.
     Public Function SendKeysVideo(ByVal keys As Byte(), ByVal wait As Boolean) As Integer
         Return Functions.SendKeys(keys, wait)
