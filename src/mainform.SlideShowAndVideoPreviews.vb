@@ -573,7 +573,6 @@ nextvideo:
             Catch
             End Try
 
-gone:
             OldMousePosx = Cursor.Position.X
             OldMousePosY = Cursor.Position.Y
             Application.DoEvents()
