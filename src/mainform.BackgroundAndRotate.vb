@@ -211,10 +211,10 @@ L0:
             ' width 800 and XPos 10, columns 10 to 789 (780 wide) fill the display. Emulator
             ' backgrounds are left uncropped.
             If curBak <> BakSelected.emu OrElse Emulators(CurEmulator).Background = "" Then
-                srcrect.X = srcrect.X + Round(Round(anibak.XPos))
-                srcrect.Y = srcrect.Y + Round(Round(anibak.YPos))
-                srcrect.Width = srcrect.Width - Round(Round(anibak.XPos * 2))
-                srcrect.Height = srcrect.Height - Round(Round(anibak.YPos * 2))
+                srcrect.X = srcrect.X + Round(anibak.XPos)
+                srcrect.Y = srcrect.Y + Round(anibak.YPos)
+                srcrect.Width = srcrect.Width - Round(anibak.XPos * 2)
+                srcrect.Height = srcrect.Height - Round(anibak.YPos * 2)
             End If
         End If
 

@@ -225,8 +225,8 @@ Partial Public Class mainform
                         ' The description is cleared again so the back surface does not get the
                         ' primary-surface flag. Back is then sized to match front exactly.
                         description.Clear()
-                        description.Width = CType(front.SurfaceDescription.Width, Integer)
-                        description.Height = CType(front.SurfaceDescription.Height, Integer)
+                        description.Width = front.SurfaceDescription.Width
+                        description.Height = front.SurfaceDescription.Height
                         back = New Surface(description, draw)
                         ' With this source colour key set, pixels of the ck colour on back are
                         ' skipped when back is blitted using its source key.
@@ -241,8 +241,8 @@ Partial Public Class mainform
                             BackBak2 = New Surface(description, draw)
                             BackBak2.SetColorKey(ColorKeyFlags.SourceDraw, ck)
                             description.Clear()
-                            description.Width = CType(back.SurfaceDescription.Width, Integer)
-                            description.Height = CType(back.SurfaceDescription.Height, Integer)
+                            description.Width = back.SurfaceDescription.Width
+                            description.Height = back.SurfaceDescription.Height
 
                             backbak3 = New Surface(description, draw)
                             backbak3.SetColorKey(ColorKeyFlags.SourceDraw, ck)
