@@ -90,7 +90,7 @@ Partial Public Class mainform
 
                     LaunchCreateSnap()
                     System.Windows.Forms.Application.DoEvents()
-                    If GetAsyncKeyState(166) <> 0 OrElse GetAsyncKeyState(Keys.Escape) <> 0 Then
+                    If GetAsyncKeyState(Keys.BrowserBack) <> 0 OrElse GetAsyncKeyState(Keys.Escape) <> 0 Then
                         Exit For
 
                     ElseIf KeyPressStatusActual = "BACK" Then

@@ -255,7 +255,7 @@ Partial Public Class mainform
         If UBound(Process.GetProcessesByName(yprocactivename)) = yroms Then
             If UBound(Process.GetProcessesByName(yprocactivename)) >= 0 Then
                 ' A SnapPause of 99 means waiting for a key instead of a delay. The capture
-                ' happens when Escape (27) or key code 166 is seen down.
+                ' happens when Escape or BrowserBack is seen down.
                 If SnapPause <> 99 Then
                     Sleep(SnapPause)
                     ' The snapshot is saved as <SnapPath>\<RomName>.png, replacing any earlier
@@ -264,7 +264,7 @@ Partial Public Class mainform
                 Else
                     Do
                         Sleep(5)
-                    Loop Until GetAsyncKeyState(166) <> 0 Or GetAsyncKeyState(27) <> 0
+                    Loop Until GetAsyncKeyState(Keys.BrowserBack) <> 0 Or GetAsyncKeyState(Keys.Escape) <> 0
                     SaveScreen(Emulators(ysystem).SnapPath & "\" & gamelist(selectedgame).RomName & ".png", Drawing.Imaging.ImageFormat.Png)
                 End If
                 Application.DoEvents()

@@ -229,7 +229,7 @@ Partial Public Class mainform
                 End If
 
                 ' Virtual key 1 is the left mouse button, so a click skips the video.
-                If GetAsyncKeyState(1) Then
+                If GetAsyncKeyState(Keys.LButton) Then
                     VidStopped = True
                 End If
                 Application.DoEvents()
@@ -268,7 +268,7 @@ Partial Public Class mainform
                     If KeyboardDirectInput Then
                         keyboard.ProcessInput()
                     End If
-                    If GetAsyncKeyState(1) Then
+                    If GetAsyncKeyState(Keys.LButton) Then
                         VidStopped = True
                     End If
 

@@ -315,7 +315,7 @@ Partial Public Class mainform
 
             ' A set high bit in GetKeyState means the key is held. Key 50 counts only together
             ' with key 52, or with key 54 when EnableSlikStik is set.
-            If CheckJoystickExit() OrElse GetAsyncKeyState(166) <> 0 OrElse ((GetKeyState(50) And &HF0000000) <> 0 AndAlso (((GetKeyState(52) And &HF0000000) <> 0) OrElse ((GetKeyState(54) And &HF0000000) <> 0 AndAlso EnableSlikStik))) _
+            If CheckJoystickExit() OrElse GetAsyncKeyState(Keys.BrowserBack) <> 0 OrElse ((GetKeyState(Keys.D2) And &HF0000000) <> 0 AndAlso (((GetKeyState(Keys.D4) And &HF0000000) <> 0) OrElse ((GetKeyState(Keys.D6) And &HF0000000) <> 0 AndAlso EnableSlikStik))) _
 OrElse KeyPressStatusActual = "BACK" _
 OrElse (CheckEhShell = True AndAlso (UBound(Process.GetProcessesByName("ehshell"))) >= 0) Then
                 ' Only the first process whose window title contains DAPHNE, in any case, is

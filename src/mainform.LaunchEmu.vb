@@ -72,12 +72,12 @@ Partial Public Class mainform
 
         ' These results are discarded. The calls only refresh the key state tables before the
         ' exit-key polling below.
-        GetKeyState(50) 'down
-        GetKeyState(51) 'back
-        GetKeyState(52) 'left
-        GetKeyState(53) 'select
-        GetKeyState(54) 'right
-        GetKeyState(55) 'up
+        GetKeyState(Keys.D2) 'down
+        GetKeyState(Keys.D3) 'back
+        GetKeyState(Keys.D4) 'left
+        GetKeyState(Keys.D5) 'select
+        GetKeyState(Keys.D6) 'right
+        GetKeyState(Keys.D7) 'up
         x = 1
         ' GetAsyncKeyState sets its low bit for a key pressed since the last call. Reading all 255
         ' codes three times clears that bit, so the key that started the launch is not read as an
@@ -569,8 +569,8 @@ Partial Public Class mainform
                 End If
                 ' The mask tests the high bit, which is set while the key is held. The log text
                 ' names this pair as keys 2 and 4.
-                If GetKeyState(50) And &HF0000000 Then
-                    If GetKeyState(52) And &HF0000000 Then
+                If GetKeyState(Keys.D2) And &HF0000000 Then
+                    If GetKeyState(Keys.D4) And &HF0000000 Then
                         If Emulators(Emu).MapKeys Then
                             boolkey = True
                             Log("2 & 4 Pressed, exiting emulator")
@@ -580,8 +580,8 @@ Partial Public Class mainform
 
                 If EnableSlikStik Then
                     If Emulators(Emu).MapKeys Then
-                        If GetKeyState(50) And &HF0000000 Then
-                            If GetKeyState(54) And &HF0000000 Then
+                        If GetKeyState(Keys.D2) And &HF0000000 Then
+                            If GetKeyState(Keys.D6) And &HF0000000 Then
                                 boolkey = True
                                 Log("2 & 6 Pressed, exiting emulator")
                             End If
@@ -685,17 +685,17 @@ Partial Public Class mainform
                         SendKeysstatus = True
                     End If
                 End If
-                If GetKeyState(50) And &HF0000000 Then
+                If GetKeyState(Keys.D2) And &HF0000000 Then
                     If AdvEmuConfig.MapBack Then
-                        If GetKeyState(52) And &HF0000000 Then
+                        If GetKeyState(Keys.D4) And &HF0000000 Then
                             SendKeysstatus = True
                         End If
                     End If
                 End If
                 If EnableSlikStik Then
-                    If GetKeyState(54) And &HF0000000 Then
+                    If GetKeyState(Keys.D6) And &HF0000000 Then
                         If AdvEmuConfig.MapBack Then
-                            If GetKeyState(50) And &HF0000000 Then
+                            If GetKeyState(Keys.D2) And &HF0000000 Then
                                 SendKeysstatus = True
                             End If
                         End If

@@ -264,7 +264,7 @@ NewGame:
                     ' down, the test is true at key 1, which is not excluded, so the demo exits on
                     ' the first pass.
                     For key = 1 To 150
-                        If GetAsyncKeyState(key) <> 0 Or GetAsyncKeyState(Keys.Escape) <> 0 Or GetAsyncKeyState(166) <> 0 Then
+                        If GetAsyncKeyState(key) <> 0 Or GetAsyncKeyState(Keys.Escape) <> 0 Or GetAsyncKeyState(Keys.BrowserBack) <> 0 Then
 
                             If key <> 65 And key <> 83 And key <> Keys.MediaNextTrack And key <> Keys.MediaPreviousTrack Then
                                 Log("Keypress detected exiting attract mode")
@@ -311,7 +311,7 @@ NewGame:
                     Sleep(7)
                     ' The keys pressed in the window reach the key state through the message loop.
                     Application.DoEvents()
-                    If GetAsyncKeyState(Keys.MediaPreviousTrack) <> 0 OrElse GetAsyncKeyState(65) <> 0 Then
+                    If GetAsyncKeyState(Keys.MediaPreviousTrack) <> 0 OrElse GetAsyncKeyState(Keys.A) <> 0 Then
 
                         ' min shortens the later poll delay to 190 ms. The stream is stopped only
                         ' when no radio station is playing, and the 100 ms pause keeps one press
@@ -321,7 +321,7 @@ NewGame:
                         If CurrentStation = "" Then BASS_ChannelStop(mp3stream)
                         Sleep(100)
                     End If
-                    If GetAsyncKeyState(Keys.MediaNextTrack) <> 0 OrElse GetAsyncKeyState(83) <> 0 Then
+                    If GetAsyncKeyState(Keys.MediaNextTrack) <> 0 OrElse GetAsyncKeyState(Keys.S) <> 0 Then
 
                         newsong = True
                         If CurrentStation = "" Then BASS_ChannelStop(mp3stream)
@@ -604,7 +604,7 @@ NewGame:
             If CheckJoystickCredit() = True Then newgame2 = True
             For escapecounter As Integer = 1 To 150
 
-                If (newgame2 = False And CheckJoystickAny() = True) OrElse GetAsyncKeyState(166) <> 0 Then
+                If (newgame2 = False And CheckJoystickAny() = True) OrElse GetAsyncKeyState(Keys.BrowserBack) <> 0 Then
                     Sleep(3500)
                     GoTo ForceClose
                 End If
@@ -644,7 +644,7 @@ NewGame:
                 End If
             Next escapecounter
 
-            If (newgame2 = False And CheckJoystickAny() = True) OrElse GetAsyncKeyState(166) <> 0 Then
+            If (newgame2 = False And CheckJoystickAny() = True) OrElse GetAsyncKeyState(Keys.BrowserBack) <> 0 Then
                 Log("Back Key/Joy press detected: Exiting Attract mode")
                 Sleep(1500)
                 GoTo ForceClose
@@ -731,7 +731,7 @@ NewGame:
                 Sleep(520)
 
                 If ProcessRunning(loadedmame) = False Then GoTo ForceClose2
-                If (newgame2 = False And CheckJoystickAny() = True) OrElse GetAsyncKeyState(166) <> 0 OrElse (CheckEhShell = True AndAlso UBound(System.Diagnostics.Process.GetProcessesByName("ehshell")) >= 0) Then
+                If (newgame2 = False And CheckJoystickAny() = True) OrElse GetAsyncKeyState(Keys.BrowserBack) <> 0 OrElse (CheckEhShell = True AndAlso UBound(System.Diagnostics.Process.GetProcessesByName("ehshell")) >= 0) Then
                     Log("Key/Joy press detected: Exiting Attract mode")
                     GoTo ForceClose
                 End If
@@ -996,13 +996,13 @@ DontSkip:
             If newgame2 = False Then
 
                 If GetAsyncKeyState(Keys.MediaPreviousTrack) <> 0 _
-                OrElse GetAsyncKeyState(65) <> 0 Then
+                OrElse GetAsyncKeyState(Keys.A) <> 0 Then
                     min = True
                     newsong = True
                     If CurrentStation = "" Then BASS_ChannelStop(mp3stream)
                     Sleep(100)
                 End If
-                If GetAsyncKeyState(Keys.MediaNextTrack) <> 0 OrElse GetAsyncKeyState(83) <> 0 Then
+                If GetAsyncKeyState(Keys.MediaNextTrack) <> 0 OrElse GetAsyncKeyState(Keys.S) <> 0 Then
                     newsong = True
                     If CurrentStation = "" Then BASS_ChannelStop(mp3stream)
                     Sleep(100)
@@ -1039,7 +1039,7 @@ DontSkip:
                     End If
                 Next dorounds
 
-                If CheckJoystickAny() = True OrElse GetAsyncKeyState(166) <> 0 OrElse (CheckEhShell = True AndAlso UBound(System.Diagnostics.Process.GetProcessesByName("ehshell")) >= 0) Then
+                If CheckJoystickAny() = True OrElse GetAsyncKeyState(Keys.BrowserBack) <> 0 OrElse (CheckEhShell = True AndAlso UBound(System.Diagnostics.Process.GetProcessesByName("ehshell")) >= 0) Then
                     Exit Do
                 End If
 
@@ -1111,7 +1111,7 @@ DontSkip:
                     ' between demo rounds.
                     GoTo NewGame
                 End If
-            ElseIf CheckJoystickExit() OrElse GetAsyncKeyState(166) <> 0 OrElse (CheckEhShell = True AndAlso UBound(System.Diagnostics.Process.GetProcessesByName("ehshell")) >= 0) Then
+            ElseIf CheckJoystickExit() OrElse GetAsyncKeyState(Keys.BrowserBack) <> 0 OrElse (CheckEhShell = True AndAlso UBound(System.Diagnostics.Process.GetProcessesByName("ehshell")) >= 0) Then
                 Exit Do
             End If
 redopopup:
