@@ -43,6 +43,8 @@ Public Sub Loadmapfile(ByVal mapfile As String, ByVal emunum As Integer, ByVal c
         sLine = ""
         sr = File.OpenText(mapfile)
         g = 0
+        Dim dsetnames As Dictionary(Of String, Integer) = Nothing
+        If Emulators(emunum).databaseloaded = True Then dsetnames = DsetIndexByName(emunum)
         'do the loop until the file finished
         Do While countsize < filesize
             check = False
@@ -98,7 +100,7 @@ Public Sub Loadmapfile(ByVal mapfile As String, ByVal emunum As Integer, ByVal c
                         ' dset is looked up by the game's cut name, so these filters do not
                         ' depend on the order of the lines of this file. A name with no dset
                         ' entry gives index 0, which holds no data.
-                        g = FindDsetIndex(emunum, ItemToDisplay)
+                        g = FindDsetIndex(dsetnames, ItemToDisplay)
                         If yr <> "" And Emulators(emunum).dset(g).Year <> yr Then dbok = False
                         If cat <> "" And Emulators(emunum).dset(g).Category <> cat Then dbok = False
                         If manu <> "" And Emulators(emunum).dset(g).Developer <> manu Then dbok = False
@@ -277,14 +279,22 @@ Public Sub Loadmapfile(ByVal mapfile As String, ByVal emunum As Integer, ByVal c
     End If
 End Sub
 
-Private Function FindDsetIndex(ByVal emunum As Integer, ByVal romname As String) As Integer
+' dset's slots by lower-cased GoodName; where two share a name, the first slot is kept.
+Private Function DsetIndexByName(ByVal emunum As Integer) As Dictionary(Of String, Integer)
+    Dim index As New Dictionary(Of String, Integer)
+    For k As Integer = UBound(Emulators(emunum).dset) To 1 Step -1
+        index(LCase(Emulators(emunum).dset(k).GoodName)) = k
+    Next
+    Return index
+End Function
+
+' The name is cut as GoodName is when dset is filled; a name with no slot gives 0.
+Private Function FindDsetIndex(ByVal dsetnames As Dictionary(Of String, Integer), ByVal romname As String) As Integer
     Dim goodname As String = romname
     If InStr(goodname, "(") > 1 Then goodname = Mid(goodname, 1, (InStr(goodname, "(") - 1))
     If InStr(goodname, "[") > 1 Then goodname = Mid(goodname, 1, (InStr(goodname, "[") - 1))
-    goodname = LCase(Trim(goodname))
-    For k As Integer = 1 To UBound(Emulators(emunum).dset)
-        If LCase(Trim(Emulators(emunum).dset(k).GoodName)) = goodname Then Return k
-    Next
+    Dim k As Integer
+    If dsetnames.TryGetValue(LCase(Trim(goodname)), k) Then Return k
     Return 0
 End Function
 
