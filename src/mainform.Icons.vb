@@ -198,11 +198,7 @@ Partial Public Class mainform
                 SurfaceICONS = New Surface(bmp1, description, draw)
                 ' The file is written only if this block found at least one icon. A block with no
                 ' icons still gets a surface but no file, and a later reload skips it.
-                If imageexists = True Then
-                    bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
-                ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS.bmp") Then
-                    File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS.bmp")
-                End If
+                SaveIconSheet(bmp1, "SurfaceICONS", imageexists)
                 SurfaceICONS.SetColorKey(ColorKeyFlags.SourceDraw, ck)
             End If
 
@@ -261,11 +257,7 @@ Partial Public Class mainform
             Next i
             If UseCached = False Then
                 SurfaceICONS1 = New Surface(bmp1, description, draw)
-                If imageexists = True Then
-                    bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS1.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
-                ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS1.bmp") Then
-                    File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS1.bmp")
-                End If
+                SaveIconSheet(bmp1, "SurfaceICONS1", imageexists)
                 SurfaceICONS1.SetColorKey(ColorKeyFlags.SourceDraw, ck)
             End If
 
@@ -322,11 +314,7 @@ Partial Public Class mainform
             Next i
             If UseCached = False Then
                 SurfaceICONS2 = New Surface(bmp1, description, draw)
-                If imageexists = True Then
-                    bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS2.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
-                ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS2.bmp") Then
-                    File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS2.bmp")
-                End If
+                SaveIconSheet(bmp1, "SurfaceICONS2", imageexists)
                 SurfaceICONS2.SetColorKey(ColorKeyFlags.SourceDraw, ck)
             End If
 
@@ -385,11 +373,7 @@ Partial Public Class mainform
             Next i
             If UseCached = False Then
                 SurfaceICONS3 = New Surface(bmp1, description, draw)
-                If imageexists = True Then
-                    bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS3.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
-                ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS3.bmp") Then
-                    File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS3.bmp")
-                End If
+                SaveIconSheet(bmp1, "SurfaceICONS3", imageexists)
                 SurfaceICONS3.SetColorKey(ColorKeyFlags.SourceDraw, ck)
             End If
 
@@ -450,11 +434,7 @@ Partial Public Class mainform
             If UBound(gamelistmemory) >= 4001 Then
                 If UseCached = False Then
                     SurfaceICONS4 = New Surface(bmp1, description, draw)
-                    If imageexists = True Then
-                        bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS4.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
-                    ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS4.bmp") Then
-                        File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS4.bmp")
-                    End If
+                    SaveIconSheet(bmp1, "SurfaceICONS4", imageexists)
                     SurfaceICONS4.SetColorKey(ColorKeyFlags.SourceDraw, ck)
                 End If
             End If
@@ -513,11 +493,7 @@ Partial Public Class mainform
             If UBound(gamelistmemory) >= 5001 Then
                 If UseCached = False Then
                     SurfaceICONS5 = New Surface(bmp1, description, draw)
-                    If imageexists = True Then
-                        bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS5.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
-                    ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS5.bmp") Then
-                        File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS5.bmp")
-                    End If
+                    SaveIconSheet(bmp1, "SurfaceICONS5", imageexists)
                     SurfaceICONS5.SetColorKey(ColorKeyFlags.SourceDraw, ck)
                 End If
             End If
@@ -576,11 +552,7 @@ Partial Public Class mainform
             If UseCached = False Then
                 If UBound(gamelistmemory) >= 6001 Then
                     SurfaceICONS6 = New Surface(bmp1, description, draw)
-                    If imageexists = True Then
-                        bmp1.Save(Application.StartupPath & "\MEDIA\" & "SurfaceICONS6.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
-                    ElseIf File.Exists(Application.StartupPath & "\MEDIA\" & "SurfaceICONS6.bmp") Then
-                        File.Delete(Application.StartupPath & "\MEDIA\" & "SurfaceICONS6.bmp")
-                    End If
+                    SaveIconSheet(bmp1, "SurfaceICONS6", imageexists)
                     SurfaceICONS6.SetColorKey(ColorKeyFlags.SourceDraw, ck)
                 End If
             End If
@@ -611,6 +583,17 @@ Partial Public Class mainform
             ICONPath = ""
         End Try
 
+    End Sub
+
+    ' A block with icons is saved as its sheet file. A block without any removes an older file of
+    ' that name, so a later cached reload does not bring back icons that are gone.
+    Private Sub SaveIconSheet(ByVal bmp As Bitmap, ByVal name As String, ByVal imageexists As Boolean)
+        Dim sheetfile As String = Application.StartupPath & "\MEDIA\" & name & ".bmp"
+        If imageexists = True Then
+            bmp.Save(sheetfile, System.Drawing.Imaging.ImageFormat.Bmp)
+        ElseIf File.Exists(sheetfile) Then
+            File.Delete(sheetfile)
+        End If
     End Sub
 
 #End Region
