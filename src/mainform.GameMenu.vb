@@ -2887,9 +2887,6 @@ Partial Public Class mainform
                                 ' Up to three rows are written per pass, and the loop stops at the
                                 ' first row with an empty RomName or at the end of the array.
                                 Do While i <= UBound(gamelistmemory) AndAlso gamelistmemory(i).RomName <> ""
-                                    If i > UBound(gamelistmemory) Then
-                                        Exit Do
-                                    End If
                                     ' There are 18 "|" fields, in the order the list file is
                                     ' read back. Str puts a leading space before non-negative
                                     ' numbers, which is why XRes and Yres are trimmed.

@@ -544,8 +544,6 @@ Partial Public Class mainform
                                     tmpstring = reader.ReadToEnd()
                                 End Using
                             End Using
-                            ' Cleanup the streams and the response.
-                            response.Close()
                         End Using
                     Catch
                         ' Any request failure clears the station and gives up.
