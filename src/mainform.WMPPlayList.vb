@@ -229,10 +229,8 @@ Partial Public Class mainform
                         ' empty line, which has no separator and is skipped, as is any line
                         ' with fewer than eight fields.
                         For lineNo = 0 To UBound(files2)
-                            If UBound(Split(files2(lineNo), "-||-")) >= 7 Then
-
-                                Dim Title() As String
-                                Title = Split(files2(lineNo), "-||-")
+                            Dim Title() As String = Split(files2(lineNo), "-||-")
+                            If UBound(Title) >= 7 Then
 
 
                                 PlayList(playcount) = Title(0)
