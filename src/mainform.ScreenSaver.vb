@@ -128,8 +128,7 @@ NewGame:
         End If
 
         ' With an empty list or MAME disabled, it leaves before any state is changed.
-        If (gamelisthidden(1).RomName = "" Or DisableMAME = True) AndAlso gxbitmap IsNot Nothing Then gxbitmap.Dispose()
-        If gamelisthidden(1).RomName = "" Or DisableMAME = True Then KeyPressTimerCount = 0 : tmpgamelist = gamelistbkup : Exit Sub
+        If gamelisthidden(1).RomName = "" Or DisableMAME = True Then KeyPressTimerCount = 0 : tmpgamelist = gamelistbkup : gxbitmap?.Dispose() : Exit Sub
 
         ' The timers are stopped and RunningGame is set so the menu neither redraws nor restarts
         ' attract mode underneath the demo.
@@ -166,8 +165,7 @@ NewGame:
             pc = pc + 1
         Loop Until pc > 35000
 
-        If hidselected = 0 AndAlso gxbitmap IsNot Nothing Then gxbitmap.Dispose()
-        If hidselected = 0 Then KeyPressTimerCount = 0 : tmpgamelist = gamelistbkup : Exit Sub
+        If hidselected = 0 Then KeyPressTimerCount = 0 : tmpgamelist = gamelistbkup : gxbitmap?.Dispose() : Exit Sub
 
         If attracktype = True Then
             ' A ratio of 0 chooses a video about half the time. A ratio of n plays a video once
@@ -1186,7 +1184,7 @@ ForceClose2:
         End If
         If AttractModeAudio = 1 Or AttractModeAudio = 3 Then If CurrentStation <> "" Then If CurrentStationURL <> "" Then PlayStation(CurrentStationURL, False)
 
-        If gxbitmap IsNot Nothing Then gxbitmap.Dispose()
+        gxbitmap?.Dispose()
         tmpgamelist = gamelistbkup
         KeyPressStatusActual = ""
         KeyPressStatus = ""
