@@ -59,12 +59,28 @@ Friend Module ProgramRun
         For tries = 1 To 8
             If Text.RegularExpressions.Regex.IsMatch(Title(window), pattern) Then Exit For
             Dim before = Shown(window), clock = Stopwatch.StartNew()
-            Press(window, key)
+            PressAndSettle(window, key, pattern)
             While Shown(window) = before AndAlso clock.Elapsed.TotalSeconds < 18
                 Threading.Thread.Sleep(500)
             End While
         Next
         Assert.Matches(pattern, Title(window))
+    End Sub
+
+    ''' <summary>
+    ''' Presses key; when that changes the page, lets the title settle before the caller looks at it again: a
+    ''' new page's name shows before its row, and a key pressed again on that early title acts on the new page.
+    ''' It waits until the title matches pattern or stays the same for 2 s, 10 s at most.
+    ''' </summary>
+    Public Sub PressAndSettle(window As String, key As String, pattern As String)
+        Dim page = Title(window).Split("|"c).ElementAtOrDefault(1)
+        Press(window, key)
+        If Title(window).Split("|"c).ElementAtOrDefault(1) = page Then Return
+        Dim row = "", still = Stopwatch.StartNew(), settle = Stopwatch.StartNew()
+        While Not Text.RegularExpressions.Regex.IsMatch(Title(window), pattern) AndAlso still.Elapsed.TotalSeconds < 2 AndAlso settle.Elapsed.TotalSeconds < 10
+            If Shown(window) <> row Then row = Shown(window) : still.Restart()
+            Threading.Thread.Sleep(300)
+        End While
     End Sub
 
     ''' <summary>The count of bright pixels the screen shows in a rectangle.</summary>
