@@ -78,7 +78,8 @@ Friend Module ProgramRun
         If Title(window).Split("|"c).ElementAtOrDefault(1) = page Then Return
         Dim row = "", still = Stopwatch.StartNew(), settle = Stopwatch.StartNew()
         While Not Text.RegularExpressions.Regex.IsMatch(Title(window), pattern) AndAlso still.Elapsed.TotalSeconds < 2 AndAlso settle.Elapsed.TotalSeconds < 10
-            If Shown(window) <> row Then row = Shown(window) : still.Restart()
+            Dim current = Shown(window)
+            If current <> row Then row = current : still.Restart()
             Threading.Thread.Sleep(300)
         End While
     End Sub
