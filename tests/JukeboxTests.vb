@@ -224,8 +224,7 @@ Public Class JukeboxTests
         Try
             window = StartPage(app)
             ' Jukebox: the library by title; Enter queues Alpha, then Beta, which follows when Alpha ends.
-            keys("Return Return")
-            wait("^RalveRix\|JukeBox\|- \[Queue All\] -\|")
+            Reach(window, "Return", "^RalveRix\|JukeBox\|- \[Queue All\] -\|")
             keys("Down Return Down Return")
             wait("\|Alpha$")
             wait("\|Beta$")

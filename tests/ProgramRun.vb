@@ -10,14 +10,16 @@ Friend Module ProgramRun
     ''' <summary>The X display for the programs started here; Nothing for the one the tests run under.</summary>
     Public Display As String
 
+    ''' <summary>Runs a command and returns its output; one that hasn't ended in 60 s is killed and run again, so that a hung xdotool or cp doesn't hold the whole run.</summary>
     Public Function Run(file As String, args As String, Optional folder As String = Nothing) As String
         Dim info As New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         If Display IsNot Nothing Then info.EnvironmentVariables("DISPLAY") = Display
         If folder IsNot Nothing Then info.WorkingDirectory = folder
         Dim p = Process.Start(info)
-        Dim output = p.StandardOutput.ReadToEnd()
+        Dim output = p.StandardOutput.ReadToEndAsync()
+        If Not p.WaitForExit(60000) Then p.Kill() : Return Run(file, args, folder)
         p.WaitForExit()
-        Return output.Trim()
+        Return output.Result.Trim()
     End Function
 
     ''' <summary>The first window whose name matches pattern, waiting up to seconds; Nothing if none.</summary>
