@@ -18,7 +18,6 @@ Friend Module ProgramRun
         Dim p = Process.Start(info)
         Dim output = p.StandardOutput.ReadToEndAsync()
         If Not p.WaitForExit(60000) Then p.Kill() : Return Run(file, args, folder)
-        p.WaitForExit()
         Return output.Result.Trim()
     End Function
 
