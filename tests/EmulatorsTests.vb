@@ -86,10 +86,9 @@ Public Class EmulatorsTests
     End Sub
 
     ' Copies bin/, writes the settings ($ = the folder), runs the program and drives it, then checks the folder.
-    ' Steps: "keys"; "=pattern" waits for the window title; "*key=pattern" presses key until the title matches
-    ' (letting it settle after a new page: PressAndSettle); "@window|line" waits for the game's window, finds line
-    ' in the batch file written for it (% = the folder with backslashes), sees the program wait (at once and 5 s
-    ' later) and ends the game with Esc.
+    ' Steps: "keys"; "=pattern" waits for the window title; "*key=pattern" presses key until the title matches;
+    ' "@window|line" waits for the game's window, finds line in the batch file written for it (% = the folder with
+    ' backslashes), sees the program wait (at once and 5 s later) and ends the game with Esc.
     ' "<" opens the left menu (Left until its first row shows: windowed, x 25-150, y 180-210) and points at that row.
     Private Shared Sub Drive(settings As String, prepare As Action(Of String), check As Action(Of String), ParamArray steps As String())
         Dim dir = Copy("Emus", "")
@@ -107,7 +106,7 @@ Public Class EmulatorsTests
                     Assert.Matches([step].Substring(1), Title(main))
                 ElseIf [step].StartsWith("*") Then
                     Dim parts = [step].Substring(1).Split({"="c}, 2)
-                    While Not RegularExpressions.Regex.IsMatch(Title(main), parts(1)) AndAlso clock.Elapsed.TotalSeconds < 40 : PressAndSettle(main, parts(0), parts(1)) : End While
+                    While Not RegularExpressions.Regex.IsMatch(Title(main), parts(1)) AndAlso clock.Elapsed.TotalSeconds < 40 : Press(main, parts(0)) : End While
                 ElseIf [step] = "<" Then
                     For tries = 1 To 3
                         If Lit(25, 180, 125, 30) > 0 Then Exit For

@@ -38,15 +38,26 @@ Friend Module ProgramRun
 
     ''' <summary>
     ''' Presses each key, then waits (up to 8 s) for the window's name to move: a key that comes while the
-    ''' program is still between pages or rows is lost, or lands on the wrong row.
+    ''' program is still between pages or rows is lost, or lands on the wrong row. When the page changes, it
+    ''' lets the name settle (stay the same for 2 s, 10 s at most): a new page's name shows before its row,
+    ''' and a key pressed on that early name goes by or acts on the new page.
     ''' </summary>
     Public Sub Press(window As String, ParamArray names As String())
         For Each k In names
             Dim before = Shown(window), clock = Stopwatch.StartNew()
             Run("xdotool", "key --window " & window & " " & k)
             Threading.Thread.Sleep(1200)
-            While Shown(window) = before AndAlso clock.Elapsed.TotalSeconds < 8
+            Dim row = Shown(window)
+            While row = before AndAlso clock.Elapsed.TotalSeconds < 8
                 Threading.Thread.Sleep(300)
+                row = Shown(window)
+            End While
+            If row.Split("|"c).ElementAtOrDefault(1) = before.Split("|"c).ElementAtOrDefault(1) Then Continue For
+            Dim still = Stopwatch.StartNew(), settle = Stopwatch.StartNew()
+            While still.Elapsed.TotalSeconds < 2 AndAlso settle.Elapsed.TotalSeconds < 10
+                Threading.Thread.Sleep(300)
+                Dim current = Shown(window)
+                If current <> row Then row = current : still.Restart()
             End While
         Next
     End Sub
@@ -60,29 +71,12 @@ Friend Module ProgramRun
         For tries = 1 To 8
             If Text.RegularExpressions.Regex.IsMatch(Title(window), pattern) Then Exit For
             Dim before = Shown(window), clock = Stopwatch.StartNew()
-            PressAndSettle(window, key, pattern)
+            Press(window, key)
             While Shown(window) = before AndAlso clock.Elapsed.TotalSeconds < 18
                 Threading.Thread.Sleep(500)
             End While
         Next
         Assert.Matches(pattern, Title(window))
-    End Sub
-
-    ''' <summary>
-    ''' Presses key; when that changes the page, lets the title settle before the caller looks at it again: a
-    ''' new page's name shows before its row, and a key pressed again on that early title acts on the new page.
-    ''' It waits until the title matches pattern or stays the same for 2 s, 10 s at most.
-    ''' </summary>
-    Public Sub PressAndSettle(window As String, key As String, pattern As String)
-        Dim page = Title(window).Split("|"c).ElementAtOrDefault(1)
-        Press(window, key)
-        If Title(window).Split("|"c).ElementAtOrDefault(1) = page Then Return
-        Dim row = "", still = Stopwatch.StartNew(), settle = Stopwatch.StartNew()
-        While Not Text.RegularExpressions.Regex.IsMatch(Title(window), pattern) AndAlso still.Elapsed.TotalSeconds < 2 AndAlso settle.Elapsed.TotalSeconds < 10
-            Dim current = Shown(window)
-            If current <> row Then row = current : still.Restart()
-            Threading.Thread.Sleep(300)
-        End While
     End Sub
 
     ''' <summary>The count of bright pixels the screen shows in a rectangle.</summary>
