@@ -90,8 +90,7 @@ Partial Public Class mainform
             If EnableJoystick = False Then Return False
 
 
-            ' Returns False only when the game device is disabled or a read throws. Every other
-            ' path returns True.
+            ' Returns True when one device holds every configured part of the exit combination.
             For ReusedInt = 0 To UBound(joy.applicationDevices)
                 joy.GetData(ReusedInt)
 
@@ -100,13 +99,13 @@ Partial Public Class mainform
                 buf = joystick.state.GetButtons()
                 testNoGo = True
 
-                If AdvEmuConfig.GamePadExitCont.Right = True And joystick.state.X >= 500 Then
+                If AdvEmuConfig.GamePadExitCont.Right = True And joystick.state.X <= 500 Then
                     testNoGo = False
                 End If
                 If AdvEmuConfig.GamePadExitCont.Up = True And joystick.state.Y >= -500 Then
                     testNoGo = False
                 End If
-                If AdvEmuConfig.GamePadExitCont.Down = True And joystick.state.Y >= 500 Then
+                If AdvEmuConfig.GamePadExitCont.Down = True And joystick.state.Y <= 500 Then
                     testNoGo = False
                 End If
 
@@ -133,7 +132,7 @@ Partial Public Class mainform
                 End If
             Next
 
-            Return True
+            Return False
         Catch
             Return False
         End Try

@@ -471,6 +471,7 @@ Partial Public Class mainform
                             ' The first line with an empty rom or game name ends the whole load,
                             ' not just that line.
                             If arr1(1) = "" OrElse arr1(0) = "" Then Exit For
+                            If ctr > UBound(gamelistmemory) Then ReDim Preserve gamelistmemory(ctr + 10000)
                             gamelistmemory(ctr).MemoryNumber = ctr
                             gamelistmemory(ctr).RomName = arr1(0)
                             gamelistmemory(ctr).GameName = arr1(1)
@@ -511,6 +512,7 @@ Partial Public Class mainform
 
                             If gamelistmemory(ctr).Favorite = True _
                                     Then
+                                If nctr > UBound(favarr) Then ReDim Preserve favarr(nctr + 10000)
                                 favarr(nctr) = gamelistmemory(ctr).RomName
                                 nctr += 1
                             End If

@@ -1060,7 +1060,8 @@ Partial Public Class mainform
         ' FONTS
         '''''''''''''''''''''''''''''''
         If LogMainLoop Then Log("Creating Fonts")
-
+        ' The fonts take FontSizeExtra as SetSizing sets it, before the scaling below.
+        SetSizing()
 
         If LogMainLoop Then Log("Creating Menu Font")
         CreateMenuFont()
@@ -1090,9 +1091,9 @@ Partial Public Class mainform
 
         If LogMainLoop Then Log("Fonts Created Succesfully")
 
-        ' This runs on every call, so the factor compounds. With FontSizeExtra 2 and FontMultiply
-        ' 1.5 the value is 3 after one rebuild and 4.5 after a second. It is applied only after
-        ' the fonts above have been created.
+        ' Scaled once a rebuild, from the value SetSizing set above: with FontSizeExtra 2 and
+        ' FontMultiply 1.5 it is 3 after every rebuild. It is applied only after the fonts above
+        ' have been created.
         FontSizeExtra = FontSizeExtra * FontMultiply
 
         ' Icons are built only when LogMainLoop is off, which is also the only case in which the

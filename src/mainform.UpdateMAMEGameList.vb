@@ -530,7 +530,8 @@ Partial Public Class mainform
                 zn_file.Flush()
                 zn_file.Close()
 
-            Catch
+            Catch ex As Exception
+                Log("Writing MAME Game List To File failed: " & ex.Message)
             Finally
                 If listWriter IsNot Nothing Then listWriter.Close()
             End Try

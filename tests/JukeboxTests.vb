@@ -163,6 +163,11 @@ Public Class JukeboxTests
         Assert.Equal("Evening", WMPPlaylists(1))
         Assert.Equal({"Beta", "delta"}, {CurrentTracks(1).Title, CurrentTracks(2).Title})
         Assert.EndsWith("delta.wav", PlayList(2))
+        ' The music folder as a background list, at a drive's root: its system volume folder is left out.
+        Mp3(Path.Combine(WMPLib.WindowsMediaPlayer.MusicFolder, "System Volume Information", "hidden.mp3"), 1)
+        MusicPlayListFile = WMPLib.WindowsMediaPlayer.MusicFolder
+        LoadPlayListDir()
+        Assert.Equal({"alpha.mp3", "beta.mp3", "delta.wav", "gamma.mp3"}, PlayList.Where(Function(p) p <> "").Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n).ToArray())
     End Sub
 
     <Fact> Public Sub CdRowsTakeTheNoDiscPath()

@@ -43,6 +43,8 @@ Public Class MameTests
         File.WriteAllText(Path.Combine(data, "catver.ini"), "[Category]" & vbCrLf & "pacman=Maze" & vbCrLf & "asteroid=Shooter / Space" & vbCrLf & "mslug=Platform" & vbCrLf & "sf2=Fighter / Versus" & vbCrLf & "[VerAdded]" & vbCrLf & String.Concat(Enumerable.Range(1, 60).Select(Function(i) $"game{i}=.{i}{vbCrLf}")))
         File.WriteAllText(Path.Combine(data, "nplayers.ini"), "[NPlayers]" & vbCrLf & "sf2=2P sim" & vbCrLf & "pacman=2P alt" & vbCrLf)
         File.WriteAllText(Path.Combine(data, "history.dat"), "$info=pacman," & vbCrLf & "$bio" & vbCrLf & "A yellow circle eats dots." & vbCrLf & "$end" & vbCrLf & New String(" "c, 40) & vbCrLf)
+        ' The list before the update: a full arcade list's length, its last game a favourite, which stays one.
+        File.WriteAllText(Path.Combine(data, "gamelist.txt"), String.Concat(Enumerable.Range(1, 10000).Select(Function(i) $"old{i}|Old {i}|Maker|1990|True|Maze{vbCrLf}")) & "sf2|Street Fighter II|Capcom|1991|True|Fighter|True|H|384|224|||||0|True|False|joy8way" & vbCrLf & "FFFF" & vbCrLf)
         Dim app = Start(dir, "-quick -listupdate")
         Try
             Assert.True(app.WaitForExit(180000))
@@ -51,7 +53,7 @@ Public Class MameTests
             Assert.Equal({"asteroid|Asteroids|Atari|1979|True|Shooter / Space|True|H|0|0|||||0|False|False|joy2way",
                           "mslug|Metal Slug|Nazca|1996|True|Platform|True|H|304|224|||||1000|False|False|joy8way",
                           "pacman|Pac-Man|Namco|1980|True|Maze|True|V|288|224||A yellow circle eats dots.[-LF-]||2P alt|0|False|False|joy4way",
-                          "sf2|Street Fighter II|Capcom|1991|True|Fighter / Versus|True|H|384|224||||2P sim|2000|False|False|joy8way", "FFFF"}, rows)
+                          "sf2|Street Fighter II|Capcom|1991|True|Fighter / Versus|True|H|384|224||||2P sim|2000|True|False|joy8way", "FFFF"}, rows)
             Assert.Equal({"1979", "1980", "1991", "1996"}, File.ReadAllLines(Path.Combine(data, "yearlist.txt")))
             Assert.Equal({"Atari", "Capcom", "Namco", "Nazca"}, File.ReadAllLines(Path.Combine(data, "manulist.txt")))
             Assert.Equal({"Fighter / Versus", "Maze", "Platform", "Shooter / Space"}, File.ReadAllLines(Path.Combine(data, "catlist.txt")))

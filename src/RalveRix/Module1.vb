@@ -683,7 +683,7 @@ Public Module Module1
     ''' </summary>
     Public Function GetWinPath() As String
         Dim result As Long
-        Dim buffer As String = Space(95)
+        Dim buffer As String = Space(260)
         result = GetWindowsDirectory(buffer, 260)
         If result <> 0 Then
             Return Left(buffer, InStr(buffer, vbNullChar) - 1)
@@ -785,7 +785,8 @@ Public Module Module1
     ''' <summary>
     ''' Recursive search that returns FileSystemInfo entries. These are files in this folder
     ''' matching any of the ";"-separated filePattern entries, plus subfolders matching dirPattern,
-    ''' plus, when incdirs is True, the results of the same search in every subfolder. A Nothing
+    ''' plus, when incdirs is True, the results of the same search in every subfolder but a
+    ''' system volume folder. A Nothing
     ''' pattern turns off that kind of match, while an empty one means "*.*". The function returns
     ''' Nothing when dirPattern itself contains "ystem volume", so callers must handle a Nothing
     ''' result. Access errors from GetFiles or GetDirectories are not caught here and reach the
@@ -796,8 +797,8 @@ Public Module Module1
         ' Names are lowercased before the Like test, so a folder named in any case like "System
         ' Volume Information" matches.
         If Not LCase(dirPattern) Like "*ystem volume*" Then
-            ' Inside such a folder, recursion stops, but the folder's own files and matched
-            ' subfolders are still listed.
+            ' Such a folder is not entered from its parent (below); a search begun inside one
+            ' lists its own files and matched subfolders but goes no deeper.
             If LCase(dirInfo.FullName) Like "*ystem volume*" Then
                 incdirs = False
             End If
@@ -834,7 +835,7 @@ Public Module Module1
                 If matchedDirs.Contains(subDir.FullName) Then
                     results.Add(subDir)
                 End If
-                If incdirs Then
+                If incdirs AndAlso Not LCase(subDir.Name) Like "*ystem volume*" Then
                     results.AddRange(GetAllFileSystemInfos(subDir, dirPattern, filePattern, True))
                 End If
             Next
@@ -1137,7 +1138,7 @@ L0:
     ''' </summary>
     Public Function GetSystemPath() As String
         Dim result As Long
-        Dim buffer As String = Space(84)
+        Dim buffer As String = Space(260)
         result = GetSystemDirectory(buffer, 260)
         If result <> 0 Then
             GetSystemPath = Left(buffer, InStr(buffer, vbNullChar) - 1)

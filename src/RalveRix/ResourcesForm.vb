@@ -131,7 +131,7 @@ Public Class ResourcesForm
                     End Try
                 Next
                 'ok, seems to be down, lets get the new one
-                Dim objRequest As System.Net.WebRequest = System.Net.WebRequest.Create("http://downloads.example/ralverix/downloadgameex.aspx")
+                Dim objRequest As System.Net.WebRequest = System.Net.WebRequest.Create("https://downloads.example/ralverix/downloadgameex.aspx")
                 If TypeOf objRequest Is System.Net.HttpWebRequest Then
                     CType(objRequest, System.Net.HttpWebRequest).UserAgent = ("RalveRix")
                 End If
