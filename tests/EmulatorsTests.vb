@@ -106,7 +106,8 @@ Public Class EmulatorsTests
                     Assert.Matches([step].Substring(1), Title(main))
                 ElseIf [step].StartsWith("*") Then
                     Dim parts = [step].Substring(1).Split({"="c}, 2)
-                    While Not RegularExpressions.Regex.IsMatch(Title(main), parts(1)) AndAlso clock.Elapsed.TotalSeconds < 40 : Press(main, parts(0)) : End While
+                    While Not RegularExpressions.Regex.IsMatch(Title(main), parts(1)) AndAlso clock.Elapsed.TotalSeconds < 90 : Press(main, parts(0)) : End While
+                    Assert.Matches(parts(1), Title(main))
                 ElseIf [step] = "<" Then
                     For tries = 1 To 3
                         If Lit(25, 180, 125, 30) > 0 Then Exit For

@@ -87,11 +87,9 @@ Friend Module ProgramRun
         End Using
     End Function
 
-    ''' <summary>The window's name without the frame rate (the program's fourth field).</summary>
+    ''' <summary>The window's name up to its row: the frame rate and the song after it change on their own.</summary>
     Private Function Shown(window As String) As String
-        Dim fields = Title(window).Split("|"c).ToList()
-        If fields.Count > 4 Then fields.RemoveAt(3)
-        Return String.Join("|", fields)
+        Return String.Join("|", Title(window).Split("|"c).Take(3))
     End Function
 
     ''' <summary>
